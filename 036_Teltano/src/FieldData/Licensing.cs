@@ -1,0 +1,21 @@
+using Teltano.Licensing;
+
+namespace Teltano.FieldData
+{
+    internal class Licensing
+    {
+        internal static bool authorized { get; private set; } = false;
+        /// <summary>
+        /// Only a success is cached; a failed check is asked again on every call, and the cache
+        /// ignores which feature is named.
+        /// </summary>
+        internal static bool ValidateFeature(string feature)
+        {
+            if (!authorized)
+            {
+                authorized = LicenseProvider.ValidateFeature(feature);
+            }
+            return authorized;
+        }
+    }
+}
