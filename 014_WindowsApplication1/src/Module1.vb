@@ -18,7 +18,9 @@ Module Module1
             Dim strFilev As String = "C:\teltano\agrocad\data\txvar.txt"
             Dim FileWriterv As New System.IO.StreamWriter(strFilev)
 
-            If (System.IO.File.Exists(strFilev)) Then
+            ' Mono (MONO_IOMAP) maps the backslashes when the file is opened but not in File.Exists, so the path is
+            ' checked with the system's separator; on Windows it is the same path.
+            If (System.IO.File.Exists(strFilev.Replace("\", System.IO.Path.DirectorySeparatorChar))) Then
 
                 ' The output looks like (list, then one line per row such as   (list "a" "3.5" ),
                 ' then a closing ).
