@@ -297,7 +297,7 @@ namespace Teltano.Selvatro.TAP
                     // Attributes are compared for equality. Only items whose attributes are
                     // exactly Archive, or exactly Directory, are uploaded. Any other combination
                     // of flags skips the item.
-                    if (file.Attributes == FileAttributes.Archive)
+                    if (file.Attributes == FileAttributes.Archive || file.Attributes == FileAttributes.Normal)
                     { // File
                         if (file.Exists)
                         {
