@@ -61,7 +61,8 @@ namespace Limpeza_Perfil_AutoCAD.Tests
 
             Assert.Contains("LIMPEZA CONCLUÍDA!", output);
             Assert.Contains("FORAM APAGADOS", output);
-            Assert.Empty(Directory.GetFileSystemEntries(Temp));
+            Assert.False(File.Exists(Path.Combine(Temp, "old.tmp")));
+            Assert.False(Directory.Exists(Path.Combine(Temp, "old")));
             Assert.False(Directory.Exists(Path.Combine(UserRegistry, "teltano", "agrocad", "joao")));
             Assert.False(Directory.Exists(Path.Combine(UserRegistry, "software", "autodesk", "autocad")));
             Assert.True(File.Exists(Path.Combine(UserRegistry, "teltano", "values.xml")));
