@@ -21,6 +21,8 @@ namespace Teltano.Selvatro.TAP.Tests
         readonly string local = Path.Combine(Path.GetTempPath(), "tap-local-" + Guid.NewGuid().ToString("N").Substring(0, 8));
         readonly string remote;
         IMPORT_EXPORT form;
+        readonly Timer guard = new Timer { Interval = 5000 };
+        readonly List<string> strayDialogs = new List<string>();
 
         public ImportExportTests(SftpServer server)
         {
@@ -31,15 +33,27 @@ namespace Teltano.Selvatro.TAP.Tests
             remote = Path.Combine(server.Home, "t" + Guid.NewGuid().ToString("N").Substring(0, 8)); // this test's remote folder
             Directory.CreateDirectory(remote);
             CallUtils("Credencial_Limpar");
+            // A modal window that no test answers would hang the run: close it after a while and fail.
+            guard.Tick += (s, e) =>
+            {
+                foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+                {
+                    strayDialogs.Add(f.GetType().Name + ": " + f.Text);
+                    f.Close();
+                }
+            };
+            guard.Start();
         }
 
         public void Dispose()
         {
+            guard.Dispose();
             form?.Close();
             form?.Dispose();
             SFTP.sftpClient?.Disconnect();
             CallUtils("Credencial_Limpar");
             Directory.Delete(local, true);
+            Assert.Empty(strayDialogs);
         }
 
         static object CallUtils(string name, params object[] args) =>

@@ -39,14 +39,14 @@ namespace Teltano.Selvatro.TAP.Tests
                 $"ListenAddress 127.0.0.1:{Port}\nHostKey {Folder}/host_key\nPidFile {Folder}/sshd.pid\n" +
                 $"AllowUsers {User}\nPasswordAuthentication yes\nKbdInteractiveAuthentication no\nPubkeyAuthentication no\n" +
                 "UsePAM no\nStrictModes no\nSubsystem sftp internal-sftp\nForceCommand internal-sftp\n");
-            sshd = Process.Start(new ProcessStartInfo("/usr/sbin/sshd", $"-D -e -f {Folder}/sshd_config") { UseShellExecute = false });
+            sshd = Process.Start(new ProcessStartInfo("/usr/sbin/sshd", $"-D -E {Folder}/sshd.log -f {Folder}/sshd_config") { UseShellExecute = false });
 
             for (int i = 0; i < 100; i++)
             {
                 try { using (new TcpClient("127.0.0.1", Port)) return; }
                 catch (SocketException) { Thread.Sleep(100); }
             }
-            throw new Exception("sshd did not start");
+            throw new Exception("sshd did not start: " + File.ReadAllText(Path.Combine(Folder, "sshd.log")));
         }
 
         /// <summary>Gives what the test laid out in Home to the user, as if the user had put it there.</summary>
