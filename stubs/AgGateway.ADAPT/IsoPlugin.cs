@@ -136,7 +136,7 @@ namespace AgGateway.ADAPT.Plugins
         static void ReadPolygons(XElement pfd, Field f, Catalog c)
         {
             var fb = new FieldBoundary { FieldId = f.Id.ReferenceId, SpatialData = new MultiPolygon(), OriginalEpsgCode = "EPSG:4326" };
-            var heads = new List<Headland>();
+            var heads = new List<HeadlandBase>();
             foreach (var pln in pfd.Elements("PLN"))
             {
                 string type = A(pln, "A");
@@ -318,7 +318,7 @@ namespace AgGateway.ADAPT.Plugins
                 foreach (var fb in c.FieldBoundaries.Where(b => b.FieldId == f.Id.ReferenceId))
                 {
                     pfd.Add(Pln("1", fb.Description, fb.SpatialData, fb));
-                    foreach (var h in (fb.Headlands ?? new List<Headland>()).OfType<DrivenHeadland>())
+                    foreach (var h in (fb.Headlands ?? new List<HeadlandBase>()).OfType<DrivenHeadland>())
                         pfd.Add(Pln("10", h.Description, h.SpatialData, null));
                 }
                 foreach (var gg in c.GuidanceGroups.Where(g => f.GuidanceGroupIds.Contains(g.Id.ReferenceId)))

@@ -276,11 +276,6 @@ namespace AgGateway.ADAPT.ApplicationDataModel.Guidance
         public string Description { get; set; }
         public List<int> GuidancePatternIds { get; set; } = new List<int>();
     }
-
-    public class Path
-    {
-        public List<Point> Points { get; set; } = new List<Point>();
-    }
 }
 
 namespace AgGateway.ADAPT.ApplicationDataModel.FieldBoundaries
@@ -295,7 +290,7 @@ namespace AgGateway.ADAPT.ApplicationDataModel.FieldBoundaries
         public List<TimeScope> TimeScopes { get; set; } = new List<TimeScope>();
         public MultiPolygon SpatialData { get; set; }
         public List<InteriorBoundaryAttribute> InteriorBoundaryAttributes { get; set; } = new List<InteriorBoundaryAttribute>();
-        public IEnumerable<Headland> Headlands { get; set; } = new List<Headland>();
+        public IEnumerable<HeadlandBase> Headlands { get; set; } = new List<HeadlandBase>();
     }
 
     public class InteriorBoundaryAttribute
@@ -305,12 +300,12 @@ namespace AgGateway.ADAPT.ApplicationDataModel.FieldBoundaries
         public Shape Shape { get; set; }
     }
 
-    public abstract class Headland
+    public abstract class HeadlandBase
     {
         public string Description { get; set; }
     }
 
-    public class DrivenHeadland : Headland
+    public class DrivenHeadland : HeadlandBase
     {
         public MultiPolygon SpatialData { get; set; }
     }
