@@ -349,6 +349,7 @@ namespace RallaRia.VALVIDEX.SpatialControls
 									break;
 
 								case SpatialShapeLayerType.Line:
+									Render2(graphics, mapTransform);
 									break;
 								case SpatialShapeLayerType.Polygon:
 									if (this._legend != null && this._spatialValue != null)

@@ -21,7 +21,7 @@ namespace RallaRia.VALVIDEX.SpatialControls
         /// Cache and buffer bitmaps use this 16-bit format, so the drawn colors are quantized to 5
         /// bits per channel.
         /// </summary>
-        private const PixelFormat ScreenBufferPixelFormat = PixelFormat.Format16bppRgb555;
+        private static readonly PixelFormat ScreenBufferPixelFormat = System.Type.GetType("Mono.Runtime") == null ? PixelFormat.Format16bppRgb555 : PixelFormat.Format32bppRgb; // libgdiplus (Mono) draws on no 16-bit bitmap
         /// <summary> 
         /// Required designer variable.
         /// </summary>
