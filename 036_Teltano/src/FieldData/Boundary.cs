@@ -11,7 +11,10 @@ namespace Teltano.FieldData
         public enum BoundaryType
         {
             External,
-            Internal
+            Internal,
+            // Other spellings callers use, one meaning each.
+            EXTERNAL = External, Exterior = External, Field = External, Regular = External,
+            INTERNAL = Internal, Interior = Internal, Obstacle = Internal
         }
 
         public BoundaryType Type { get; set; }

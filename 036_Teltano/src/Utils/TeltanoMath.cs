@@ -22,7 +22,7 @@ namespace Teltano.Utils
         /// </summary>
         public static double Heading(double ptoAX, double ptoAY, double ptoBX, double ptoBY)
         {
-            if (!Licensing.ValidateFeature("FIELDDATA"))
+            if (!FieldData.Licensing.ValidateFeature("FIELDDATA"))
                 return 0;
 
             double y = Math.Cos(deg2rad(ptoBY)) * Math.Sin(deg2rad(ptoBX - ptoAX));
