@@ -25,12 +25,13 @@ namespace Brimeto.Ag.FarmModel.FMX
         /// </summary>
         public static void AddDate(this List<DBaseColumn> list, string name)
         {
-            list.Add(new DBaseColumn(name, DBaseType.Date, 8, 0));
+            list.Add(new DBaseColumn(name, DBaseType.Date, 8, 0, 0));
         }
 
-        public static void AddText(this List<DBaseColumn> list, string name, byte length)
+        public static List<DBaseColumn> AddText(this List<DBaseColumn> list, string name, byte length)
         {
-            list.Add(new DBaseColumn(name, DBaseType.Text, length, 0));
+            list.Add(new DBaseColumn(name, DBaseType.Character, length, 0, 0));
+            return list;
         }
 
         /// <summary>
@@ -39,7 +40,7 @@ namespace Brimeto.Ag.FarmModel.FMX
         /// </summary>
         public static void AddNumber(this List<DBaseColumn> list, string name, byte decimals, byte length = 15)
         {
-            list.Add(new DBaseColumn(name, DBaseType.Number, length, decimals));
+            list.Add(new DBaseColumn(name, DBaseType.Numeric, length, decimals, 0));
         }
 
         public static string ToString(this SkyCondition p)
@@ -119,7 +120,7 @@ namespace Brimeto.Ag.FarmModel.FMX
                 return "southeast";
 
             if (heading == 157.5)
-                return "south-southeats";
+                return "south-southeast";
 
             if (heading == 180.0)
                 return "south";

@@ -73,7 +73,7 @@ namespace Brimeto.Ag.FarmModel.FMX
             var allColumns = new FMXColumnSet();
             int shpIndex = 0;
             // Get Columns
-            foreach (var shpFile in Directory.EnumerateFiles(_folderPath, "coverage?.shp").Where(f => new FileInfo(f).Length != 0))
+            foreach (var shpFile in Directory.EnumerateFiles(_folderPath, "Coverage?.shp").Where(f => new FileInfo(f).Length != 0))
             {
                 // The index is only advanced for non-empty files, so it must match the order used
                 // in the second loop below.
@@ -84,7 +84,7 @@ namespace Brimeto.Ag.FarmModel.FMX
             shpIndex = 0;
             // Same filter and enumeration order as the column pass, so each shpIndex refers to the
             // same file in both loops.
-            foreach (var shpFile in Directory.EnumerateFiles(_folderPath, "coverage?.shp").Where(f => new FileInfo(f).Length != 0))
+            foreach (var shpFile in Directory.EnumerateFiles(_folderPath, "Coverage?.shp").Where(f => new FileInfo(f).Length != 0))
             {
                 ReadCoverageData(task, shpFile, shpIndex++, allColumns, summary, materialLookup);
             }
@@ -185,7 +185,7 @@ namespace Brimeto.Ag.FarmModel.FMX
                         if (rowValues.ContainsKey("wgspeed")) session.Conditions.WindGustSpeedKPH = Helper.ToDouble(rowValues["wgspeed"]);
                         if (rowValues.ContainsKey("wdirection")) session.Conditions.WindDirectionDEG = ToHeading(rowValues["wdirection"].ToString());
                         if (rowValues.ContainsKey("soil")) session.Conditions.SoilCondition = GetSoilCondition(rowValues["soil"].ToString());
-                        if (rowValues.ContainsKey("skycondition")) session.Conditions.SkyCondition = GetSkyCondition(rowValues["skycondition"].ToString());
+                        if (rowValues.ContainsKey("skycond")) session.Conditions.SkyCondition = GetSkyCondition(rowValues["skycond"].ToString());
                         if (rowValues.ContainsKey("temper")) session.Conditions.Temperature = Helper.ToDouble(rowValues["temper"]);
                         if (rowValues.ContainsKey("soiltype")) session.Conditions.SoilType = ToSoilType(rowValues["soiltype"].ToString());
 

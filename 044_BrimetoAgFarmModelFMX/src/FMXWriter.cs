@@ -472,12 +472,12 @@ namespace Brimeto.Ag.FarmModel.FMX
 
             eventHistoryValues.Add("DATE_OPEN", session.StartUTC.Date);
             eventHistoryValues.Add("TIME_OPEN", session.StartUTC.ToFmxFormat());
-            eventHistoryValues.Add("DATE_CLOSED", session.EndUTC.Date);
-            eventHistoryValues.Add("TIME_CLOSED", session.EndUTC.ToFmxFormat());
+            eventHistoryValues.Add("DATE_CLOSE", session.EndUTC.Date);
+            eventHistoryValues.Add("TIME_CLOSE", session.EndUTC.ToFmxFormat());
             eventHistoryValues.Add("DURATION", session.Duration.TotalSeconds);
             // The reported area is preferred; the estimated area is used only when no reported
             // value exists.
-            eventHistoryValues.Add("COVER_AREA", session.AreaHectares.Reported ?? session.AreaHectares.Estimated);
+            eventHistoryValues.Add("COVER_AREA", (session.AreaHectares.Reported ?? session.AreaHectares.Estimated) * 10000);
             // These properties may be missing, in which case a null is passed for the column.
             eventHistoryValues.Add("COVER_DIST", session.Properties.GetValue<double?>("cover_dist"));
             eventHistoryValues.Add("COVER_TIME", session.Properties.GetValue<double?>("cover_time"));
@@ -496,9 +496,9 @@ namespace Brimeto.Ag.FarmModel.FMX
             eventHistoryValues.Add("WINDSPEED", session.Conditions.WindSpeedKPH);
             eventHistoryValues.Add("WGSPEED", session.Conditions.WindGustSpeedKPH);
             eventHistoryValues.Add("WDIRECTION", session.Conditions.WindDirectionDEG.ToDirection());
-            eventHistoryValues.Add("SKYCOND", session.Conditions.SkyCondition.ToString());
-            eventHistoryValues.Add("SOILTYPE", session.Conditions.SoilType.ToString());
-            eventHistoryValues.Add("SOIL", session.Conditions.SoilCondition.ToString());
+            eventHistoryValues.Add("SKYCOND", Extensions.ToString(session.Conditions.SkyCondition));
+            eventHistoryValues.Add("SOILTYPE", Extensions.ToString(session.Conditions.SoilType));
+            eventHistoryValues.Add("SOIL", Extensions.ToString(session.Conditions.SoilCondition));
             eventHistoryValues.Add("TEMPER", session.Conditions.Temperature);
 
 			dbfbuilder.Write(eventHistoryValues);
@@ -603,7 +603,7 @@ namespace Brimeto.Ag.FarmModel.FMX
         {
 			if (field.GuidanceGroups.Any())
             {
-                using (var builder = new ShapeFileBuilder(Path.Combine(path, "Swaths.shp"), CreateSwathCols(), ShapeType.Polyline))
+                using (var builder = new ShapeFileBuilder(Path.Combine(path, "Swaths.shp"), CreateSwathCols(), ShapeType.PolyLine))
                 {
                     foreach (var guidanceGroup in field.GuidanceGroups)
                     {
@@ -724,7 +724,7 @@ namespace Brimeto.Ag.FarmModel.FMX
 				}
             }
 
-			using (var builder = new ShapeFileBuilder(Path.Combine(path, "LineFeature.shp"), CreateLfeatureCols(), ShapeType.Polyline))
+			using (var builder = new ShapeFileBuilder(Path.Combine(path, "LineFeature.shp"), CreateLfeatureCols(), ShapeType.PolyLine))
 			{
 				// Multi-lines pass this filter, but ExportLineFeature casts the geometry to Line.
 				foreach (var lineFeature in landmarks.Where( landmark => landmark.Geometry is Line || landmark.Geometry is MultiLine ) )
@@ -1113,8 +1113,8 @@ namespace Brimeto.Ag.FarmModel.FMX
 			cols.AddText("MATERIAL", 32);
 			cols.AddDate("DATE_OPEN");
 			cols.AddText("TIME_OPEN", 10);
-			cols.AddDate("DATE_CLOSED");
-			cols.AddText("TIME_CLOSED", 10);
+			cols.AddDate("DATE_CLOSE");
+			cols.AddText("TIME_CLOSE", 10);
 			cols.AddNumber("DURATION", 3, 15);
 			cols.AddText("PRIMARYAB", 32);
 			cols.AddText("ABLINE", 32);
