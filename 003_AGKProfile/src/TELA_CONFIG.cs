@@ -452,7 +452,7 @@ namespace AGK_Profile
                     // pega o caminho do diretório, removendo o texto inicial
                     pathSaida = checkDir.ToString().Replace(@"C:\TELTANO\", "");
                 }
-                else if (path.Substring(1, 2) != ":")
+                else if (path.Substring(1, 1) != ":")
                 {
                     pathSaida = Path.Combine(@"C:/TELTANO/", path);
                 }
@@ -527,7 +527,7 @@ namespace AGK_Profile
                Tipo 1 - Desativar Auto Update
                Tipo 2 - Verifica se está ativo Auto Update */
 
-            string source = @"C:\Teltano\AgroCAD\Config";
+            string source = Path.GetFullPath(@"C:\Teltano\AgroCAD\Config".Replace('\\', Path.DirectorySeparatorChar));
             string updaterName = "Updater.exe";
             string updaterName_d = "Updater_d.exe";
             bool chk_d = false;
@@ -538,7 +538,7 @@ namespace AGK_Profile
                     string updaterName_Gen0 = updaterName;
                     string updaterName_Gen0_d = updaterName_d;
 
-                    if (File.Exists(Path.Combine(@"C:\Teltano\AgroCAD\Config", updaterName)))
+                    if (File.Exists(Path.Combine(source, updaterName)))
                     {
                         chk_d = true;
                     }
@@ -558,7 +558,7 @@ namespace AGK_Profile
                     string updaterName_Gen1_d = updaterName_d;
 
 
-                    if (File.Exists(Path.Combine(@"C:\Teltano\AgroCAD\Config", updaterName)))
+                    if (File.Exists(Path.Combine(source, updaterName)))
                     {
                         chk_d = false;
                     }
@@ -589,7 +589,7 @@ namespace AGK_Profile
                     break;
                 case 2:
 
-                    if (File.Exists(Path.Combine(@"C:\Teltano\AgroCAD\Config", updaterName)))
+                    if (File.Exists(Path.Combine(source, updaterName)))
                     {
                         this.ckbUpdates.Checked = true;
                     }
