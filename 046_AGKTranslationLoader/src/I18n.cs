@@ -23,13 +23,15 @@ namespace AGK_Translation_Loader
         public static bool Load()
         {
             texts = new Dictionary<string, string>();
+            // Windows paths such as C:\Teltano\... are also read where the separator is '/' (Mono).
+            string file = langFile.Replace('\\', Path.DirectorySeparatorChar);
             if (string.IsNullOrEmpty(language))
             {
-                if (!File.Exists(langFile)) return false;
-                foreach (string line in File.ReadAllLines(langFile))
+                if (!File.Exists(file)) return false;
+                foreach (string line in File.ReadAllLines(file))
                     if (line.Trim().Length > 0) { language = line.Trim(); break; }
             }
-            string table = Path.Combine(langDir, language + ".txt");
+            string table = Path.Combine(langDir.Replace('\\', Path.DirectorySeparatorChar), language + ".txt");
             if (!File.Exists(table)) return false;
             foreach (string line in File.ReadAllLines(table))
             {

@@ -61,6 +61,15 @@ namespace AGK_Translation_Loader.Tests
         }
 
         [Fact]
+        public void WindowsSeparatorsAreRead()
+        {
+            I18n.langDir = dir + "\\Languages";
+            I18n.langFile = dir + "\\LANGUAGE.txt";
+            Assert.True(I18n.Load());
+            Assert.Equal("Exit", I18n.TXT("@BT_SAIR"));
+        }
+
+        [Fact]
         public void DorlatiaNameServesTheSameTexts()
         {
             Assert.True(DORLATIA_Translation_Loader.I18n.Load());
