@@ -63,7 +63,7 @@ namespace Teltano.Shapefile
                     type = GeometryType.Point;
                 else if (geoms.All(g => g is LineString || g is MultiLineString))
                     type = GeometryType.Line;
-                else if (geoms.All(g => g is NetTopologySuite.Geometries.Polygon))
+                else if (geoms.All(g => g.NumGeometries == 1))
                     type = GeometryType.Polygon;
                 else
                     type = GeometryType.MultiPolygon;
@@ -93,7 +93,7 @@ namespace Teltano.Shapefile
                             fs.AddFeature(new Line { Points = L(part.Coordinates), Attributes = atts.ToList() });
                             break;
                         case GeometryType.Polygon:
-                            foreach (var pg in ToPolygons((NetTopologySuite.Geometries.Polygon)part, convertInnerRingsRate, atts))
+                            foreach (var pg in ToPolygons((NetTopologySuite.Geometries.Polygon)part.GetGeometryN(0), convertInnerRingsRate, atts))
                                 fs.AddFeature(pg);
                             break;
                         case GeometryType.MultiPolygon:

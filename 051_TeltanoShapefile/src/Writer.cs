@@ -69,7 +69,7 @@ namespace Teltano.Shapefile
                 else if (values.Count > 0 && values.All(v => v is bool))
                     options.AddLogicalField(dbfName);
                 else
-                    options.AddCharacterField(dbfName, Math.Max(1, Math.Min(254, values.Select(v => Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture).Length).DefaultIfEmpty(1).Max())));
+                    options.AddCharacterField(dbfName, Math.Max(1, Math.Min(254, values.Select(v => Encoding.UTF8.GetByteCount(Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture))).DefaultIfEmpty(1).Max())));
             }
             if (names.Count == 0)
                 options.AddNumericInt32Field("ID");
