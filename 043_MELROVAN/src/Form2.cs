@@ -18,7 +18,6 @@ using System.Linq;
 using System.Text;
 using System.Windows.Forms;
 using MELROVAN.Properties;
-using XImport;
 using v = Autodesk.Civil;
 using vdb = Autodesk.Civil.DatabaseServices;
 using acadApp = Autodesk.AutoCAD.ApplicationServices.Application;

@@ -1,0 +1,181 @@
+// Stand-in for the Map 3D API (Autodesk.Gis.Map): Object Data tables kept with the drawing, and the import classes.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.AutoCAD.Geometry;
+using Newtonsoft.Json.Linq;
+
+namespace Autodesk.Gis.Map.Constants
+{
+    public enum OpenMode { OpenForRead = 0, OpenForWrite = 1 }
+    public enum DataType { UnknownType = 0, Integer = 1, Real = 2, Character = 3, Point = 4 }
+}
+
+namespace Autodesk.Gis.Map.Utilities
+{
+    public class MapValue
+    {
+        public Constants.DataType Type { get; private set; }
+        public int Int32Value { get; private set; }
+        public double DoubleValue { get; private set; }
+        public string StrValue { get; private set; } = "";
+        public Point3d Point { get; private set; }
+        public MapValue() { }
+        public MapValue(Constants.DataType t) { Type = t; }
+        public MapValue Assign(int v) { Type = Constants.DataType.Integer; Int32Value = v; return this; }
+        public MapValue Assign(double v) { Type = Constants.DataType.Real; DoubleValue = v; return this; }
+        public MapValue Assign(string v) { Type = Constants.DataType.Character; StrValue = v; return this; }
+        public MapValue Assign(Point3d v) { Type = Constants.DataType.Point; Point = v; return this; }
+        internal JToken Save() => new JArray((int)Type, Type == Constants.DataType.Integer ? (JToken)Int32Value : Type == Constants.DataType.Real ? (JToken)DoubleValue : Type == Constants.DataType.Point ? new JArray(Point.X, Point.Y, Point.Z) : (JToken)StrValue);
+        internal static MapValue Load(JToken t)
+        {
+            var m = new MapValue(); var ty = (Constants.DataType)(int)t[0];
+            switch (ty)
+            {
+                case Constants.DataType.Integer: return m.Assign((int)t[1]);
+                case Constants.DataType.Real: return m.Assign((double)t[1]);
+                case Constants.DataType.Point: return m.Assign(new Point3d((double)t[1][0], (double)t[1][1], (double)t[1][2]));
+                default: return m.Assign((string)t[1] ?? "");
+            }
+        }
+    }
+}
+
+namespace Autodesk.Gis.Map.ObjectData
+{
+    using Autodesk.Gis.Map.Utilities;
+
+    public class FieldDefinition
+    {
+        public string Name { get; set; } = "";
+        public string Description { get; set; } = "";
+        public Constants.DataType Type { get; set; } = Constants.DataType.Character;
+        public static FieldDefinition Create(string name, string description, Constants.DataType type) => new FieldDefinition { Name = name, Description = description, Type = type };
+    }
+    public class FieldDefinitions : IEnumerable
+    {
+        internal readonly List<FieldDefinition> list = new List<FieldDefinition>();
+        public int Count => list.Count;
+        public FieldDefinition this[int i] => list[i];
+        public FieldDefinition AddColumn(FieldDefinition f, int index) { list.Insert(Math.Min(index, list.Count), f); return f; }
+        public static FieldDefinitions Create() => new FieldDefinitions();
+        public IEnumerator GetEnumerator() => list.GetEnumerator();
+    }
+
+    public class Record : IEnumerable, IDisposable
+    {
+        internal readonly List<MapValue> values = new List<MapValue>();
+        internal long owner;
+        public string TableName { get; internal set; } = "";
+        public int Count => values.Count;
+        public MapValue this[int i] => values[i];
+        public static Record Create() => new Record();
+        public IEnumerator GetEnumerator() => values.GetEnumerator();
+        public void Dispose() { }
+    }
+    public class Records : IEnumerable, IDisposable
+    {
+        internal readonly List<Record> list;
+        internal Records(List<Record> l) { list = l; }
+        public int Count => list.Count;
+        public Record this[int i] => list[i];
+        public IEnumerator GetEnumerator() => list.GetEnumerator();
+        public void Dispose() { }
+    }
+
+    public class Table
+    {
+        internal readonly List<Record> records = new List<Record>();
+        public string Name { get; internal set; } = "";
+        public string Description { get; set; } = "";
+        public FieldDefinitions FieldDefinitions { get; internal set; } = new FieldDefinitions();
+        public void InitRecord(Record r)
+        {
+            r.values.Clear(); r.TableName = Name;
+            foreach (var f in FieldDefinitions.list) r.values.Add(new MapValue(f.Type));
+        }
+        public void AddRecord(Record r, ObjectId id) { r.TableName = Name; r.owner = id.Handle.Value; records.Add(r); }
+        public Records GetObjectTableRecords(uint context, ObjectId id, Constants.OpenMode mode, bool openErased) =>
+            new Records(records.Where(r => r.owner == id.Handle.Value).ToList());
+    }
+
+    // The Object Data tables of a drawing.
+    public class Tables
+    {
+        internal readonly List<Table> list = new List<Table>();
+        public int TablesCount => list.Count;
+        public Table this[string name] { get { var t = list.FirstOrDefault(x => x.Name.Equals(name, StringComparison.OrdinalIgnoreCase)); if (t == null) throw new MapException("Table " + name + " not found"); return t; } }
+        public bool IsTableDefined(string name) => list.Any(x => x.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
+        public IList<string> GetTableNames() => list.Select(x => x.Name).ToList();
+        public void Add(string name, FieldDefinitions defs, string description, bool xdata) { list.Add(new Table { Name = name, FieldDefinitions = defs, Description = description }); }
+        public Records GetObjectRecords(uint context, ObjectId id, Constants.OpenMode mode, bool openErased) =>
+            new Records(list.SelectMany(t => t.records.Where(r => r.owner == id.Handle.Value)).ToList());
+
+        internal JArray Save(Database db) => new JArray(list.Select(t => new JObject
+        {
+            ["name"] = t.Name, ["description"] = t.Description,
+            ["fields"] = new JArray(t.FieldDefinitions.list.Select(f => new JObject { ["name"] = f.Name, ["type"] = f.Type.ToString() })),
+            ["records"] = new JArray(t.records.Where(r => db.objects.TryGetValue(r.owner, out var o) && !o.IsErased).Select(r => new JObject { ["handle"] = r.owner.ToString("X"), ["values"] = new JArray(r.values.Select(v => v.Save())) }))
+        }));
+        internal void Load(JArray a)
+        {
+            foreach (var t in a)
+            {
+                var tb = new Table { Name = (string)t["name"], Description = (string)t["description"] ?? "" };
+                foreach (var f in t["fields"]) tb.FieldDefinitions.list.Add(new FieldDefinition { Name = (string)f["name"], Type = (Constants.DataType)Enum.Parse(typeof(Constants.DataType), (string)f["type"]) });
+                foreach (var r in t["records"])
+                {
+                    var rec = new Record { TableName = tb.Name, owner = Convert.ToInt64((string)r["handle"], 16) };
+                    foreach (var v in r["values"]) rec.values.Add(MapValue.Load(v));
+                    tb.records.Add(rec);
+                }
+                list.Add(tb);
+            }
+        }
+    }
+}
+
+namespace Autodesk.Gis.Map
+{
+    public class MapException : System.Exception { public int ErrorCode { get; } public MapException(string m) : base(m) { } }
+    public class MapImportExportException : System.Exception { public int ErrorCode { get; } public MapImportExportException(string m) : base(m) { } }
+
+    public class ProjectModel
+    {
+        readonly Database db; internal ProjectModel(Database db) { this.db = db; }
+        public ObjectData.Tables ODTables => db.odTables;
+    }
+    public class MapApplication
+    {
+        public ProjectModel ActiveProject => new ProjectModel(Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database);
+        public ImportExport.Importer Importer => new ImportExport.Importer();
+    }
+    public static class HostMapApplicationServices
+    {
+        public static MapApplication Application { get; } = new MapApplication();
+    }
+}
+
+namespace Autodesk.Gis.Map.ImportExport
+{
+    public enum ImportDataMapping { NoOD = 0, NewObjectDataOnly = 1 }
+    public class InputLayer
+    {
+        public bool ImportFromInputLayerOn { get; set; }
+        public string Name { get; set; } = "";
+        public void SetDataMapping(ImportDataMapping m, string table) { }
+    }
+    public class ImportResults { public int ObjectsImported { get; internal set; } }
+    // Import of GIS files; the stand-in has no format drivers, so Import reports it.
+    public class Importer : IEnumerable
+    {
+        readonly List<InputLayer> layers = new List<InputLayer>();
+        public bool ImportPolygonsAsClosedPolylines { get; set; }
+        public bool AuditClassifiedAfterImport { get; set; }
+        public void Init(string format, string path) { }
+        public ImportResults Import(bool useTransaction) => throw new MapImportExportException("No import driver in the stand-in host.");
+        public IEnumerator GetEnumerator() => layers.GetEnumerator();
+    }
+}
