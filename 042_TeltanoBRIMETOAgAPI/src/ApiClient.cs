@@ -1000,7 +1000,7 @@ namespace Teltano.BRIMETO.AgAPI
                                 // its Type. The second pass rebuilds the concrete geometry from
                                 // the same JSON text for that type.
                                 Models.Geometry g0 = serializer.Deserialize<Models.Geometry>(sample.Geometry.ToString());
-                                sample.Geometry = Geometry.GetCoordinates2(typeof(Models.Geometry), sample.Geometry.ToString(), g0.Type);
+                                sample.Geometry = Geometry.GetCoordinates2(sample.Geometry.ToString(), g0.Type);
 
                                 ls.Add(sample);
                             }
@@ -1492,7 +1492,7 @@ namespace Teltano.BRIMETO.AgAPI
 
                     var bnd = new BoundaryPost { FieldId = fieldId, Name = name, Geometry = g };
 
-                    request.AddJsonBody(bnd);
+                    request = new RestRequest("/resources/" + orgId + url, Method.Post).AddJsonBody(bnd);
 
                     var response = client.ExecutePostAsync(request).Result;
 

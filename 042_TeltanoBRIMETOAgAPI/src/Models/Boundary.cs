@@ -156,6 +156,9 @@ namespace Teltano.BRIMETO.AgAPI.Models
         /// </summary>
         [JsonProperty("client")]
         public string ClientName { get; set; }
+
+        [JsonProperty("fieldIds")]
+        public string[] FieldIds { get; set; }
     }
 
     public class Farms
@@ -296,7 +299,7 @@ namespace Teltano.BRIMETO.AgAPI.Models
         /// The type argument, not the JSON, chooses the class. An unknown type or a missing wrapper
         /// gives null.
         /// </summary>
-        internal static object GetCoordinates(string jsonContent, string type)
+        internal static Geometry GetCoordinates(string jsonContent, string type)
         {
             Serializer serializer = new Serializer();
             switch (type)
