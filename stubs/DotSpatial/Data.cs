@@ -367,9 +367,16 @@ namespace DotSpatial.Data
 
         public void Close() { }
 
+        /// <summary>Windows paths (c:\\...) as the file APIs of the platform take them.</summary>
+        static string Local(string path)
+        {
+            return Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path;
+        }
+
         public static IFeatureSet Open(string fileName)
         {
             var fs = new FeatureSet { Filename = fileName };
+            fileName = Local(fileName);
             using (var reader = Shapefile.OpenRead(fileName))
             {
                 ShapeType st = (ShapeType)(int)Shapefile.GetShapeType(fileName);
@@ -414,9 +421,9 @@ namespace DotSpatial.Data
         /// </summary>
         public void SaveAs(string fileName, bool overwrite)
         {
-            string dir = Path.GetDirectoryName(Path.GetFullPath(fileName));
+            string dir = Path.GetDirectoryName(Path.GetFullPath(Local(fileName)));
             Directory.CreateDirectory(dir);
-            string stem = Path.Combine(dir, Path.GetFileNameWithoutExtension(fileName));
+            string stem = Path.Combine(dir, Path.GetFileNameWithoutExtension(Local(fileName)));
             foreach (string ext in new[] { ".shp", ".shx", ".dbf", ".prj", ".cpg" })
                 if (File.Exists(stem + ext))
                 {
