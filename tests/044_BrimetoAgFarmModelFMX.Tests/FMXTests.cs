@@ -232,4 +232,39 @@ public class FMXTests : IDisposable
         Assert.Equal(Path.Combine(_dir, "AGGPS"), ReaderUtilities.BuildCardPath(Path.Combine(_dir, "AGGPS"), "AgGPS"));
         Assert.Equal(Path.Combine(_dir, "x", "AgGPS"), ReaderUtilities.BuildCardPath(Path.Combine(_dir, "x"), "AgGPS"));
     }
+
+    [Fact]
+    public void CalibrationLoadFileIsRead()
+    {
+        var path = Path.Combine(_dir, "Load_1.xml");
+        File.WriteAllText(path, "<load><deviceSerialNumber value=\"SN42\"/><name value=\"Load 1\"/><recorded_wet_weight value=\"1234.5\"/>" +
+                                "<actual_wet_weight value=\"-1\"/><actual_dry_weight value=\"1100\"/></load>");
+        var load = FMXLoadFile.Create(path);
+        Assert.Equal("SN42", load.SerialNumber);
+        Assert.Equal("Load 1", load.Name);
+        Assert.Equal(1234.5, load.RecordedWetWeight);
+        Assert.Null(load.ActualWetWeight);
+        Assert.Equal(1100, load.ActualDryWeight);
+        File.WriteAllText(path, "<load><name value=\"x\"/><recorded_wet_weight value=\"abc\"/></load>");
+        Assert.Null(FMXLoadFile.Create(path));
+    }
+
+    [Fact]
+    public void PrescriptionsAreWritten()
+    {
+        var field = new Field("c\\f\\North") { Name = "North", Farm = new Farm("c\\f") { Name = "Home", Client = new Client("c") { Name = "Acme" } } };
+        var map = new RxMap { Name = "Pass", CropZoneName = "Corn" };
+        map.Channels.Add(new RxChannel { Name = "N", Units = Units.gallons_per_acre });
+        var zone = new RxPolygon { Geometry = new Polygon { Ring(-96, 41, 0.01) } };
+        zone.Values.Add(2);
+        map.Polygons.Add(zone);
+        new FMXWriter().WritePrescriptions(new[] { new WorkOrder { Field = field, RxMap = map } }, _dir);
+
+        var shp = Path.Combine(_dir, "Prescriptions", "Acme_Home_North_Corn.shp");
+        using (var r = new ShapeFileReader(shp))
+        {
+            Assert.IsType<MultiPolygon>(r.Read());
+            Assert.Equal(2 * 8921.79122, (double)r.GetValues()["N"], 2);
+        }
+    }
 }

@@ -154,3 +154,31 @@ public class ShapeFileTests : IDisposable
         Assert.Equal(TimeSpan.FromHours(-3), TimeSpan.FromMinutes(-172).RoundTo(15));
     }
 }
+
+public class CatalogueAndFolderTests
+{
+    [Fact]
+    public void CropsAreMatchedToTheGreenStarCatalogue()
+    {
+        var crops = new Brimeto.Ag.FarmModel.Shared.RallaRia.GreenStarCrops();
+        Assert.Equal("Canola", crops.CropToGSCrop(new Crop("c") { Name = "whatever", MasterCrop = MasterCrop.Canola }).Name);
+        Assert.Equal("Rice(Long)", crops.CropToGSCrop(new Crop("r") { Name = "Rice", MasterCrop = MasterCrop.RiceLong, Subcrop = "Rice(Medium)" }).Name);
+        Assert.Equal("Lentils", crops.CropToGSCrop(new Crop("l") { Name = "lentils" }).Name);
+        Assert.Equal(2, crops.TextToGSCrop("Grain Barley").GS2ID);
+        Assert.Null(crops.TextToGSCrop("no such crop"));
+        Assert.Equal("Barley", crops.GetByGs2Id(2).Name);
+    }
+
+    [Fact]
+    public void EmptyFoldersAreRemovedAndFilesKept()
+    {
+        var dir = Path.Combine(Path.GetTempPath(), "t045c_" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(Path.Combine(dir, "a", "b", "c"));
+        Directory.CreateDirectory(Path.Combine(dir, "d"));
+        File.WriteAllText(Path.Combine(dir, "d", "keep.txt"), "x");
+        Utilities.ClearDirectory(dir);
+        Assert.False(Directory.Exists(Path.Combine(dir, "a")));
+        Assert.True(File.Exists(Path.Combine(dir, "d", "keep.txt")));
+        Directory.Delete(dir, true);
+    }
+}
