@@ -2,14 +2,15 @@ namespace Teltano.GeoAPI
 {
     public enum GeometryType
     {
-        Unknown,
-        Point,
-        Line,
-        Polygon,
-        MultiPolygon,
-        // Other spellings callers use, one meaning each.
+        Unknown = 0,
+        Point = 1,
+        // Other spellings callers use, one meaning each; the order keeps Mono's ToString() on
+        // the first names.
+        LineString = 2,
+        Line = 2,
+        Polygon = 3,
+        MultiPolygon = 4,
         Points = Point,
-        LineString = Line,
         Multipolygon = MultiPolygon,
         wkbMultiPolygon = MultiPolygon
     }

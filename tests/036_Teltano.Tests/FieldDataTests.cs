@@ -142,6 +142,9 @@ namespace Teltano.FieldData.Tests
             Assert.Equal(Boundary.BoundaryType.Internal, Boundary.BoundaryType.Interior);
             Assert.Equal(Boundary.BoundaryType.Internal, Boundary.BoundaryType.Obstacle);
             Assert.NotEqual(Boundary.BoundaryType.External, Boundary.BoundaryType.Internal);
+            Assert.Equal(0, (int)Boundary.BoundaryType.Field);
+            Assert.Equal("External", Boundary.BoundaryType.Regular.ToString());
+            Assert.Equal("Internal", Boundary.BoundaryType.Obstacle.ToString());
         }
 
         [Fact]

@@ -161,6 +161,9 @@ namespace Teltano.GeoAPI.Tests
             Assert.Null(g.GetAttribute("NAME").Value);
 
             Assert.Equal(GeometryType.MultiPolygon, GeometryType.Multipolygon);
+            Assert.Equal("Line", GeometryType.LineString.ToString());
+            Assert.Equal("Point", GeometryType.Points.ToString());
+            Assert.Equal("MultiPolygon", GeometryType.wkbMultiPolygon.ToString());
             Assert.Equal(Featureset.Coordinate_Type.Geographic, Featureset.Coordinate_Type.GEO);
 
             // 10 points: 100-byte header + 10 x 28 bytes, and the index 100 + 10 x 8.

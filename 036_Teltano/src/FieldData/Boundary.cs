@@ -10,11 +10,13 @@ namespace Teltano.FieldData
     {
         public enum BoundaryType
         {
-            External,
-            Internal,
-            // Other spellings callers use, one meaning each.
-            EXTERNAL = External, Exterior = External, Field = External, Regular = External,
-            INTERNAL = Internal, Interior = Internal, Obstacle = Internal
+            // Other spellings callers use, one meaning each; the order keeps Mono's ToString()
+            // on External and Internal.
+            EXTERNAL = 0, Exterior = 0, Field = 0, Regular = 0,
+            External = 0,
+            INTERNAL = 1,
+            Internal = 1,
+            Interior = 1, Obstacle = 1
         }
 
         public BoundaryType Type { get; set; }
