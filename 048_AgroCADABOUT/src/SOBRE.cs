@@ -12,7 +12,7 @@ namespace AgroCAD_ABOUT
         {
             Assembly program = Assembly.GetEntryAssembly() ?? Assembly.GetExecutingAssembly();
             FileVersionInfo info = FileVersionInfo.GetVersionInfo(program.Location);
-            string name = string.IsNullOrEmpty(info.ProductName) ? program.GetName().Name : info.ProductName;
+            string name = string.IsNullOrWhiteSpace(info.ProductName) ? program.GetName().Name : info.ProductName;
 
             Text = "AgroCAD - " + name;
             FormBorderStyle = FormBorderStyle.FixedDialog;
