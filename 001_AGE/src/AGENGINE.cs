@@ -85,11 +85,17 @@ namespace AGE
         /// <summary>Areas the user's account may export to; null until fetched.</summary>
         public static List<string> AGE_ALLOWED_LIMITS;
 
+        /// <summary>The path with the separators of the system it runs on.</summary>
+        static string P(string path)
+        {
+            return path.Replace('\\', Path.DirectorySeparatorChar);
+        }
+
         static Dictionary<string, string> ReadKeys()
         {
             var d = new Dictionary<string, string>();
-            if (File.Exists(KEYFILE))
-                foreach (string l in File.ReadAllLines(KEYFILE))
+            if (File.Exists(P(KEYFILE)))
+                foreach (string l in File.ReadAllLines(P(KEYFILE)))
                 {
                     int i = l.IndexOf('=');
                     if (i > 0) d[l.Substring(0, i)] = l.Substring(i + 1);
@@ -107,8 +113,8 @@ namespace AGE
         {
             var d = ReadKeys();
             d[key] = value;
-            Directory.CreateDirectory(Path.GetDirectoryName(KEYFILE));
-            File.WriteAllLines(KEYFILE, d.Select(kv => kv.Key + "=" + kv.Value));
+            Directory.CreateDirectory(Path.GetDirectoryName(P(KEYFILE)));
+            File.WriteAllLines(P(KEYFILE), d.Select(kv => kv.Key + "=" + kv.Value));
         }
 
         // Preset line: rbG;rbGC;rbC;spacing;rows;cropSpc;passes;vertSpc;vertFlag;round (as FURROWS reads default.lin).
@@ -135,8 +141,8 @@ namespace AGE
         /// <summary>Asks for a preset file name and writes the dialog's values to it.</summary>
         public static void AE_SAVE_LINES(RadioButton rbG, RadioButton rbGC, RadioButton rbC, NumericUpDown nrEspCurvas, NumericUpDown nrLinhas, NumericUpDown nrEspac, NumericUpDown nrPassadas, NumericUpDown nrVertices, CheckBox chkVertices, CheckBox chkRound)
         {
-            Directory.CreateDirectory(LINDIR);
-            using (var d = new SaveFileDialog { InitialDirectory = LINDIR, Filter = "*.lin|*.lin", DefaultExt = "lin" })
+            Directory.CreateDirectory(P(LINDIR));
+            using (var d = new SaveFileDialog { InitialDirectory = P(LINDIR), Filter = "*.lin|*.lin", DefaultExt = "lin" })
             {
                 if (d.ShowDialog() != DialogResult.OK) return;
                 File.WriteAllText(d.FileName, PresetLine(rbG, rbGC, rbC, nrEspCurvas, nrLinhas, nrEspac, nrPassadas, nrVertices, chkVertices, chkRound) + Environment.NewLine);
@@ -146,7 +152,7 @@ namespace AGE
         /// <summary>Asks for a preset file and puts its values in the dialog.</summary>
         public static void AE_LOAD_LINES(RadioButton rbG, RadioButton rbGC, RadioButton rbC, NumericUpDown nrEspCurvas, NumericUpDown nrLinhas, NumericUpDown nrEspac, NumericUpDown nrPassadas, NumericUpDown nrVertices, CheckBox chkVertices, CheckBox chkRound)
         {
-            using (var d = new OpenFileDialog { InitialDirectory = LINDIR, Filter = "*.lin|*.lin" })
+            using (var d = new OpenFileDialog { InitialDirectory = P(LINDIR), Filter = "*.lin|*.lin" })
             {
                 if (d.ShowDialog() != DialogResult.OK) return;
                 ApplyPreset(File.ReadAllLines(d.FileName)[0], rbG, rbGC, rbC, nrEspCurvas, nrLinhas, nrEspac, nrPassadas, nrVertices, chkVertices, chkRound);
@@ -156,8 +162,8 @@ namespace AGE
         /// <summary>Makes the dialog's values the default preset (default.lin).</summary>
         public static void AE_DEFAULT_LINES(RadioButton rbG, RadioButton rbGC, RadioButton rbC, NumericUpDown nrEspCurvas, NumericUpDown nrLinhas, NumericUpDown nrEspac, NumericUpDown nrPassadas, NumericUpDown nrVertices, CheckBox chkVertices, CheckBox chkRound)
         {
-            Directory.CreateDirectory(LINDIR);
-            File.WriteAllText(Path.Combine(LINDIR, "default.lin"), PresetLine(rbG, rbGC, rbC, nrEspCurvas, nrLinhas, nrEspac, nrPassadas, nrVertices, chkVertices, chkRound) + Environment.NewLine);
+            Directory.CreateDirectory(P(LINDIR));
+            File.WriteAllText(Path.Combine(P(LINDIR), "default.lin"), PresetLine(rbG, rbGC, rbC, nrEspCurvas, nrLinhas, nrEspac, nrPassadas, nrVertices, chkVertices, chkRound) + Environment.NewLine);
         }
 
         /// <summary>

@@ -77,7 +77,7 @@ namespace MELROVAN
             // The first line of ltransfer.txt names a JSON file, and only the first attribute of
             // its first SpatiaData entry is shown. An empty ltransfer.txt gives a null name, which
             // File.Exists rejects.
-            if (File.Exists(@"c:\teltano\agrocad\data\ltransfer.txt"))
+            if (File.Exists(@"c:\teltano\agrocad\data\ltransfer.txt".Replace('\\', Path.DirectorySeparatorChar)))
             {
                 StreamReader sr = new StreamReader(@"c:\teltano\agrocad\data\ltransfer.txt");
                 aFile = sr.ReadLine();

@@ -32,6 +32,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
         {
             Filename = path;
             var j = JObject.Parse(File.ReadAllText(path));
+            // new records (layers, regapps, ...) get handles above every handle the file keeps
+            foreach (var h in j.Descendants().OfType<JProperty>().Where(p => p.Name == "handle" && p.Value.Type == JTokenType.String))
+                handSeed = Math.Max(handSeed, Convert.ToInt64((string)h.Value, 16) + 1);
             foreach (var l in j["layers"] ?? new JArray())
             {
                 var name = (string)l["name"];

@@ -112,6 +112,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             if (o.handle == 0 || objects.ContainsKey(o.handle) && objects[o.handle] != o) o.handle = handSeed++;
             else if (o.handle >= handSeed) handSeed = o.handle + 1;
             objects[o.handle] = o; o.OwnerId = owner;
+            if (o is Entity en) EnsureLayer(en.Layer);
             if (o is VertexPolyline<Vertex2d> p2) p2.AttachVertices();
             if (o is VertexPolyline<PolylineVertex3d> p3) p3.AttachVertices();
             if (o is BlockReference br) foreach (var a in br.AttributeCollection.list) if (a.Database == null) Add(a, br.ObjectId);
