@@ -170,7 +170,7 @@ namespace MELROVAN
             // Marker files are named PREFIX#CLIENT#FARM#PLOT. CA, FA and TA mark active entries.
             // CX, FX and TX are archived copies, which no branch below matches, so they drop out
             // of the lists. Any other prefix is ignored.
-            string[] _arquivos = System.IO.Directory.GetFiles("c:\\teltano\\agrocad\\config\\cft");
+            string[] _arquivos = System.IO.Directory.GetFiles("c:\\teltano\\agrocad\\config\\cft".Replace('\\', Path.DirectorySeparatorChar));
             _CLI = new List<List<string>>();
             _FAZ = new List<List<string>>();
             _TAL = new List<List<string>>();
