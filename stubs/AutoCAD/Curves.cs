@@ -409,6 +409,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public double Rotation { get; set; }
         public Vector3d Normal { get; set; } = Vector3d.ZAxis;
         public AttributeCollection AttributeCollection { get; private set; }
+        BlockReference() : this(Point3d.Origin, ObjectId.Null) { }
         public BlockReference(Point3d position, ObjectId blockTableRecord) { Position = position; BlockTableRecord = blockTableRecord; AttributeCollection = new AttributeCollection(this); }
         public string Name => BlockTableRecord.IsNull ? "" : ((BlockTableRecord)BlockTableRecord.GetObject(OpenMode.ForRead)).Name;
         public Matrix3d BlockTransform

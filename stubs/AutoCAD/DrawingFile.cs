@@ -21,7 +21,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal readonly Gis.Map.ObjectData.Tables odTables = new Gis.Map.ObjectData.Tables();
 
         static readonly Dictionary<string, Type> types = typeof(Database).Assembly.GetTypes()
-            .Where(t => typeof(DBObject).IsAssignableFrom(t) && !t.IsAbstract && t.GetConstructor(Type.EmptyTypes) != null).ToDictionary(t => t.Name);
+            .Where(t => typeof(DBObject).IsAssignableFrom(t) && !t.IsAbstract && t.GetConstructor(System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic, null, Type.EmptyTypes, null) != null).ToDictionary(t => t.Name);
 
         public static Database Open(string path)
         {
