@@ -413,7 +413,7 @@ namespace AGK_ISOXML
             authorized = Teltano.Licensing.LicenseProvider.ValidateFeature("ISOXML-IMP");
             // If the export folder is missing, a second folder is used, and the list file moves
             // with it.
-            if (!Directory.Exists(_pathExport))
+            if (!Directory.Exists(_pathExport.Replace('\\', Path.DirectorySeparatorChar)))
             {
                 _pathExport = @"C:\Teltano\AgroCAD\Dados";
                 _arqGra = _pathExport + @"\ltransfer.txt";
@@ -1900,7 +1900,7 @@ namespace AGK_ISOXML
                                 {
                                     MeterValue objMeterValue = new MeterValue();
                                     if ((op.OperationType == OperationTypeEnum.DataCollection | op.OperationType == OperationTypeEnum.Transport) &
-                                    (objMeterValue.key != "dtRecordingStatus") & (objMeterValue.key != "dtTaskControllerStatus"))
+                                    (met.Representation.Code != "dtRecordingStatus") & (met.Representation.Code != "dtTaskControllerStatus"))
                                     {
                                         continue;
                                     }
@@ -2323,7 +2323,7 @@ namespace AGK_ISOXML
                 {
                     // The units for this summary come from the first record of the first product
                     // group, not from the exported group.
-                    SpatialValue firstValue = grouped.FirstOrDefault()?.FirstOrDefault();
+                    SpatialValue firstValue = grouped.FirstOrDefault()?.FirstOrDefault() ?? default;
                     string DISTUNITS = firstValue.atts.Find(x => x.key == "vrDistanceTraveled")?.unit.ToLowerInvariant();
                     string YIELDUNITS = firstValue.atts.Find(x => x.key == "vrYieldRawMassCane")?.unit.ToLowerInvariant();
                     double YIELD = 0;
@@ -2837,7 +2837,7 @@ namespace AGK_ISOXML
                 if (fs.Features.Count > 0)
                 {
                     _qtPontosImportados = fs.Features.Count;
-                    string filenameWithPath = Path.Combine(_pathExport, filename);
+                    string filenameWithPath = Path.Combine(_pathExport, Path.GetFileName(filename));
                     try
                     {
                         fs.SaveAs(filenameWithPath, true);

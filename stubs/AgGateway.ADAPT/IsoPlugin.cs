@@ -36,6 +36,10 @@ namespace AgGateway.ADAPT.Plugins
             { 0x0043, Tuple.Create("vrWorkingWidthActual", "mm", 1.0) },
             { 0x0054, Tuple.Create("vrYieldMassPerArea", "kg1ha-1", 0.01) },
             { 0x0397, Tuple.Create("vrVehicleSpeed", "km1hr-1", 0.0036) },
+            // The stand-in's own reading of two DDIs of the proprietary range (0xE000-0xFFFE), for
+            // the cane-yield summary the callers make: raw cane mass in g, trash in 0.01 %.
+            { 0xE001, Tuple.Create("vrYieldRawMassCane", "kg", 0.001) },
+            { 0xE002, Tuple.Create("vrHarvestTrash", "prcnt", 0.01) },
         };
 
         public string Name => "ISOv4Plugin";
@@ -225,7 +229,7 @@ namespace AgGateway.ADAPT.Plugins
                 wds.Add(wd);
             }
             od.DeviceElementUses = uses.Values.ToList();
-            if (wds.Any(w => w.Representation.Code == "vrYieldMassPerArea")) od.OperationType = OperationTypeEnum.Harvesting;
+            if (wds.Any(w => w.Representation.Code.StartsWith("vrYield"))) od.OperationType = OperationTypeEnum.Harvesting;
             else if (wds.Any(w => w.Representation.Code.StartsWith("vrAppRate"))) od.OperationType = OperationTypeEnum.Fertilizing;
             else od.OperationType = OperationTypeEnum.Unknown;
 
