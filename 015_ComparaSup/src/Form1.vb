@@ -117,7 +117,7 @@ Public Class Form1
         Dim pp As PolygonSymbolizer
         Dim pe As PolygonSymbolizer
 
-        If IO.File.Exists(Arquivos) Then
+        If IO.File.Exists(Arquivos.Replace("\", IO.Path.DirectorySeparatorChar)) Then
             Dim reader As New IO.StreamReader(Arquivos, System.Text.Encoding.Default)
 
             Dim fs As New FeatureSet
@@ -482,7 +482,7 @@ Public Class Form1
         '=======================   Popula 2 cmbboex para escolha da col no Grid   ==============================
 
         Dim caminho As String = "C:\Teltano\AgroCAD\Dados\transf-shp.txt"
-        If IO.File.Exists(caminho) Then
+        If IO.File.Exists(caminho.Replace("\", IO.Path.DirectorySeparatorChar)) Then
             Dim reader As New IO.StreamReader(caminho, System.Text.Encoding.Default)
             If reader.Peek <> -1 Then
                 Dim linha As String = reader.ReadLine

@@ -47,6 +47,15 @@ namespace DotSpatial.Controls
         public bool RedrawLayersWhileResizing { get; set; }
         public bool SelectionEnabled { get; set; }
 
+        /// <summary>
+        /// The map keeps the size its form gives it when the form scales to its font (as at 96 dpi on
+        /// Windows): callers size their images from it. Mono's default font would otherwise grow it.
+        /// </summary>
+        protected override void ScaleControl(SizeF factor, BoundsSpecified specified)
+        {
+            base.ScaleControl(factor, specified & BoundsSpecified.Location);
+        }
+
         /// <summary>Reads the shapefile now (the file may be overwritten later) and adds it as a layer.</summary>
         public IFeatureLayer AddLayer(string path)
         {

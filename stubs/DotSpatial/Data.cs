@@ -367,10 +367,23 @@ namespace DotSpatial.Data
 
         public void Close() { }
 
-        /// <summary>Windows paths (c:\\...) as the file APIs of the platform take them.</summary>
+        /// <summary>
+        /// Windows paths (c:\...) as the file APIs of the platform take them: '/' for '\', and, as on
+        /// Windows, letter case ignored where a folder or file of the path already exists.
+        /// </summary>
         static string Local(string path)
         {
-            return Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path;
+            if (Path.DirectorySeparatorChar != '/') return path;
+            string result = null;
+            foreach (string part in path.Replace('\\', '/').Split('/'))
+            {
+                string dir = result == null ? "." : result == "" ? "/" : result, name = part;
+                if (part != "" && Directory.Exists(dir) && !File.Exists(Path.Combine(dir, part)) && !Directory.Exists(Path.Combine(dir, part)))
+                    name = Directory.GetFileSystemEntries(dir).Select(Path.GetFileName)
+                        .FirstOrDefault(e => string.Equals(e, part, StringComparison.OrdinalIgnoreCase)) ?? part;
+                result = result == null ? name : result + "/" + name;
+            }
+            return result;
         }
 
         public static IFeatureSet Open(string fileName)

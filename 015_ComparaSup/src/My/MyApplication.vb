@@ -1,0 +1,8 @@
+' Start of the program (missing from the first commit): Form1 is the main form.
+Namespace My
+    Partial Friend Class MyApplication
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.ComparaSup.Form1
+        End Sub
+    End Class
+End Namespace

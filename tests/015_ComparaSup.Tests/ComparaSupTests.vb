@@ -1,0 +1,77 @@
+Imports System.Diagnostics
+Imports System.Drawing
+Imports System.IO
+Imports DotSpatial.Data
+Imports DotSpatial.Topology
+Imports Xunit
+
+' J015 "Analisar": the planned and executed polygon shapefiles named in transf-shp.txt are drawn in grey
+' bands of the chosen fields (PLANEJADO.PNG, EXECUTADO.PNG), put side by side (JUNTAS.PNG) and compared
+' pixel by pixel (COMPARACAO.PNG: green where equal, blue where more was applied than planned...).
+Public Class ComparaSupTests
+
+    Private Shared Sub Square(fs As FeatureSet, x0 As Double, y0 As Double, size As Double, dose As Double)
+        Dim f = fs.AddFeature(New Polygon(New List(Of Coordinate) From {
+            New Coordinate(x0, y0), New Coordinate(x0, y0 + size), New Coordinate(x0 + size, y0 + size), New Coordinate(x0 + size, y0)}))
+        f.DataRow("DOSE") = dose
+    End Sub
+
+    Private Shared Function Layer(path As String, doses() As Double) As String
+        Dim fs As New FeatureSet(FeatureType.Polygon)
+        fs.DataTable.Columns.Add("DOSE", GetType(Double))
+        ' Two 10 x 10 squares side by side, and far off a small square holding the highest dose.
+        Square(fs, 0, 0, 10, doses(0))
+        Square(fs, 10, 0, 10, doses(1))
+        Square(fs, 100, 100, 1, 3000)
+        fs.SaveAs(path, True)
+        Return path
+    End Function
+
+    <Fact>
+    Public Sub PlannedAndExecutedMapsAreComparedPixelByPixel()
+        Dim work As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim cfg As String = Path.Combine(work, "C:", "Teltano", "AgroCAD", "Dados")
+        Directory.CreateDirectory(cfg)
+        Dim plan = Layer(Path.Combine(work, "plan.shp"), {1000, 2000})
+        Dim exe = Layer(Path.Combine(work, "exe.shp"), {1000, 1000})
+        File.WriteAllLines(Path.Combine(cfg, "transf-shp.txt"), {plan, exe, "talhao 1 plan", "talhao 1 exe"})
+
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "015_ComparaSup.Tests.exe") & """")
+        start.WorkingDirectory = work
+        start.UseShellExecute = False
+        start.RedirectStandardOutput = True
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        start.EnvironmentVariables("CMP_PLAN") = "DOSE"
+        start.EnvironmentVariables("CMP_EXE") = "DOSE"
+        Dim output As String
+        Using p As Process = Process.Start(start)
+            output = p.StandardOutput.ReadToEnd()
+            Assert.True(p.WaitForExit(300000), "ComparaSup did not end")
+        End Using
+        Assert.Contains("FIELDS DOSE", output)
+
+        ' Images are saved by libgdiplus, which does not map Windows paths under Mono: the file names are the
+        ' Windows paths as written, in the working folder.
+        Dim dados As String = work
+        ' Max dose 3000, 10 bands of 300: 1000 is drawn in the band from 900, grey 255 - 76 = 179;
+        ' 2000 in the band from 1800, grey 102. The squares fill the 2500 wide map, rows 625 to 1875.
+        Using planned As New Bitmap(Path.Combine(dados, "C:\teltano\agrocad\dados\PLANEJADO.PNG")), executed As New Bitmap(Path.Combine(dados, "C:\teltano\agrocad\dados\EXECUTADO.PNG"))
+            Assert.Equal(New Size(2500, 2500), planned.Size)
+            Assert.Equal(Color.FromArgb(179, 179, 179).ToArgb(), planned.GetPixel(600, 1250).ToArgb())
+            Assert.Equal(Color.FromArgb(102, 102, 102).ToArgb(), planned.GetPixel(1900, 1250).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), planned.GetPixel(600, 300).ToArgb())
+            Assert.Equal(Color.FromArgb(179, 179, 179).ToArgb(), executed.GetPixel(1900, 1250).ToArgb())
+        End Using
+        Using joined As New Bitmap(Path.Combine(dados, "C:\teltano\agrocad\dados\JUNTAS.PNG"))
+            Assert.Equal(New Size(5000, 2500), joined.Size)
+            Assert.Equal(Color.FromArgb(179, 179, 179).ToArgb(), joined.GetPixel(2500 + 1900, 1250).ToArgb())
+        End Using
+        Using result As New Bitmap(Path.Combine(dados, "C:\teltano\agrocad\dados\COMPARACAO.PNG"))
+            Assert.Equal(New Size(2500, 2500), result.Size)
+            ' Same grey: green. Planned 102 against executed 179 (-77): blue 255 - 77 = 178. No data: white.
+            Assert.Equal(Color.FromArgb(0, 255, 0).ToArgb(), result.GetPixel(600, 1250).ToArgb())
+            Assert.Equal(Color.FromArgb(0, 0, 178).ToArgb(), result.GetPixel(1900, 1250).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), result.GetPixel(600, 300).ToArgb())
+        End Using
+    End Sub
+End Class
