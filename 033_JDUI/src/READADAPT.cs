@@ -305,7 +305,7 @@ namespace JD_UI
             catch { }
             // When the Data export folder is missing, Dados is used. The list file path must then
             // be rebuilt, because the static initializer already combined the old folder.
-            if (!Directory.Exists(_pathExport))
+            if (!Directory.Exists(_pathExport.Replace('\\', Path.DirectorySeparatorChar)))
             {
                 _pathExport = @"C:\Teltano\AgroCAD\Dados";
                 _arqGra = _pathExport + "\\ltransfer.TXT";
@@ -978,7 +978,7 @@ namespace JD_UI
                 else
                 {
                     string oriFolder = selectedFolder;
-                    foreach (string orifolder in Directory.EnumerateDirectories(oriFolder))
+                    foreach (string orifolder in new[] { oriFolder })
                     {
                         AgGateway.ADAPT.ApplicationDataModel.ADM.ApplicationDataModel aux_dataModel = CarregaStream(0);
                         if (aux_dataModel != null)
@@ -2645,7 +2645,7 @@ namespace JD_UI
                 {
                     // The count of this file's points; Importa reads it as the last file's count.
                     _qtPontosImportados = fs.Features.Count();
-                    string fullPath = Path.Combine(_pathExport, filename);
+                    string fullPath = Path.Combine(_pathExport, Path.GetFileName(filename));
                     try
                     {
                         // Overwrites an existing file of the same name. A save error leaves the
