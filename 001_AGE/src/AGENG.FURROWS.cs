@@ -139,7 +139,7 @@ namespace AGE
         /// </summary>
         private void radioButton2_CheckedChanged(object sender, EventArgs e)
         {
-            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-C.png");
+            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-C.png".Replace('\\', Path.DirectorySeparatorChar));
             pctLinhas.Image = OBJ_IMAGE;
             grpCroplines.Enabled = true;
             grpGuidelines.Enabled = false;
@@ -150,7 +150,7 @@ namespace AGE
 
         private void radioButton1_CheckedChanged(object sender, EventArgs e)
         {
-            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-G.png");
+            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-G.png".Replace('\\', Path.DirectorySeparatorChar));
             pctLinhas.Image = OBJ_IMAGE;
             grpCroplines.Enabled = false;
             grpGuidelines.Enabled = true;
@@ -161,7 +161,7 @@ namespace AGE
 
         private void radioButton3_CheckedChanged(object sender, EventArgs e)
         {
-            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-GC.png");
+            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-GC.png".Replace('\\', Path.DirectorySeparatorChar));
             pctLinhas.Image = OBJ_IMAGE;
             grpCroplines.Enabled = true;
             grpGuidelines.Enabled = true;
@@ -253,7 +253,7 @@ namespace AGE
                 // fallback.
                 if (AGENGINE.AGE_GETKEY("FUR_01", "1") == "0")
                 {
-                    System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-G.png");
+                    System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-G.png".Replace('\\', Path.DirectorySeparatorChar));
                     pctLinhas.Image = OBJ_IMAGE;
                     grpCroplines.Enabled = false;
                     grpGuidelines.Enabled = true;
@@ -264,7 +264,7 @@ namespace AGE
                 }
                 if (AGENGINE.AGE_GETKEY("FUR_01", "1") == "1")
                 {
-                    System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-GC.png");
+                    System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-GC.png".Replace('\\', Path.DirectorySeparatorChar));
                     pctLinhas.Image = OBJ_IMAGE;
                     grpCroplines.Enabled = true;
                     grpGuidelines.Enabled = true;
@@ -275,7 +275,7 @@ namespace AGE
                 }
                 if (AGENGINE.AGE_GETKEY("FUR_01", "1") == "2")
                 {
-                    System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-C.png");
+                    System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-C.png".Replace('\\', Path.DirectorySeparatorChar));
                     pctLinhas.Image = OBJ_IMAGE;
                     grpCroplines.Enabled = true;
                     grpGuidelines.Enabled = false;
@@ -328,7 +328,7 @@ namespace AGE
                         string[] Linha = Fic.ReadLine().Split(';');
                         if (Convert.ToInt32(Linha[0], INVARIANT) == 1)
                         {
-                            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-G.png");
+                            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-G.png".Replace('\\', Path.DirectorySeparatorChar));
                             pctLinhas.Image = OBJ_IMAGE;
                             grpCroplines.Enabled = false;
                             grpGuidelines.Enabled = true;
@@ -343,7 +343,7 @@ namespace AGE
                         }
                         if (Convert.ToInt32(Linha[1], INVARIANT) == 1)
                         {
-                            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-GC.png");
+                            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-GC.png".Replace('\\', Path.DirectorySeparatorChar));
                             pctLinhas.Image = OBJ_IMAGE;
                             grpCroplines.Enabled = true;
                             grpGuidelines.Enabled = true;
@@ -358,7 +358,7 @@ namespace AGE
                         }
                         if (Convert.ToInt32(Linha[2], INVARIANT) == 1)
                         {
-                            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-C.png");
+                            System.Drawing.Image OBJ_IMAGE = System.Drawing.Image.FromFile(@"C:\Norvale\AGENGINE\IMAGES\LINES-C.png".Replace('\\', Path.DirectorySeparatorChar));
                             pctLinhas.Image = OBJ_IMAGE;
                             grpCroplines.Enabled = true;
                             grpGuidelines.Enabled = false;

@@ -283,7 +283,7 @@ namespace AGE {
                 _legendGraphics.DrawString((AGK_Translation_Loader.I18n.TXT("@LEGENDA_string15")), new Font("Tahoma", 16), Brushes.Black, titulo, format);
                 // Overwrites the file on every load; Save throws if the folder does not exist. An
                 // in-memory bitmap has no matching encoder, so GDI+ writes PNG.
-                _legend.Save(@"c:\\teltano\\agengine\\data\\legend.png");
+                _legend.Save(@"c:\\teltano\\agengine\\data\\legend.png".Replace('\\', System.IO.Path.DirectorySeparatorChar));
             }
         }
 
