@@ -242,5 +242,80 @@ namespace Teltano.GeoAPI.Tests
             Assert.Equal(700, rp.Features[0].point.Z);
             Assert.Equal(new DateTime(2024, 3, 1), rp.GetFeature(0).GetAttribute("DATE").Value);
         }
+
+        static Field SampleField()
+        {
+            var field = new Field { ClientName = "C", FarmName = "F", FieldName = "T" };
+            field.Boundaries.Add(new Boundary { Type = Boundary.BoundaryType.Field, Name = "Border", Points = Square(500000, 7456000, 100) });
+            field.Boundaries.Add(new Boundary { Type = Boundary.BoundaryType.Obstacle, Name = "Rock", Rate = 5, Points = Square(500040, 7456040, 20) });
+            field.Headlands.Add(new Headland { Type = Boundary.BoundaryType.EXTERNAL, Name = "H1", Offset = 10, Points = Square(500010, 7456010, 80) });
+            field.Headlands.Add(new Headland { Type = Boundary.BoundaryType.Interior, Name = "H2", Points = Square(500035, 7456035, 30) });
+            field.Adaptives.Add(new AdaptiveCurve { Name = "Curve", Group = "01", Points = new List<FPoint> { new FPoint(500000, 7456000), new FPoint(500050, 7456050) } });
+            field.Adaptives.Add(new AdaptiveCurve { Name = "Curve", Group = "02", Points = new List<FPoint> { new FPoint(500000, 7456010), new FPoint(500050, 7456060) } });
+            field.ABCurves.Add(new ABCurve { Name = "AB curve", Points = new List<FPoint> { new FPoint(500000, 7456000), new FPoint(500010, 7456100) } });
+            field.ABLines.Add(new ABLine { Name = "AB 1", A = new FPoint(500000, 7456000), B = new FPoint(500100, 7456000) });
+            field.Flags.Add(new Flag { Name = "Rock flag", Point = new FPoint(500050, 7456050) });
+            return field;
+        }
+
+        [Fact]
+        public void FieldLayersToFeaturesetsAndShapefiles()
+        {
+            Licensed(true);
+            var (fld, area, haExt, haInt, lines, cab, lab, points) = SampleField().ToFeatureset(32723, 4326, true);
+            Assert.Equal(GeometryType.Polygon, fld.GeometryType);
+            Assert.Equal(32723, fld.EPSG);
+            Assert.Equal("Border", fld.GetFeature(0).Attributes[3].Value);
+            Assert.Equal("C#F#T#00#BEX#Border", fld.GetFeature(0).GetAttribute("AGKID").Value);
+            Assert.Equal("Rock", area.GetFeature(0).GetAttribute("NAME").Value);
+            Assert.Single(haExt.Features);
+            Assert.Single(haInt.Features);
+            Assert.Equal(new[] { "01", "02" }, lines.Select(l => (string)l.GetFeature(0).GetAttribute("GROUP").Value));
+            Assert.Equal("AB curve", cab.GetFeature(0).Attributes[3].Value);
+            Assert.Equal(2, ((Line)lab.GetFeature(0)).Points.Count);
+            Assert.Equal("Rock flag", points.GetFeature(0).GetAttribute("NAME").Value);
+
+            // Without attributes only CLIENT, FARM, FIELD, NAME.
+            Assert.Equal(4, SampleField().ToFeatureset(32723, 4326, false).cab.GetFeature(0).Attributes.Count);
+            Assert.Null(new Field().ToFeatureset(4326, 4326, true).field);
+
+            // Internals subtracted: one multipolygon with the hole and the given rate, plus the
+            // internal itself with its rate.
+            var sub = SampleField().ToFeatureset(true, true, 120.0, 32723, 4326, true);
+            Assert.Null(sub.area);
+            Assert.Equal(GeometryType.MultiPolygon, sub.field.GeometryType);
+            Assert.Equal(2, sub.field.Features.Count);
+            Teltano.GeoAPI.MultiPolygon withHole = sub.field.Features[0];
+            Assert.Single(withHole.Polygons[0].InnerRings);
+            Assert.Equal(120.0, withHole.GetAttribute("RATE").Value);
+            Assert.Equal(5.0, sub.field.GetFeature(1).GetAttribute("RATE").Value);
+
+            string dir = Scratch();
+            string shp = Path.Combine(dir, "Multipolygon.shp");
+            Assert.True(Writer.SaveAsSHP(sub.field, shp, 4326));
+            var back = Reader.ReadSHP(shp, true, false, 4326, 32723);
+            Teltano.GeoAPI.Polygon first = back.Features[0];
+            Close(100 * 100 - 20 * 20, first.OuterRing.Area() - first.InnerRings[0].Points.Area(), 2);
+
+            // The merged line groups go to one file.
+            var merged = lines.Merge(false).FirstOrDefault();
+            Assert.Equal(2, merged.Features.Count);
+            Assert.Equal(2, lines.Merge(true).Count());
+            Assert.True(Writer.SaveAsSHP(merged, Path.Combine(dir, "LineFeature.shp"), 4326));
+            Assert.Equal(2, Reader.ReadSHP(Path.Combine(dir, "LineFeature.shp"), true, false, 4326, 4326).Features.Count);
+        }
+
+        [Fact]
+        public void TriangulatedBoundaryCoversThePolygon()
+        {
+            Licensed(true);
+            var (fld, area, _, _, _, _, _, _) = SampleField().ToFeatureset(true, false, 0.0, 32723, 32723, false);
+            var tris = fld.TriangulateBoundary();
+            Assert.Equal(GeometryType.Polygon, tris.GeometryType);
+            Assert.True(tris.Features.Count >= 8);
+            double sum = tris.Features.Cast<Teltano.GeoAPI.Polygon>().Sum(t => t.OuterRing.Area());
+            Close(100 * 100 - 20 * 20, sum, 1e-6);
+            Assert.All(tris.Features, t => Assert.Equal(4, ((Teltano.GeoAPI.Polygon)t).OuterRing.Count));
+        }
     }
 }
