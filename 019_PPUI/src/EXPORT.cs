@@ -33,6 +33,11 @@ namespace PP_UI
             _pp = new PP_EXPORT(secret, _pathPlugins, txtCaminho.Text, Program.produto);
             btnExportar.Enabled = !string.IsNullOrEmpty(txtCaminho.Text);
             btnFolder.Click += btnFolder_Click;
+            txtCaminho.TextChanged += (s, e) =>
+            {
+                btnExportar.Enabled = txtCaminho.Text.Length > 0;
+                _pp = new PP_EXPORT(secret, _pathPlugins, txtCaminho.Text, Program.produto);
+            };
             btnExportar.Click += btnExportar_Click;
             btnSair.Click += (s, e) => Close();
             Controls.AddRange(new Control[] { txtCaminho, btnFolder, btnExportar, btnSair });
@@ -45,8 +50,6 @@ namespace PP_UI
                 if (fbd.ShowDialog() == DialogResult.OK)
                 {
                     txtCaminho.Text = fbd.SelectedPath;
-                    _pp = new PP_EXPORT(secret, _pathPlugins, txtCaminho.Text, Program.produto);
-                    btnExportar.Enabled = true;
                 }
             }
         }

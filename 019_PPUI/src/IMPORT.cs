@@ -37,6 +37,7 @@ namespace PP_UI
             btnSair.Text = I18n.TXT("@JD_EXP_btnSair");
             btnImport.Enabled = false;
             btnFolder.Click += btnFolder_Click;
+            txtCaminho.TextChanged += (s, e) => btnImport.Enabled = txtCaminho.Text.Length > 0;
             btnImport.Click += btnImport_Click;
             btnSair.Click += (s, e) => Close();
             Controls.AddRange(new Control[] { txtCaminho, btnFolder, btnImport, btnSair });
