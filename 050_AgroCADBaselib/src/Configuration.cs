@@ -1,6 +1,5 @@
 // AgroCADBaselib: the product's own session-licensing base library, written from what 040 (Teltano.LicenseSystem) calls.
 using System.Collections.Generic;
-using System.IO;
 using System.Net;
 using Newtonsoft.Json;
 
@@ -57,12 +56,14 @@ namespace AgroCADBaselib.Configuration
         {
             try
             {
-                if (download || !File.Exists(configFile))
+                string text = download ? null : Main.ReadFile(configFile);
+                if (text == null)
                 {
                     using (var web = new WebClient())
-                        Main.WriteFile(configFile, web.DownloadString(configUrl));
+                        text = web.DownloadString(configUrl);
+                    Main.WriteFile(configFile, text);
                 }
-                return JsonConvert.DeserializeObject<Configuration?>(File.ReadAllText(configFile));
+                return JsonConvert.DeserializeObject<Configuration?>(text);
             }
             catch
             {

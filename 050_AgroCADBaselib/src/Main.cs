@@ -61,13 +61,13 @@ namespace AgroCADBaselib
         // The session text the server gave at login, or null when there is no session file.
         public static string ReadSessionFile()
         {
-            return File.Exists(local.SessionFile) ? File.ReadAllText(local.SessionFile) : null;
+            return ReadFile(local.SessionFile);
         }
 
         // The session kind, kept in the lock file at login.
         public static int GetLicenseType()
         {
-            string name = File.Exists(local.LockFile) ? File.ReadAllText(local.LockFile).Trim() : "";
+            string name = (ReadFile(local.LockFile) ?? "").Trim();
             return name == "ONLINE" ? LicenseType.ONLINE : name == "OFFLINE" ? LicenseType.OFFLINE : LicenseType.NONE;
         }
 
@@ -149,6 +149,13 @@ namespace AgroCADBaselib
         {
             if (local != null && local.LogEnabled && !string.IsNullOrEmpty(local.LogFile))
                 AppendFile(local.LogFile, DateTime.Now.ToString("s") + " " + line + Environment.NewLine);
+        }
+
+        // The file's text, or null when it can't be read (read directly: Mono's File.Exists ignores MONO_IOMAP).
+        internal static string ReadFile(string path)
+        {
+            try { return File.ReadAllText(path); }
+            catch (Exception) { return null; }
         }
 
         internal static void WriteFile(string path, string text)
