@@ -15,6 +15,17 @@ using AcApp = Autodesk.AutoCAD.ApplicationServices.Application;
 
 namespace AcadStandIn
 {
+    class ChainReader : TextReader
+    {
+        readonly Queue<TextReader> readers;
+        public ChainReader(params TextReader[] r) { readers = new Queue<TextReader>(r); }
+        public override string ReadLine()
+        {
+            while (readers.Count > 0) { var l = readers.Peek().ReadLine(); if (l != null) return l; readers.Dequeue(); }
+            return null;
+        }
+    }
+
     public static class AcadHost
     {
         static readonly Dictionary<string, MethodInfo> commands = new Dictionary<string, MethodInfo>(StringComparer.OrdinalIgnoreCase);
@@ -53,7 +64,10 @@ namespace AcadStandIn
             return Input?.ReadLine();
         }
 
-        public static Assembly Load(string path) => Load(Assembly.LoadFrom(Path.GetFullPath(path)));
+        // Windows-style paths (c:\\...\\x.dll) as a script or a caller gives them
+        static string Local(string path) => Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path;
+
+        public static Assembly Load(string path) => Load(Assembly.LoadFrom(Path.GetFullPath(Local(path))));
         public static Assembly Load(Assembly asm)
         {
             Type[] types;
@@ -89,9 +103,9 @@ namespace AcadStandIn
             switch (cmd.ToUpperInvariant())
             {
                 case "NETLOAD": Load(arg ?? ReadAnswer()); return true;
-                case "OPEN": Open(arg ?? ReadAnswer()); return true;
+                case "OPEN": Open(Local(arg ?? ReadAnswer())); return true;
                 case "NEW": New(); return true;
-                case "SAVE": case "SAVEAS": Document.Database.SaveAs(arg ?? ReadAnswer(), DwgVersion.Current); return true;
+                case "SAVE": case "SAVEAS": Document.Database.SaveAs(Local(arg ?? ReadAnswer()), DwgVersion.Current); return true;
                 case "QSAVE": Document.Database.SaveAs(Document.Database.Filename, DwgVersion.Current); return true;
                 case "SELECT":
                     var ids = (arg ?? "").Split(new[] { ' ', ',' }, StringSplitOptions.RemoveEmptyEntries).Select(h => Document.Database.GetObjectId(false, new Handle(Convert.ToInt64(h, 16)), 0)).ToArray();
@@ -126,6 +140,12 @@ namespace AcadStandIn
         [STAThread]
         public static int Main(string[] args)
         {
+            // Started as "<AcadLocation>\\acad.exe" the exe's folder is not searched: its assemblies are looked up there.
+            AppDomain.CurrentDomain.AssemblyResolve += (s, e) =>
+            {
+                var f = Path.Combine(Path.GetDirectoryName(Local(typeof(AcadHost).Assembly.Location)), new AssemblyName(e.Name).Name + ".dll");
+                return File.Exists(f) ? Assembly.LoadFrom(f) : null;
+            };
             Input = Console.In;
             var cmdline = new Queue<string>(); string drawing = null; string script = null; var plugins = new List<string>();
             for (int i = 0; i < args.Length; i++)
@@ -144,8 +164,9 @@ namespace AcadStandIn
             foreach (var p in plugins) Load(p);
             if (script != null)
             {
-                if (!File.Exists(script)) Console.WriteLine("Script file " + script + " not found.");
-                else Input = new StringReader(File.ReadAllText(script) + "\n" + Console.In.ReadToEnd());
+                // the script's lines first, then standard input
+                if (!File.Exists(Local(script))) Console.WriteLine("Script file " + script + " not found.");
+                else Input = new ChainReader(new StringReader(File.ReadAllText(Local(script))), Console.In);
             }
             string c;
             while ((c = NextCommand(cmdline)) != null)
