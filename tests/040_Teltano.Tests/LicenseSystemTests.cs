@@ -160,8 +160,9 @@ namespace Teltano.LicenseSystemTests
             var answer = new Timer { Interval = 200 };
             answer.Tick += (s, e) =>
             {
-                Form dialog = Application.OpenForms["LogoutForm"];
-                if (dialog != null) { answer.Stop(); ((Button)Find(dialog, "btnYes")).PerformClick(); }
+                foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+                    if (f.Name == "LogoutForm") ((Button)Find(f, "btnYes")).PerformClick();
+                    else f.Close();  // a message box: the test fails below instead of waiting
             };
             answer.Start();
             LicenseSystem.Logout("AgroCAD");
