@@ -13,6 +13,8 @@ using Teltano.FieldData;
 using Teltano.GeoAPI;
 using Teltano.Licensing;
 using Point = Teltano.FieldData.Point;
+using Feature = DotSpatial.Data.Feature;
+using Polygon = DotSpatial.Topology.Polygon;
 
 namespace Teltano.WELVEDEX
 {
