@@ -126,22 +126,24 @@ namespace Autodesk.Civil.DatabaseServices
         internal double Slope { get { var n = Normal; double h = Math.Sqrt(n.X * n.X + n.Y * n.Y); return n.Z == 0 ? double.MaxValue : h / Math.Abs(n.Z); } }
         internal double Area3d => Normal.Length / 2;
     }
-    public class TinSurfaceVertexCollection : IEnumerable
+    public class TinSurfaceVertexCollection : IEnumerable<TinSurfaceVertex>
     {
         internal readonly List<TinSurfaceVertex> list;
         internal TinSurfaceVertexCollection(IEnumerable<TinSurfaceVertex> l) { list = l.ToList(); }
         public TinSurfaceVertexCollection() { list = new List<TinSurfaceVertex>(); }
         public int Count => list.Count;
         public TinSurfaceVertex this[int i] => list[i];
-        public IEnumerator GetEnumerator() => list.GetEnumerator();
+        public IEnumerator<TinSurfaceVertex> GetEnumerator() => list.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => list.GetEnumerator();
     }
-    public class TinSurfaceTriangleCollection : IEnumerable
+    public class TinSurfaceTriangleCollection : IEnumerable<TinSurfaceTriangle>
     {
         readonly List<TinSurfaceTriangle> list;
         internal TinSurfaceTriangleCollection(List<TinSurfaceTriangle> l) { list = l; }
         public int Count => list.Count;
         public TinSurfaceTriangle this[int i] => list[i];
-        public IEnumerator GetEnumerator() => list.GetEnumerator();
+        public IEnumerator<TinSurfaceTriangle> GetEnumerator() => list.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => list.GetEnumerator();
     }
 
     public class SurfaceBoundary
@@ -262,7 +264,7 @@ namespace Autodesk.Civil.DatabaseServices
         public IList<TinSurfaceEdge> Edges { get; set; }
     }
     public class SurfaceOperationSmooth { public Point3dCollection OutPutPoints { get; internal set; } = new Point3dCollection(); }
-    public class KrigingMethodOptions { public int SemivariogramModel { get; set; } public bool SampleVertices { get; set; } }
+    public class KrigingMethodOptions { public int SemivariogramModel { get; set; } public TinSurfaceVertexCollection SampleVertices { get; set; } }
     public class SurfaceSimplifyOptions
     {
         public SurfaceSimplifyType SimplifyType { get; }

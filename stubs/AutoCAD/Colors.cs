@@ -40,6 +40,12 @@ namespace Autodesk.AutoCAD.Colors
         }
     }
 
+    public class Transparency
+    {
+        public byte Alpha { get; }
+        public Transparency(byte alpha) { Alpha = alpha; }
+    }
+
     public class EntityColor
     {
         // AutoCAD Color Index → RGB (the standard ACI palette: 1-9 named colours, 10-249 hue/shade wheel, 250-255 greys).

@@ -8,6 +8,7 @@ using Autodesk.AutoCAD.Runtime;
 using Exception = Autodesk.AutoCAD.Runtime.Exception;
 using Newtonsoft.Json.Linq;
 using AcColor = Autodesk.AutoCAD.Colors.Color;
+using Transparency = Autodesk.AutoCAD.Colors.Transparency;
 
 namespace Autodesk.AutoCAD.DatabaseServices
 {
@@ -135,12 +136,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
             foreach (var p in pts) { if (e == null) e = new Extents3d(p, p); else { var x = e.Value; x.AddPoint(p); e = x; } }
             return e;
         }
-    }
-
-    public class Transparency
-    {
-        public byte Alpha { get; }
-        public Transparency(byte alpha) { Alpha = alpha; }
     }
 
     public static class HostApplicationServices

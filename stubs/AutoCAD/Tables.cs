@@ -7,6 +7,7 @@ using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.Runtime;
 using Exception = Autodesk.AutoCAD.Runtime.Exception;
 using AcColor = Autodesk.AutoCAD.Colors.Color;
+using Transparency = Autodesk.AutoCAD.Colors.Transparency;
 
 namespace Autodesk.AutoCAD.DatabaseServices
 {
