@@ -15,7 +15,7 @@ namespace Seeding_Cleaner
 				var def = false;
 				if (produto == "" | produto == "/AGROCAD")
 				{
-					var AGK_Files0_Session = @"C:\Teltano\AgroCAD\Config\session.agk";
+					var AGK_Files0_Session = @"C:\Teltano\AgroCAD\Config\session.agk".Replace('\\', Path.DirectorySeparatorChar);
 					if (!File.Exists(AGK_Files0_Session))
 					{
 						def = false;
@@ -31,7 +31,7 @@ namespace Seeding_Cleaner
 				}
 				else if (produto == "/4AGRI")
 				{
-					var AGK_Files1_Session = @"C:\Teltano\4Agri\Config\session.agk";
+					var AGK_Files1_Session = @"C:\Teltano\4Agri\Config\session.agk".Replace('\\', Path.DirectorySeparatorChar);
 					if (!File.Exists(AGK_Files1_Session))
 					{
 						def = false;
