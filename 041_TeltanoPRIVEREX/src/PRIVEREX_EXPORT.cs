@@ -10,6 +10,7 @@ using DotSpatial.Projections;
 using Teltano.Licensing;
 using System.Text.RegularExpressions;
 using Point = Teltano.FieldData.Point;
+using Teltano.WELBEBEX;
 
 namespace Teltano.PRIVEREX
 {
