@@ -67,8 +67,14 @@ namespace Teltano.GeoAPI
             {
                 var polys = ext.Select(b => new Polygon { OuterRing = b.Points.ToList() }).ToList();
                 // Each internal becomes a hole of the first external holding its first vertex.
+                var factory = new NtsGeom.GeometryFactory();
+                var shells = polys.Select(p => factory.CreatePolygon(Ring(factory, p.OuterRing))).ToList();
                 foreach (var b in inn.Where(b => b.Points != null && b.Points.Count > 0))
-                    polys.FirstOrDefault(p => Inside(b.Points[0], p.OuterRing))?.InnerRings.Add(new Ring { Points = b.Points.ToList() });
+                {
+                    int i = shells.FindIndex(g => g.Contains(factory.CreatePoint(new NtsGeom.Coordinate(b.Points[0].X, b.Points[0].Y))));
+                    if (i >= 0)
+                        polys[i].InnerRings.Add(new Ring { Points = b.Points.ToList() });
+                }
                 for (int i = 0; i < polys.Count; i++)
                 {
                     var one = new MultiPolygon { Attributes = Atts(field, ext[i].Name, "BEX", includeAtts) };
@@ -135,16 +141,6 @@ namespace Teltano.GeoAPI
                 result.Add(merged);
             }
             return result;
-        }
-
-        static bool Inside(FieldData.Point p, List<FieldData.Point> ring)
-        {
-            bool inside = false;
-            for (int i = 0, j = ring.Count - 1; i < ring.Count; j = i++)
-                if ((ring[i].Y > p.Y) != (ring[j].Y > p.Y)
-                    && p.X < (ring[j].X - ring[i].X) * (p.Y - ring[i].Y) / (ring[j].Y - ring[i].Y) + ring[i].X)
-                    inside = !inside;
-            return inside;
         }
 
         static NtsGeom.LinearRing Ring(NtsGeom.GeometryFactory factory, List<FieldData.Point> pts)
