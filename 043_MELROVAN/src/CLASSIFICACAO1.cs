@@ -216,7 +216,7 @@ namespace MELROVAN
                 int _idxcli = cbCLI.SelectedIndex;
                 if (MessageBox.Show(I18n.TXT("@CLASS_string17") + cbCLI.Text.Trim().ToUpper() + "?", I18n.TXT("@CLASS_string18"), MessageBoxButtons.YesNo) == DialogResult.Yes)
                 {
-                    string _pasta = @"c:\teltano\agrocad\config\cft\";
+                    string _pasta = @"c:\teltano\agrocad\config\cft\".Replace('\\', Path.DirectorySeparatorChar);
                     // Archiving renames CA# to CX#, replacing any earlier archive of the same
                     // name. The farm and plot files under this client are left on disk.
                     string _arq_entrada = _pasta + @"CA#" + cbCLI.Text.ToUpper().Trim() + ".txt";
@@ -262,7 +262,7 @@ namespace MELROVAN
                 int _idxfaz = cbFAZ.SelectedIndex;
                 if (MessageBox.Show(I18n.TXT("@CLASS_string19") + cbFAZ.Text.Trim().ToUpper() + "?", I18n.TXT("@CLASS_string20"), MessageBoxButtons.YesNo) == DialogResult.Yes)
                 {
-                    string _pasta = @"c:\teltano\agrocad\config\cft\";
+                    string _pasta = @"c:\teltano\agrocad\config\cft\".Replace('\\', Path.DirectorySeparatorChar);
                     string _arq_entrada = _pasta + "FA#" + cbCLI.Text.ToUpper().Trim() + "#" + cbFAZ.Text.ToUpper().Trim() + ".txt";
                     string _arq_saida = _pasta + "FX#" + cbCLI.Text.ToUpper().Trim() + "#" + cbFAZ.Text.ToUpper().Trim() + ".txt";
                     if (File.Exists(_arq_entrada))
@@ -305,7 +305,7 @@ namespace MELROVAN
                 int _idxtal = cbTAL.SelectedIndex;
                 if (MessageBox.Show(I18n.TXT("@CLASS_string21") + cbTAL.Text.Trim().ToUpper() + "?", I18n.TXT("@CLASS_string22"), MessageBoxButtons.YesNo) == DialogResult.Yes)
                 {
-                    string _pasta = @"c:\teltano\agrocad\config\cft\";
+                    string _pasta = @"c:\teltano\agrocad\config\cft\".Replace('\\', Path.DirectorySeparatorChar);
                     string _arq_entrada = _pasta + "TA#" + cbCLI.Text.ToUpper().Trim() + "#" + cbFAZ.Text.ToUpper().Trim() + "#" + cbTAL.Text.ToUpper().Trim() + ".txt";
                     string _arq_saida = _pasta + "TX#" + cbCLI.Text.ToUpper().Trim() + "#" + cbFAZ.Text.ToUpper().Trim() + "#" + cbTAL.Text.ToUpper().Trim() + ".txt";
                     if (File.Exists(_arq_entrada))
@@ -335,7 +335,7 @@ namespace MELROVAN
         }
         public void add_CLI()
         {
-            string _pasta = @"c:\teltano\agrocad\config\cft\";
+            string _pasta = @"c:\teltano\agrocad\config\cft\".Replace('\\', Path.DirectorySeparatorChar);
             string _arq_entrada = _pasta + @"CA#" + cbCLI.Text.ToUpper().Trim() + ".txt";
             string _arq_saida = _pasta + @"CX#" + cbCLI.Text.ToUpper().Trim() + ".txt";
             string _cli = cbCLI.Text.ToUpper().Trim();
@@ -363,7 +363,7 @@ namespace MELROVAN
         }
         public void add_FAZ()
         {
-            string _pasta = @"c:\teltano\agrocad\config\cft\";
+            string _pasta = @"c:\teltano\agrocad\config\cft\".Replace('\\', Path.DirectorySeparatorChar);
             string _arq_entrada = _pasta + @"FA#" + cbCLI.Text.ToUpper().Trim() + "#" + cbFAZ.Text.ToUpper().Trim() + ".txt";
             string _arq_saida = _pasta + @"FX#" + cbCLI.Text.ToUpper().Trim() + "#" + cbFAZ.Text.ToUpper().Trim() + ".txt";
             string _cli = cbCLI.Text.ToUpper().Trim();
@@ -387,7 +387,7 @@ namespace MELROVAN
         }
         public void add_TAL()
         {
-            string _pasta = @"c:\teltano\agrocad\config\cft\";
+            string _pasta = @"c:\teltano\agrocad\config\cft\".Replace('\\', Path.DirectorySeparatorChar);
             string _arq_entrada = _pasta + @"TA#" + cbCLI.Text.ToUpper().Trim() + "#" + cbFAZ.Text.ToUpper().Trim() + "#" + cbTAL.Text.ToUpper().Trim() + ".txt";
             string _arq_saida = _pasta + @"TX#" + cbCLI.Text.ToUpper().Trim() + "#" + cbFAZ.Text.ToUpper().Trim() + "#" + cbTAL.Text.ToUpper().Trim() + ".txt";
             string _cli = cbCLI.Text.ToUpper().Trim();

@@ -137,5 +137,69 @@ namespace MELROVAN.Tests
             Assert.True(groups.Length >= 2, output);
             Assert.All(groups, g => Assert.True(g.Count() <= 2));
         }
+    
+        [Fact]
+        public void Classification_TypeFlag_OnPickedPoints()
+        {
+            var dir = Acad.Dir();
+            var db = new Database();
+            var pt = new DBPoint(new Point3d(1, 1, 0));
+            Acad.Add(db, pt);
+            Acad.XData(db, pt, "AGKEXPORT", "C#F#T#G#ADA");
+            var d = Acad.Save(db, dir);
+            Acad.Run(dir, d, "k6145517164640", pt.Handle + "\n", "class-type");
+            var back = Acad.All<DBPoint>(Acad.Load(dir)).Single();
+            Assert.Equal("C#F#T#G#FLG", Acad.XString(back, "AGKEXPORT"));
+            Assert.Equal("0#0#FLAG", Acad.XString(back, "AGKDATA"));
+        }
+
+        [Fact]
+        public void Classification_LayersByPlot()
+        {
+            var dir = Acad.Dir();
+            var db = Fields(out var ids);
+            var p = (Polyline)ids[0].GetObject(OpenMode.ForWrite);
+            Acad.XData(db, p, "AGKEXPORT", "C1#F1#T7#G1#BEX");
+            p.XData = new ResultBuffer(new TypedValue(1001, "AGKDATA"), new TypedValue(1000, "0#0#0#LIMITE EXTERNO"));
+            var d = Acad.Save(db, dir);
+            var output = Acad.Run(dir, d, "k6145517164640", "", "class-rename-layer");
+            Assert.Contains("MESSAGE", output);
+            var back = Acad.All<Polyline>(Acad.Load(dir)).Single(x => x.Handle == p.Handle);
+            Assert.Contains("T7", back.Layer);
+        }
+
+        [Fact]
+        public void Classification_ClientFarmFilesAndLimits()
+        {
+            var dir = Acad.Dir();
+            File.WriteAllText(Path.Combine(dir, "c:/teltano/agrocad/config/cft/CA#VELHO.txt"), "");
+            var d = Acad.Save(new Database(), dir);
+            var output = Acad.Run(dir, d, "k6145517164640", "", "class-cft");
+            var cft = Path.Combine(dir, "c:/teltano/agrocad/config/cft");
+            Assert.True(File.Exists(Path.Combine(cft, "CA#NOVO.txt")), output);
+            Assert.True(File.Exists(Path.Combine(cft, "FA#NOVO#SEDE.txt")), output);
+            Assert.True(File.Exists(Path.Combine(cft, "CX#VELHO.txt")), output);
+            Assert.False(File.Exists(Path.Combine(cft, "CA#VELHO.txt")));
+            var keys = File.ReadAllText(Path.Combine(dir, "c:/Teltano/AGENGINE/config/AGE_KEYS.txt"));
+            Assert.Contains("KLA_06=1", keys);
+            Assert.Contains("KLA_03=777", keys);
+        }
+
+        [Fact]
+        public void Classification_RecogniseGroupsByCft()
+        {
+            var dir = Acad.Dir();
+            var db = Fields(out var ids);
+            var pls = ids.Select(i => (Polyline)i.GetObject(OpenMode.ForWrite)).ToArray();
+            Acad.XData(db, pls[0], "AGKEXPORT", "C1#F1#T1#G1#BEX");
+            Acad.XData(db, pls[1], "AGKEXPORT", "C1#F1#T1#G1#BEX");
+            Acad.XData(db, pls[2], "AGKEXPORT", "C2#F2#T2#G1#ADA");
+            var d = Acad.Save(db, dir);
+            var output = Acad.Run(dir, d, "k6145517164640", "ALL\n", "class-recognise");
+            var back = Acad.All<Polyline>(Acad.Load(dir));
+            var g = back.Where(p => Acad.XString(p, "AGKGROUP") != null).ToDictionary(p => p.Handle, p => Acad.XString(p, "AGKGROUP"));
+            Assert.Equal(3, g.Count);
+            Assert.Equal(2, g.Values.Distinct().Count());
+        }
     }
 }

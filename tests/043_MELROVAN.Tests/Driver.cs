@@ -7,7 +7,7 @@ using AcadStandIn;
 namespace MELROVAN.Tests
 {
     // Runs in a process of its own: the stand-in host's Main with the test's arguments. Message boxes are printed and
-    // answered OK/Yes; a dialog a command opens is worked through its own handlers by the scenario named in ACAD_SCENARIO.
+    // answered OK, questions Yes; a dialog a command opens is worked through its own handlers by the scenario named in ACAD_SCENARIO.
     static class Driver
     {
         internal const BindingFlags Any = BindingFlags.Instance | BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic;
@@ -22,7 +22,8 @@ namespace MELROVAN.Tests
                     if (f.GetType().Name == "MessageBoxForm")
                     {
                         Console.WriteLine("MESSAGE " + f.Text + ": " + f.GetType().GetField("msgbox_text", Any)?.GetValue(f));
-                        f.DialogResult = f.Controls.OfType<Button>().Any(b => b.DialogResult == DialogResult.Yes) ? DialogResult.Yes : DialogResult.OK;
+                        // a question (Yes/No: more than one button) is answered Yes
+                        f.DialogResult = f.Controls.OfType<Button>().Count() > 1 ? DialogResult.Yes : DialogResult.OK;
                     }
             };
             timer.Start();

@@ -79,6 +79,42 @@ namespace MELROVAN.Tests
                         Click(form, "button2_Click");
                         break;
                     }
+                case "class-type":
+                    {
+                        // object type FLAG (cbTipo position 8) given to the picked points
+                        Field<ComboBox>(form, "cbTipo").SelectedIndex = 8;
+                        Click(form, "button4_Click");
+                        break;
+                    }
+                case "class-rename-layer":
+                    {
+                        // every classified object onto a layer named after its plot (answered Yes)
+                        Click(form, "button8_Click_1");
+                        break;
+                    }
+                case "class-cft":
+                    {
+                        // a new client typed and left, then a farm, then the client archived
+                        var cli = Field<ComboBox>(form, "cbCLI");
+                        cli.Text = "novo";
+                        Click(form, "cbCLI_Leave");
+                        Field<ComboBox>(form, "cbFAZ").Text = "sede";
+                        Click(form, "cbFAZ_Leave");
+                        Console.WriteLine("CLIENTS " + string.Join(",", cli.Items.Cast<object>()));
+                        cli.SelectedItem = "VELHO";
+                        Click(form, "pctdelCLI_Click");
+                        Console.WriteLine("CLIENTS " + string.Join(",", cli.Items.Cast<object>()));
+                        // limits kept as AGE settings
+                        Field<CheckBox>(form, "chkLimVer").Checked = true;
+                        Field<NumericUpDown>(form, "nrLimVer").Value = 777;
+                        break;
+                    }
+                case "class-recognise":
+                    {
+                        Click(form, "btnReconhecer_Click");
+                        Groups(form);
+                        break;
+                    }
                 default:
                     Console.WriteLine("(dialog closed untouched)");
                     break;
