@@ -716,7 +716,7 @@ namespace JD_UI
         {
             cbPerfil.Enabled = true;
             cbPerfil.Items.Clear();
-            string[] subdirectoryEntries = Directory.GetDirectories(selectedFolder);
+            string[] subdirectoryEntries = Directory.GetDirectories(selectedFolder.Replace('\\', Path.DirectorySeparatorChar));
             foreach (string subdirectory in subdirectoryEntries)
             {
                 DirectoryInfo info = new DirectoryInfo(subdirectory);
@@ -908,7 +908,7 @@ namespace JD_UI
             btnImportStream.Refresh();
 
             List<AgGateway.ADAPT.ApplicationDataModel.ADM.ApplicationDataModel> dataModels = new List<AgGateway.ADAPT.ApplicationDataModel.ADM.ApplicationDataModel>();
-            DirectoryInfo dirInfo = new DirectoryInfo(selectedFolder);
+            DirectoryInfo dirInfo = new DirectoryInfo(selectedFolder.Replace('\\', Path.DirectorySeparatorChar));
             if (_tipoGS == "GS3_2630")
             {
                 // GetDirectories()[SelectedIndex] must give the folder PreenchePerfil listed at
@@ -946,7 +946,7 @@ namespace JD_UI
             {
                 lbStatus.Text = I18n.TXT("@Adapt_lbStatus_Analisar") + ": " + dirInfo.Name + "...";
                 lbStatus.Refresh();
-                DirectoryInfo dirInfoParent = new DirectoryInfo(selectedFolder);
+                DirectoryInfo dirInfoParent = new DirectoryInfo(selectedFolder.Replace('\\', Path.DirectorySeparatorChar));
                 // Total size of every file below the folder, summed on a pool thread.
                 var folderSize = Task.Run(() => dirInfoParent.EnumerateFiles("*", SearchOption.AllDirectories)
                     .Sum(file => file.Length)).ConfigureAwait(false);
@@ -1401,7 +1401,7 @@ namespace JD_UI
                 string pathAux = filePathString;
                 if (selectedFolder.EndsWith("JD-Data"))
                 {
-                    DirectoryInfo dirInfo = new DirectoryInfo(filePathString);
+                    DirectoryInfo dirInfo = new DirectoryInfo(filePathString.Replace('\\', Path.DirectorySeparatorChar));
                     filePathString = dirInfo.Parent.FullName;
                 }
                 // verifique se a pasta é suportada

@@ -42,7 +42,8 @@ namespace AgGateway.ADAPT.Plugins
 
         public void Initialize(string args = null) { ActivationKey = args; }
 
-        string CardFolder(string path) => System.IO.Path.Combine(path.TrimEnd('\\', '/'), _folder);
+        /// <summary>Windows paths (C:\\..., Z:\\) are taken with the system's separator.</summary>
+        string CardFolder(string path) => System.IO.Path.Combine(path.Replace('\\', System.IO.Path.DirectorySeparatorChar).TrimEnd(System.IO.Path.DirectorySeparatorChar), _folder);
 
         IEnumerable<string> Files(string path)
         {

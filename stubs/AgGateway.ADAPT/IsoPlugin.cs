@@ -48,6 +48,7 @@ namespace AgGateway.ADAPT.Plugins
 
         static IEnumerable<string> TaskDataFiles(string path)
         {
+            path = path.Replace('\\', System.IO.Path.DirectorySeparatorChar);
             if (File.Exists(path)) return new[] { path };
             if (!Directory.Exists(path)) return new string[0];
             return Directory.GetFiles(path, "*", SearchOption.AllDirectories)
@@ -344,7 +345,7 @@ namespace AgGateway.ADAPT.Plugins
                 }
                 root.Add(pfd);
             }
-            string dir = System.IO.Path.Combine(exportPath, "TASKDATA");
+            string dir = System.IO.Path.Combine(exportPath.Replace('\\', System.IO.Path.DirectorySeparatorChar), "TASKDATA");
             Directory.CreateDirectory(dir);
             new XDocument(new XDeclaration("1.0", "UTF-8", null), root).Save(System.IO.Path.Combine(dir, "TASKDATA.XML"));
         }

@@ -7,7 +7,7 @@ namespace JD_UI.Tests
 {
     // Runs in a process of its own, in the test's working directory, with JD_UI's arguments: calls
     // its Main and, once the form is open, sets the licence check's cached result, loads the card
-    // folder JD_CARD as a folder pick does (type from the folder name, plug-in, profiles), prints the
+    // folder JD_CARD as a folder pick does (drive letter, type from the folder name, plug-in, profiles), prints the
     // tree, ticks every item and clicks Converter; when the worker is done it prints the tree again
     // (processed items coloured) and closes. Message boxes are printed and answered Yes, but for the
     // offer to open the output folder.
@@ -63,6 +63,12 @@ namespace JD_UI.Tests
         static void Work(Form main, string card)
         {
             main.GetType().GetProperty("authorized", Any).SetValue(main, true);
+            // As the folder pick does: the parent folder gets a drive letter, the card is "<letter>:\<name>".
+            var info = new System.IO.DirectoryInfo(card);
+            char letter = Teltano.IO.Subst.GetAvailable();
+            Teltano.IO.Subst.MapDrive(letter, info.Parent.FullName);
+            main.GetType().GetField("letra2", Any).SetValue(main, letter);
+            card = letter + ":\\" + info.Name;
             main.GetType().GetField("selectedFolder", Any).SetValue(main, card);
             main.GetType().GetField("FolderOK", Any).SetValue(main, true);
             var args = new object[] { card, null };
