@@ -18,6 +18,8 @@ public class CNH_EXPORT {
         LIQUID = 1,
         DRY = 2,
         SEED = 3,
+        SPRAY = LIQUID,
+        SPREAD = DRY,
     }
 
     private static char _separador = '#';    
