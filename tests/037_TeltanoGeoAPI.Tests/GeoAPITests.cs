@@ -87,6 +87,12 @@ namespace Teltano.GeoAPI.Tests
 
             var nts = CS_Convertion.Reproject(new List<NetTopologySuite.Geometries.Coordinate> { new NetTopologySuite.Geometries.Coordinate(-45, -23) }, 4326, 32723);
             Close(500000, nts[0].X, 0.01);
+            var nested = CS_Convertion.Reproject(new List<List<NetTopologySuite.Geometries.Coordinate>> { new List<NetTopologySuite.Geometries.Coordinate> { new NetTopologySuite.Geometries.Coordinate(-45, -23) } }, 4326, 32723);
+            Close(7456480.24, nested[0][0].Y, 0.05);
+            // A proj4 text in place of the source code.
+            var fromProj4 = new List<FPoint> { new FPoint(500000, 7456480.24) }.Reproject(32723, 4326, "+proj=utm +zone=23 +south +datum=WGS84 +units=m +no_defs");
+            Close(-45, fromProj4[0].X, 1e-8);
+            Close(-23, fromProj4[0].Y, 1e-7);
             var sirgas = new FPoint(-45, -23).Reproject(4326, 31983);
             Close(500000, sirgas.X, 0.01);
 
