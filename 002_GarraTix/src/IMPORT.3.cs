@@ -37,7 +37,7 @@ namespace GarraTix
         {
             // Nothing is read or changed when the licence is not authorised.
             if (!Licensing.authorized) {
-                throw LicenseProvider.exception;
+                throw Teltano.Licensing.LicenseProvider.exception;
             }
 
             // Only children of expanded roots are visited, so collapsing a root excludes its
@@ -63,7 +63,7 @@ namespace GarraTix
 
                             var nomeArq = nodeItem.Name;
                             var str = File.ReadAllText(nomeArq);
-                            var feats = new GEOJSON_IMPORT(secret, null, GEOJSON_IMPORT.OutputFormat.FeatureSet, Path.GetFileNameWithoutExtension(nomeArq)).GeoJson_Converter(str);
+                            var feats = new GEOJSON_IMPORT(secret, null, GEOJSON_IMPORT.OutputFormat.Teltano_Featureset, Path.GetFileNameWithoutExtension(nomeArq)).GeoJson_Converter(str);
 
                             // A result counts as empty unless it is a list whose first featureset
                             // has features; only its first feature is sampled below.

@@ -11,6 +11,7 @@ using Brimeto.Ag.FarmModel;
 using Brimeto.Ag.FarmModel.Extensions;
 using Brimeto.Ag.FarmModel.Guidance;
 using Brimeto.Ag.FarmModel.Spatial;
+using Polygon = Brimeto.Ag.FarmModel.Spatial.Polygon;
 
 namespace GarraTix {
     public partial class IMPORT : System.Windows.Forms.Form {

@@ -9,7 +9,6 @@ using AGK_Translation_Loader;
 using GarraTix.Models;
 using Teltano.GeoAPI;
 using Teltano.Shapefile;
-using Utils = AG_Utils.Utils;
 
 namespace GarraTix
 {
@@ -289,7 +288,7 @@ namespace GarraTix
         {
             // Extraction requires a license. Otherwise the provider's exception is thrown to the
             // caller.
-            if (!Teltano.Licensing.Licensing.authorized)
+            if (!GarraTix.Licensing.authorized)
             {
                 throw Teltano.Licensing.LicenseProvider.exception;
             }

@@ -463,7 +463,7 @@ namespace GarraTix {
         /// </summary>
         private void PopulateCS() {
             string fileName = Utils._csFile;
-            if (File.Exists(fileName)) {
+            if (File.Exists(fileName.Replace('\\', Path.DirectorySeparatorChar))) {
                 string[] csList = File.ReadAllLines(fileName);
                 this.cbCoords.Items.AddRange(csList);
                 this.cbCoords.SelectedIndex = this.FindLLIndex(csList.ToList<string>());

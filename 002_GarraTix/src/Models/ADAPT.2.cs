@@ -22,7 +22,6 @@ using Teltano.Shapefile;
 using AgGateway.ADAPT.ApplicationDataModel.Equipment;
 using AgGateway.ADAPT.Representation.UnitSystem.ExtensionMethods;
 using FieldBoundaryPlugin = AgGateway.ADAPT.ApplicationDataModel.FieldBoundaries.FieldBoundary;
-using PathPlugin = AgGateway.ADAPT.ApplicationDataModel.Guidance.Path;
 using System.Linq.Expressions;
 using System.IO;
 using GarraTix;

@@ -15,6 +15,7 @@ using Teltano.GeoAPI;
 using Teltano.GeoAPI.Tables;
 using Teltano.Utils;
 using CommonRepresentations = AgGateway.ADAPT.ApplicationDataModel.Representations;
+using Point = Teltano.FieldData.Point;
 
 namespace GarraTix.Models
 {

@@ -1,0 +1,39 @@
+using System.Collections.Generic;
+using System.Linq;
+using AGE;
+using Teltano.GeoAPI;
+
+namespace GarraTix
+{
+    /// <summary>
+    /// Export is limited to the areas registered for the account (AGENGINE.AGE_ALLOWED_LIMITS, one
+    /// "client#farm#field" key each, as the area server hands them out): fields and features of other areas are dropped.
+    /// </summary>
+    internal static class AllowOrBlockAreas
+    {
+        static string Key(string client, string farm, string field) => client + "#" + farm + "#" + field;
+
+        static bool Allowed(string key) => AGENGINE.AGE_ALLOWED_LIMITS != null && AGENGINE.AGE_ALLOWED_LIMITS.Contains(key);
+
+        internal static List<Teltano.FieldData.Field> AllowedAreas(List<Teltano.FieldData.Field> fields) =>
+            fields.Where(f => Allowed(Key(f.ClientName, f.FarmName, f.FieldName))).ToList();
+
+        internal static List<Featureset> AllowedAreas(List<Featureset> featuresets)
+        {
+            foreach (var fs in featuresets)
+                fs.Features.RemoveAll(f => !Allowed(Key(Value(f, "CLIENT"), Value(f, "FARM"), Value(f, "FIELD"))));
+            return featuresets.Where(fs => fs.Features.Count > 0).ToList();
+        }
+
+        static string Value(dynamic feature, string name) => ((Feature)feature).GetAttribute(name)?.Value?.ToString();
+
+        /// <summary>Adds the areas of the fields exported to the account's list, once the server has given it.</summary>
+        internal static void RegisterAreas(List<Teltano.FieldData.Field> fields, int epsg)
+        {
+            if (AGENGINE.AGE_ALLOWED_LIMITS == null) return;
+            foreach (var f in fields)
+                if (!Allowed(Key(f.ClientName, f.FarmName, f.FieldName)))
+                    AGENGINE.AGE_ALLOWED_LIMITS.Add(Key(f.ClientName, f.FarmName, f.FieldName));
+        }
+    }
+}
