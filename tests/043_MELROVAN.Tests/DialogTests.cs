@@ -68,6 +68,23 @@ namespace MELROVAN.Tests
             Assert.DoesNotContain(Acad.All<TinSurface>(back), s => s.Name == "PARTIAL");
         }
 
+        [Fact]
+        public void DirectionOptimiser_TableGraphAndDefaults()
+        {
+            var dir = Acad.Dir();
+            Directory.CreateDirectory(Path.Combine(dir, "c:/teltano/agrocad/config/OTM"));
+            var db = new Database();
+            var h = Tin(db).Handle.ToString();
+            var d = Acad.Save(db, dir);
+            Acad.Run(dir, d, "k0771", "phNSJC\n" + h + "\n200,0\n300,0\n", "form2-outputs");
+            var back = Acad.Load(dir);
+            var table = Acad.All<Table>(back).Single();
+            Assert.Equal(new Point3d(200, 0, 0), table.Position);
+            Assert.True(table.NumRows >= 6, "rows " + table.NumRows);
+            Assert.NotEmpty(Acad.All<Polyline>(back).Where(p => p.GetPoint2dAt(0).X >= 250));
+            Assert.StartsWith("5;", File.ReadAllText(Path.Combine(dir, "c:/teltano/agrocad/config/OTM/DEFAULT.OTM")));
+        }
+
         static Database Fields(out ObjectId[] ids)
         {
             var db = new Database();

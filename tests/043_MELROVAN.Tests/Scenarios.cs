@@ -79,6 +79,16 @@ namespace MELROVAN.Tests
                         Click(form, "button2_Click");
                         break;
                     }
+                case "form2-outputs":
+                    {
+                        // sweep, keep the parameters as the default, then the table and the polar graph
+                        Field<TextBox>(form, "txtStep").Text = "30";
+                        Click(form, "button1_Click");
+                        Click(form, "btnPadrao_Click");
+                        Click(form, "btnTable_Click");
+                        Click(form, "btnGraph_Click");
+                        break;
+                    }
                 case "class-type":
                     {
                         // object type FLAG (cbTipo position 8) given to the picked points
