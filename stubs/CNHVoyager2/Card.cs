@@ -106,6 +106,7 @@ namespace CNHVoyager2
             foreach (var farm in Farms)
             {
                 farm.Card = this;
+                farm.Fields.Farm = farm;
                 foreach (var field in farm.Fields)
                     field.Farm = farm;
             }
@@ -188,7 +189,7 @@ namespace CNHVoyager2
             added = f;
         }
         // Links each farm to the card as soon as it is in one.
-        public new void Add(CNHV2Farm f) { base.Add(f); f.Card = Card; foreach (var fd in f.Fields) fd.Farm = f; }
+        public new void Add(CNHV2Farm f) { base.Add(f); f.Card = Card; f.Fields.Farm = f; foreach (var fd in f.Fields) fd.Farm = f; }
     }
 
     public class CNHV2Field : ICNHV2Field, ICNHV2SetupField
@@ -237,6 +238,9 @@ namespace CNHVoyager2
 
     public class FieldList : Coll<CNHV2Field>, ICNHV2SetupFieldColl
     {
+        [JsonIgnore] internal CNHV2Farm Farm;
+        // Links each field to its farm as soon as it is in one.
+        public new void Add(CNHV2Field f) { base.Add(f); f.Farm = Farm; }
         public void NewSetupField(ref ICNHV2SetupField field, string suid)
         {
             var f = new CNHV2Field { SUID = suid };

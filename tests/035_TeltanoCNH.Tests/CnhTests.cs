@@ -161,9 +161,36 @@ namespace CnhTests
             task.Datasets.Add(ds);
             ICNHV2Task added = null;
             ((ICNHV2SetupField)oldCard.FarmCollection.Entry(0).FieldCollection.Entry(0)).SetupTaskCollection.AddTask(task, ref added);
-            ((ICNHV2SetupCard)oldCard).WriteCard();
 
-            string copy = Directory.GetDirectories(old).Single(d => d.EndsWith(".cn1"));
+            // The merge's copy (CopyCardContents): grower, farm, field, guidance and task into a new setup card.
+            ICNHV2SetupCard setup = null;
+            CNHV2ClassFactory.CreateInstanceLic("key", ref setup);
+            string target = Path.Combine(dir, "new");
+            Directory.CreateDirectory(target);
+            setup.OpenCard(target);
+            ICNHV2SetupGrower sg = null;
+            setup.SetupGrowerCollection.AddGrower(oldCard.GrowerCollection.Entry(0), ref sg);
+            var farm = oldCard.FarmCollection.Entry(0);
+            ICNHV2SetupFarm sf = null;
+            string farmSuid = farm.SUID;
+            setup.SetupFarmCollection.IsFarmInColl(ref farmSuid, ref sf);
+            Assert.Null(sf);
+            setup.SetupFarmCollection.AddFarm(farm, ref sf);
+            ICNHV2SetupField sfd = null;
+            var field = farm.FieldCollection.Entry(0);
+            sf.SetupFieldCollection.AddField(field, ref sfd);
+            for (int g = 0; g < field.GuidanceCollection.Count; g++)
+            {
+                ICNHV2SetupGuidance sgd = null;
+                sfd.SetupGuidanceCollection.AddGuidance(field.GuidanceCollection.Entry(g), ref sgd);
+            }
+            for (int t0 = 0; t0 < field.TaskCollection.Count; t0++)
+            {
+                ICNHV2Task st = null;
+                sfd.SetupTaskCollection.AddTask(field.TaskCollection.Entry(t0), ref st);
+            }
+            setup.WriteCard();
+            string copy = Path.Combine(target, setup.CardName);
             CNHV2ClassFactory.CreateInstanceLic("key", out ICNHV2Card read);
             read.OpenCard(copy);
             Assert.True(File.Exists(Path.Combine(copy, "shared", "tasks", "data", "T1.tdo")));
@@ -172,6 +199,9 @@ namespace CnhTests
             read.TaskCollection.IsTaskInColl(ref suid, ref t);
             Assert.Equal("Talhao", t.Field.Name);
             Assert.Equal("Fazenda", t.Field.Farm.Name);
+            Assert.Equal("Cliente", t.Field.Farm.GrowerName);
+            Assert.Equal(2, t.Field.GuidanceCollection.Count);
+            Assert.Equal(2, t.Field.GuidanceCollection[1].Name == "Multi1" ? t.Field.GuidanceCollection[1].SpatialPointCollection.Count : -1);
             Assert.True(t.HasSpatialData);
             var sample = t.DatasetCollection[0].DatasetSampleCollection[0];
             Assert.Equal("OK", sample.WorkStatus.ToString().Substring(19));
