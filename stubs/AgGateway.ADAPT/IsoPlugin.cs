@@ -105,7 +105,7 @@ namespace AgGateway.ADAPT.Plugins
             var dets = new Dictionary<string, DeviceElementConfiguration>();
             foreach (var dvc in root.Elements("DVC"))
             {
-                var de = new DeviceElement { Description = A(dvc, "B"), SerialNumber = A(dvc, "D"), DeviceElementType = DeviceElementTypeEnum.Machine };
+                var de = new DeviceElement { Description = A(dvc, "B"), SerialNumber = A(dvc, "E"), DeviceElementType = DeviceElementTypeEnum.Machine };
                 c.DeviceElements.Add(de);
                 foreach (var det in dvc.Elements("DET"))
                 {
@@ -295,6 +295,21 @@ namespace AgGateway.ADAPT.Plugins
             }
         }
 
+        /// <summary>Area in m² of the field's boundary polygons (exterior less interior rings), on a local plane.</summary>
+        static double BoundaryArea(Catalog c, Field f)
+        {
+            Func<List<Point>, double> ring = pts =>
+            {
+                if (pts == null || pts.Count < 3) return 0;
+                double lat0 = pts.Average(p => p.Y) * Math.PI / 180, k = 6371008.8 * Math.PI / 180, a = 0;
+                for (int i = 0, j = pts.Count - 1; i < pts.Count; j = i++)
+                    a += (pts[j].X * Math.Cos(lat0) * k) * (pts[i].Y * k) - (pts[i].X * Math.Cos(lat0) * k) * (pts[j].Y * k);
+                return Math.Abs(a / 2);
+            };
+            return c.FieldBoundaries.Where(b => b.FieldId == f.Id.ReferenceId && b.SpatialData != null).SelectMany(b => b.SpatialData.Polygons)
+                .Sum(p => ring(p.ExteriorRing?.Points) - p.InteriorRings.Sum(r => ring(r.Points)));
+        }
+
         /// <summary>Writes &lt;exportPath&gt;\TASKDATA\TASKDATA.XML.</summary>
         public void Export(ApplicationDataModel dataModel, string exportPath, Properties properties = null)
         {
@@ -317,7 +332,7 @@ namespace AgGateway.ADAPT.Plugins
             foreach (var f in c.Fields)
             {
                 var pfd = new XElement("PFD", new XAttribute("A", "PFD" + (++n)), new XAttribute("C", f.Description ?? ""),
-                    new XAttribute("D", f.Area?.Value == null ? "0" : ((long)Math.Round(f.Area.Value.Value * (f.Area.Value.UnitOfMeasure?.Code == "ha" ? 10000 : 1))).ToString(inv)),
+                    new XAttribute("D", ((long)Math.Round(f.Area?.Value == null ? BoundaryArea(c, f) : f.Area.Value.Value * (f.Area.Value.UnitOfMeasure?.Code == "ha" ? 10000 : 1))).ToString(inv)),
                     f.GrowerId.HasValue && ids.ContainsKey(f.GrowerId.Value) ? new XAttribute("E", ids[f.GrowerId.Value]) : null,
                     f.FarmId.HasValue && ids.ContainsKey(f.FarmId.Value) ? new XAttribute("F", ids[f.FarmId.Value]) : null);
                 foreach (var fb in c.FieldBoundaries.Where(b => b.FieldId == f.Id.ReferenceId))
