@@ -1,0 +1,3 @@
+// Leitura.cs imports both System.ComponentModel and Teltano.Licensing, which each hold a LicenseProvider; the
+// form means Teltano's.
+global using LicenseProvider = Teltano.Licensing.LicenseProvider;
