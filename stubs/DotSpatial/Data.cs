@@ -236,7 +236,16 @@ namespace DotSpatial.Data
         }
 
         public IFeatureList Features { get { return _features; } }
-        public DataTable DataTable { get { return _table; } set { _table = value; } }
+        /// <summary>A table set here gives its rows to the features by position (row i to feature i).</summary>
+        public DataTable DataTable
+        {
+            get { return _table; }
+            set
+            {
+                _table = value;
+                for (int i = 0; i < _features.Count; i++) _features[i].DataRow = i < value.Rows.Count ? value.Rows[i] : null;
+            }
+        }
         public FeatureType FeatureType { get; set; }
         public CoordinateType CoordinateType { get; set; }
         public ProjectionInfo Projection { get; set; }
@@ -480,7 +489,7 @@ namespace DotSpatial.Data
                     if (g is Nts.Polygon || g is Nts.MultiPolygon) g = ShellsClockwise(g, factory);
                     writer.Geometry = g;
                     for (int k = 0; k < fields.Count; k++)
-                        fields[k].Value = _table.Columns.Count == 0 ? (object)i : Value(f.DataRow?[k], fields[k]);
+                        fields[k].Value = _table.Columns.Count == 0 ? (object)i : Value(f.DataRow?.Table == _table ? f.DataRow[k] : null, fields[k]);
                     writer.Write();
                 }
             }
