@@ -362,7 +362,9 @@ namespace AgGateway.ADAPT.Plugins
             }
             string dir = System.IO.Path.Combine(exportPath.Replace('\\', System.IO.Path.DirectorySeparatorChar), "TASKDATA");
             Directory.CreateDirectory(dir);
-            new XDocument(new XDeclaration("1.0", "UTF-8", null), root).Save(System.IO.Path.Combine(dir, "TASKDATA.XML"));
+            // UTF-8 without a byte-order mark, as task controllers read it.
+            using (var w = System.Xml.XmlWriter.Create(System.IO.Path.Combine(dir, "TASKDATA.XML"), new System.Xml.XmlWriterSettings { Encoding = new System.Text.UTF8Encoding(false), Indent = true }))
+                new XDocument(new XDeclaration("1.0", "UTF-8", null), root).Save(w);
         }
     }
 }
