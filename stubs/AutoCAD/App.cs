@@ -22,16 +22,11 @@ namespace Autodesk.AutoCAD.ApplicationServices
         public Document(Database db) { Database = db; Editor = new Editor(this); }
         public Autodesk.AutoCAD.DatabaseServices.TransactionManager TransactionManager => Database.TransactionManager;
         public DocumentLock LockDocument() => new DocumentLock();
-        public DocumentLock LockDocument(DocumentLockMode mode, string globalCommandName, string localCommandName, bool promptIfFails) => new DocumentLock();
         public void SendStringToExecute(string command, bool activate, bool wrapUpInactiveDoc, bool echoCommand) => AcadStandIn.AcadHost.Queue(command);
         public void SetLispSymbol(string name, object value) { Database.lisp[name.ToUpperInvariant()] = value; }
         public object GetLispSymbol(string name) => Database.lisp.TryGetValue(name.ToUpperInvariant(), out var v) ? v : null;
-        public void CloseAndDiscard() { }
-        public void CloseAndSave(string fileName) { Database.SaveAs(fileName, DwgVersion.Current); }
         public void Dispose() { }
     }
-
-    public enum DocumentLockMode { NotLocked = 0, Write = 4, ProtectedAutoWrite = 20, Read = 32, ExclusiveWrite = 64, AutoWrite = 8 }
 
     public class DocumentCollection : IEnumerable
     {
@@ -39,10 +34,7 @@ namespace Autodesk.AutoCAD.ApplicationServices
         Document active;
         public Document MdiActiveDocument { get => active; set { active = value; if (value != null) HostApplicationServices.WorkingDatabase = value.Database; } }
         public int Count => docs.Count;
-        public Document GetDocument(Database db) => docs.FirstOrDefault(d => d.Database == db);
-        public Document Add(string template) { var d = new Document(new Database()); docs.Add(d); MdiActiveDocument = d; return d; }
-        public Document Open(string fileName, bool forReadOnly) { var d = new Document(Database.Open(fileName)); docs.Add(d); MdiActiveDocument = d; return d; }
-        public Document Open(string fileName) => Open(fileName, false);
+        internal Document Open(string fileName) { var d = new Document(Database.Open(fileName)); docs.Add(d); MdiActiveDocument = d; return d; }
         public IEnumerator GetEnumerator() => docs.GetEnumerator();
     }
 
@@ -51,11 +43,6 @@ namespace Autodesk.AutoCAD.ApplicationServices
     {
         public void ZoomExtents() { Console.WriteLine("Zoom extents"); }
         public void ZoomPrevious() { Console.WriteLine("Zoom previous"); }
-        public void ZoomAll() { Console.WriteLine("Zoom all"); }
-        public void Update() { }
-        public object ActiveDocument => this;
-        public void SendCommand(string s) { AcadStandIn.AcadHost.Queue(s); }
-        public void Regen(int which) { }
     }
 
     public static class Application
@@ -63,17 +50,8 @@ namespace Autodesk.AutoCAD.ApplicationServices
         public static DocumentCollection DocumentManager => Core.Application.DocumentManager;
         public static object AcadApplication { get; } = new AcadApplicationObject();
         public static object GetSystemVariable(string name) => Core.Application.GetSystemVariable(name);
-        public static void SetSystemVariable(string name, object value) => Core.Application.SetSystemVariable(name, value);
         public static DialogResult ShowModalDialog(Form form) => AcadStandIn.AcadHost.ShowDialog(form, true);
-        public static DialogResult ShowModalDialog(IWin32Window owner, Form form) => AcadStandIn.AcadHost.ShowDialog(form, true);
-        public static DialogResult ShowModalDialog(IWin32Window owner, Form form, bool persist) => AcadStandIn.AcadHost.ShowDialog(form, true);
         public static void ShowModelessDialog(Form form) => AcadStandIn.AcadHost.ShowDialog(form, false);
-        public static void ShowModelessDialog(IWin32Window owner, Form form) => AcadStandIn.AcadHost.ShowDialog(form, false);
-        public static void ShowModelessDialog(IWin32Window owner, Form form, bool persist) => AcadStandIn.AcadHost.ShowDialog(form, false);
-        public static void ShowAlertDialog(string message) => Core.Application.ShowAlertDialog(message);
-        public static void UpdateScreen() { }
-        public static Version Version => new Version(24, 0);
-        public static IWin32Window MainWindow => null;
     }
 
     namespace Core
@@ -90,15 +68,6 @@ namespace Autodesk.AutoCAD.ApplicationServices
                 if (name.Equals("CLAYER", StringComparison.OrdinalIgnoreCase)) return "0";
                 return vars.TryGetValue(name, out var g) ? g : null;
             }
-            public static void SetSystemVariable(string name, object value)
-            {
-                var db = DocumentManager.MdiActiveDocument?.Database;
-                if (db != null) db.sysvars[name] = value; else vars[name] = value;
-            }
-            public static void ShowAlertDialog(string message) { Console.WriteLine("[alert] " + message); }
-            public static DialogResult ShowModalDialog(Form form) => AcadStandIn.AcadHost.ShowDialog(form, true);
-            public static void ShowModelessDialog(Form form) => AcadStandIn.AcadHost.ShowDialog(form, false);
-            public static void UpdateScreen() { }
         }
     }
 }

@@ -15,7 +15,7 @@ using AcColor = Autodesk.AutoCAD.Colors.Color;
 
 namespace Autodesk.Civil
 {
-    public enum SurfaceSimplifyType { PointRemoval = 0, EdgeContraction = 1 }
+    public enum SurfaceSimplifyType { EdgeContraction = 1 }
     public enum SurfaceExtractionSettingsType { Plan = 0, Model = 1 }
     public enum WaterdropObjectType { Polyline2D = 0, Polyline3D = 1 }
     public enum SurfaceBoundaryType { Outer = 0, Hide = 1, Show = 2, DataClip = 3 }
@@ -83,16 +83,11 @@ namespace Autodesk.Civil.DatabaseServices
     public class TinSurfaceProperties
     {
         public int NumberOfTriangles { get; internal set; }
-        public double MinimumTriangleArea { get; internal set; }
-        public double MaximumTriangleArea { get; internal set; }
-        public double MaximumTriangleLength { get; internal set; }
-        public double MinimumTriangleLength { get; internal set; }
     }
     public class VolumeSurfaceProperties
     {
         public double AdjustedFillVolume { get; internal set; }
         public double AdjustedCutVolume { get; internal set; }
-        public double UnadjustedNetVolume => AdjustedFillVolume - AdjustedCutVolume;
     }
 
     public class TinSurfaceVertex
@@ -212,14 +207,9 @@ namespace Autodesk.Civil.DatabaseServices
     }
     public class SurfaceAnalysisWatershedData
     {
-        public int AreaID { get; internal set; }
-        public string Description { get; internal set; } = "";
-        public AcColor AreaColor { get; set; }
+        internal string Description = "";
     }
-    public class SurfaceAnalysisWatershedDataCollection : List<SurfaceAnalysisWatershedData>
-    {
-        public int WatershedCount => Count;
-    }
+    public class SurfaceAnalysisWatershedDataCollection : List<SurfaceAnalysisWatershedData> { }
 
     public class SurfaceAnalysis
     {
@@ -228,16 +218,11 @@ namespace Autodesk.Civil.DatabaseServices
         public void SetElevationData(SurfaceAnalysisElevationData[] d) { s.elevationData = d.ToList(); }
         public SurfaceAnalysisSlopeData[] GetSlopeData() => s.slopeData.ToArray();
         public void SetSlopeData(SurfaceAnalysisSlopeData[] d) { s.slopeData = d.ToList(); }
-        public SurfaceAnalysisElevationData[] CalculateElevationRegions(int steps, bool quiet)
-        {
-            var g = s.GetGeneralProperties(); double w = (g.MaximumElevation - g.MinimumElevation) / Math.Max(1, steps);
-            return Enumerable.Range(0, steps).Select(i => new SurfaceAnalysisElevationData(g.MinimumElevation + i * w, g.MinimumElevation + (i + 1) * w, AcColor.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByAci, (short)(10 + i * 10 % 240)))).ToArray();
-        }
         // Watersheds: one area per local low point the triangles drain to.
         public SurfaceAnalysisWatershedDataCollection GetWatershedData()
         {
             var r = new SurfaceAnalysisWatershedDataCollection(); int i = 1;
-            foreach (var sink in s.Sinks()) r.Add(new SurfaceAnalysisWatershedData { AreaID = i++, Description = "Sink at " + sink, AreaColor = AcColor.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByAci, (short)(1 + i % 254)) });
+            foreach (var sink in s.Sinks()) r.Add(new SurfaceAnalysisWatershedData { Description = "Sink " + (i++) + " at " + sink });
             return r;
         }
         public void SetWatershedData(SurfaceAnalysisWatershedDataCollection d) { s.watersheds = d; }
@@ -247,7 +232,7 @@ namespace Autodesk.Civil.DatabaseServices
             var pts = s.Waterdrop(start); var ids = new ObjectIdCollection();
             if (pts.Count < 2) return ids;
             var ms = s.Database.Model; Entity e;
-            if (type == WaterdropObjectType.Polyline3D) e = new Polyline3d(Poly3dType.SimplePoly, new Point3dCollection(pts.ToArray()), false);
+            if (type == WaterdropObjectType.Polyline3D) e = new Polyline3d(new Point3dCollection(pts.ToArray()), false);
             else { var pl = new Polyline(); for (int i = 0; i < pts.Count; i++) pl.AddVertexAt(i, pts[i].Convert2d(), 0, 0, 0); pl.Elevation = pts[0].Z; e = pl; }
             ids.Add(ms.AppendEntity(e)); return ids;
         }
@@ -302,10 +287,6 @@ namespace Autodesk.Civil.DatabaseServices
             var s = new TinSurface { Name = name }; db.Model.AppendEntity(s); if (!styleId.IsNull) s.StyleId = styleId;
             return s.ObjectId;
         }
-        public static ObjectId Create(Database db, string name)
-        {
-            var s = new TinSurface { Name = name }; db.Model.AppendEntity(s); return s.ObjectId;
-        }
 
         internal void Dirty() { tris = null; }
         // Delaunay triangulation of the points (NetTopologySuite), kept inside DataClip/Outer boundaries and the maximum triangle length.
@@ -351,13 +332,9 @@ namespace Autodesk.Civil.DatabaseServices
         public SurfaceAnalysis Analysis => new SurfaceAnalysis(this);
         public void AddVertices(Point3dCollection pts) { points.AddRange(pts); Dirty(); }
         public void AddVertices(Point3d[] pts) { points.AddRange(pts); Dirty(); }
-        public void AddVertex(Point3d p) { points.Add(p); Dirty(); }
         public void DeleteVertices(TinSurfaceVertexCollection vs) { var set = new HashSet<Point3d>(vs.list.Select(v => v.Location)); points.RemoveAll(set.Contains); Dirty(); }
-        public void DeleteVertex(TinSurfaceVertex v) { points.Remove(v.Location); Dirty(); }
         public void PasteSurface(ObjectId id) { if (id.GetObject(OpenMode.ForRead) is TinSurface o) { points.AddRange(o.Tris.SelectMany(t => new[] { t.A, t.B, t.C }).Distinct()); Dirty(); } }
         public void Rebuild() { Dirty(); }
-        public void RebuildSnapshot() { }
-        public bool IsOutOfDate => false;
 
         List<Point3d> UsedPoints => Tris.SelectMany(t => new[] { t.A, t.B, t.C }).Distinct().ToList();
         public TinSurfaceVertexCollection Vertices => new TinSurfaceVertexCollection(UsedPoints.Select(p => new TinSurfaceVertex(p)));
@@ -382,7 +359,6 @@ namespace Autodesk.Civil.DatabaseServices
             var n = FindTriangleAtXY(x, y).Normal; if (n.Z < 0) n = -n;
             double a = Math.Atan2(n.Y, n.X); return a < 0 ? a + 2 * Math.PI : a;
         }
-        public double FindSlopeAtXY(double x, double y) => FindTriangleAtXY(x, y).Slope;
 
         // Elevations along a path: its vertices and every crossing with a triangle edge, inside the surface.
         public Point3dCollection SampleElevations(Point3d a, Point3d b) => Sample(new List<Point3d> { a, b });
@@ -424,7 +400,6 @@ namespace Autodesk.Civil.DatabaseServices
         public TinSurfaceProperties GetTinProperties()
         {
             var t = Tris; var r = new TinSurfaceProperties { NumberOfTriangles = t.Count }; if (t.Count == 0) return r;
-            r.MinimumTriangleArea = t.Min(x => x.Area2d); r.MaximumTriangleArea = t.Max(x => x.Area2d);
             return r;
         }
         public double Area => Tris.Sum(x => x.Area2d);
@@ -439,7 +414,7 @@ namespace Autodesk.Civil.DatabaseServices
             {
                 var ring = ((NetTopologySuite.Geometries.Polygon)union.GetGeometryN(i)).ExteriorRing.Coordinates;
                 var pts = ring.Take(ring.Length - 1).Select(c => { double z = 0; try { z = type == SurfaceExtractionSettingsType.Model ? FindElevationAtXY(c.X, c.Y) : 0; } catch { } return new Point3d(c.X, c.Y, z); });
-                var pl = new Polyline3d(Poly3dType.SimplePoly, new Point3dCollection(pts.ToArray()), true);
+                var pl = new Polyline3d(new Point3dCollection(pts.ToArray()), true);
                 ids.Add(Database.Model.AppendEntity(pl));
             }
             return ids;

@@ -23,10 +23,6 @@ namespace Autodesk.AutoCAD.Colors
             int argb = EntityColor.LookUpRgb((byte)index);
             return new Color(ColorMethod.ByAci, index, (byte)(argb >> 16), (byte)(argb >> 8), (byte)argb);
         }
-        public static Color FromColor(System.Drawing.Color c) => FromRgb(c.R, c.G, c.B);
-        public bool IsByLayer => ColorMethod == ColorMethod.ByLayer;
-        public bool IsByAci => ColorMethod == ColorMethod.ByAci;
-        public System.Drawing.Color ColorValue => System.Drawing.Color.FromArgb(Red, Green, Blue);
         public string ColorNameForDisplay => ColorMethod == ColorMethod.ByLayer ? "BYLAYER" : ColorMethod == ColorMethod.ByBlock ? "BYBLOCK"
             : ColorMethod == ColorMethod.ByAci ? ColorIndex.ToString() : Red + "," + Green + "," + Blue;
         public override string ToString() => ColorNameForDisplay;

@@ -21,35 +21,24 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
         public virtual Point3d StartPoint { get => Path[0]; set { } }
         public virtual Point3d EndPoint { get => Path[Path.Count - 1]; set { } }
-        public double StartParam => 0;
-        public double EndParam => Path.Count - 1;
         public virtual bool Closed { get => ClosedChain; set { } }
-        public bool IsPlanar => true;
         public virtual double Length { get { var p = Path; double s = 0; for (int i = 1; i < p.Count; i++) s += p[i - 1].DistanceTo(p[i]); return s; } }
         public virtual double Area
         {
             get { var p = Chain; double s = 0; for (int i = 0; i < p.Count; i++) { var a = p[i]; var b = p[(i + 1) % p.Count]; s += a.X * b.Y - b.X * a.Y; } return Math.Abs(s) / 2; }
         }
-        public Point3d GetPointAtParameter(double t)
+        Point3d GetPointAtParameter(double t)
         {
             var p = Path; if (t <= 0) return p[0]; if (t >= p.Count - 1) return p[p.Count - 1];
             int i = (int)Math.Floor(t); double f = t - i; return p[i] + (p[i + 1] - p[i]) * f;
         }
-        public double GetDistanceAtParameter(double t)
-        {
-            var p = Path; double s = 0; int i;
-            for (i = 0; i < p.Count - 1 && i + 1 <= t; i++) s += p[i].DistanceTo(p[i + 1]);
-            if (i < p.Count - 1) s += p[i].DistanceTo(p[i + 1]) * (t - i);
-            return s;
-        }
-        public double GetParameterAtDistance(double d)
+        double GetParameterAtDistance(double d)
         {
             var p = Path; if (d < 0 || d > Length + 1e-9) throw new Exception(ErrorStatus.InvalidInput);
             for (int i = 0; i < p.Count - 1; i++) { double l = p[i].DistanceTo(p[i + 1]); if (d <= l || i == p.Count - 2) return i + (l == 0 ? 0 : Math.Min(1, d / l)); d -= l; }
             return 0;
         }
         public Point3d GetPointAtDist(double d) => GetPointAtParameter(GetParameterAtDistance(d));
-        public double GetDistAtPoint(Point3d pt) => GetDistanceAtParameter(GetParameterAtPoint(pt));
         public double GetParameterAtPoint(Point3d pt)
         {
             var p = Path; double best = double.MaxValue, par = 0;
@@ -72,9 +61,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
             }
             return r;
         }
-        public Point3d GetClosestPointTo(Point3d pt, Vector3d dir, bool extend) => GetClosestPointTo(pt, extend);
-        public Vector3d GetFirstDerivative(double t) { var p = Path; int i = Math.Min((int)Math.Floor(t), p.Count - 2); return p[i + 1] - p[i]; }
-        public Vector3d GetFirstDerivative(Point3d pt) => GetFirstDerivative(GetParameterAtPoint(pt));
         static double Dist2d(Point3d a, Point3d b) => Math.Sqrt((a.X - b.X) * (a.X - b.X) + (a.Y - b.Y) * (a.Y - b.Y));
         static double Project(Point3d a, Point3d b, Point3d pt, bool extend, out Point3d q)
         {
@@ -153,20 +139,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public Polyline() { }
         public Polyline(int vertices) { }
         public double Elevation { get; set; }
-        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
         public double ConstantWidth { get; set; }
         public int NumberOfVertices => v.Count;
         public override bool Closed { get => closed; set => closed = value; }
-        public bool HasBulges => v.Any(x => x.bulge != 0);
         public void AddVertexAt(int index, Point2d p, double bulge, double startWidth, double endWidth) { v.Insert(index, (p, bulge, startWidth, endWidth)); }
-        public void RemoveVertexAt(int index) { v.RemoveAt(index); }
-        public void SetPointAt(int index, Point2d p) { var x = v[index]; v[index] = (p, x.bulge, x.sw, x.ew); }
+        void SetPointAt(int index, Point2d p) { var x = v[index]; v[index] = (p, x.bulge, x.sw, x.ew); }
         public Point2d GetPoint2dAt(int i) => v[i].p;
         public Point3d GetPoint3dAt(int i) => new Point3d(v[i].p.X, v[i].p.Y, Elevation);
-        public double GetBulgeAt(int i) => v[i].bulge;
-        public void SetBulgeAt(int i, double b) { var x = v[i]; v[i] = (x.p, b, x.sw, x.ew); }
-        public double GetStartWidthAt(int i) => v[i].sw;
-        public double GetEndWidthAt(int i) => v[i].ew;
         internal override List<Point3d> Chain => v.Select(x => new Point3d(x.p.X, x.p.Y, Elevation)).ToList();
         internal override bool ClosedChain => closed;
         internal override void CloneParts() { v = new List<(Point2d, double, double, double)>(v); }
@@ -187,9 +166,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public class Vertex2d : Entity
     {
         public Point3d Position { get; set; }
-        public double Bulge { get; set; }
         public Vertex2d() { }
-        public Vertex2d(Point3d p, double bulge, double sw, double ew, double tangent) { Position = p; Bulge = bulge; }
+        internal Vertex2d(Point3d p) { Position = p; }
     }
 
     public class PolylineVertex3d : Entity
@@ -198,9 +176,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public PolylineVertex3d() { }
         public PolylineVertex3d(Point3d p) { Position = p; }
     }
-
-    public enum Poly2dType { SimplePoly = 0, FitCurvePoly = 1, QuadSplinePoly = 2, CubicSplinePoly = 3 }
-    public enum Poly3dType { SimplePoly = 0, QuadSplinePoly = 1, CubicSplinePoly = 2 }
 
     // Old-style polylines: vertices are objects of their own, enumerated as ObjectIds.
     public abstract class VertexPolyline<TV> : Curve, IEnumerable where TV : Entity
@@ -229,24 +204,19 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public class Polyline2d : VertexPolyline<Vertex2d>
     {
         public Polyline2d() { }
-        public Polyline2d(Poly2dType type, Point3dCollection vertices, double elevation, bool closed, double startWidth, double endWidth, DoubleCollection bulges)
-        { foreach (var p in vertices) verts.Add(new Vertex2d(new Point3d(p.X, p.Y, elevation), 0, 0, 0, 0)); Closed = closed; Elevation = elevation; }
-        public double Elevation { get; set; }
         public ObjectId AppendVertex(Vertex2d v) => AddVertex(v);
         internal override Point3d PosOf(Vertex2d v) => v.Position;
-        internal override Vertex2d Make(Point3d p) => new Vertex2d(p, 0, 0, 0, 0);
+        internal override Vertex2d Make(Point3d p) => new Vertex2d(p);
     }
 
     public class Polyline3d : VertexPolyline<PolylineVertex3d>
     {
         public Polyline3d() { }
-        public Polyline3d(Poly3dType type, Point3dCollection vertices, bool closed) { foreach (var p in vertices) verts.Add(new PolylineVertex3d(p)); Closed = closed; }
+        internal Polyline3d(Point3dCollection vertices, bool closed) { foreach (var p in vertices) verts.Add(new PolylineVertex3d(p)); Closed = closed; }
         public ObjectId AppendVertex(PolylineVertex3d v) => AddVertex(v);
         internal override Point3d PosOf(PolylineVertex3d v) => v.Position;
         internal override PolylineVertex3d Make(Point3d p) => new PolylineVertex3d(p);
     }
-
-    public class DoubleCollection : List<double> { }
 
     public class Line : Curve
     {
@@ -255,26 +225,11 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public Line(Point3d start, Point3d end) { s = start; e = end; }
         public override Point3d StartPoint { get => s; set => s = value; }
         public override Point3d EndPoint { get => e; set => e = value; }
-        public double Angle => new Vector2d(e.X - s.X, e.Y - s.Y).Angle;
         internal override List<Point3d> Chain => new List<Point3d> { s, e };
         internal override bool ClosedChain => false;
         public override void TransformBy(Matrix3d m) { s = s.TransformBy(m); e = e.TransformBy(m); }
         internal override void Save(JObject o) { base.Save(o); o["start"] = P(s); o["end"] = P(e); }
         internal override void Load(JObject o) { base.Load(o); s = P(o["start"]); e = P(o["end"]); }
-    }
-
-    public class Circle : Curve
-    {
-        public Point3d Center { get; set; }
-        public double Radius { get; set; }
-        public Circle() { }
-        public Circle(Point3d center, Vector3d normal, double radius) { Center = center; Radius = radius; }
-        internal override List<Point3d> Chain => Enumerable.Range(0, 72).Select(i => new Point3d(Center.X + Radius * Math.Cos(i * Math.PI / 36), Center.Y + Radius * Math.Sin(i * Math.PI / 36), Center.Z)).ToList();
-        internal override bool ClosedChain => true;
-        public override double Area => Math.PI * Radius * Radius;
-        public override double Length => 2 * Math.PI * Radius;
-        internal override void Save(JObject o) { base.Save(o); o["center"] = P(Center); o["radius"] = Radius; }
-        internal override void Load(JObject o) { base.Load(o); Center = P(o["center"]); Radius = (double)o["radius"]; }
     }
 
     public class DBPoint : Entity
@@ -288,10 +243,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal override void Load(JObject o) { base.Load(o); Position = P(o["position"]); }
     }
 
-    public enum TextHorizontalMode { TextLeft = 0, TextCenter = 1, TextRight = 2, TextAlign = 3, TextMid = 4, TextFit = 5 }
-    public enum TextVerticalMode { TextBase = 0, TextBottom = 1, TextVerticalMid = 2, TextTop = 3 }
-    public enum AttachmentPoint { TopLeft = 1, TopCenter = 2, TopRight = 3, MiddleLeft = 4, MiddleCenter = 5, MiddleRight = 6, BottomLeft = 7, BottomCenter = 8, BottomRight = 9 }
-
     public class DBText : Entity
     {
         public Point3d Position { get; set; }
@@ -299,12 +250,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public string TextString { get; set; } = "";
         public double Height { get; set; } = 2.5;
         public double Rotation { get; set; }
-        public double WidthFactor { get; set; } = 1;
-        public TextHorizontalMode HorizontalMode { get; set; }
-        public TextVerticalMode VerticalMode { get; set; }
-        public bool Justify { get; set; }
-        public ObjectId TextStyleId { get; set; }
-        public void AdjustAlignment(Database db) { }
         internal override IEnumerable<Point3d> ExtentPoints()
         {
             yield return Position; yield return new Point3d(Position.X + Height * 0.8 * (TextString ?? "").Length, Position.Y + Height, Position.Z);
@@ -314,41 +259,10 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal override void Load(JObject o) { base.Load(o); Position = P(o["position"]); AlignmentPoint = Position; TextString = (string)o["text"] ?? ""; Height = (double?)o["height"] ?? 2.5; Rotation = (double?)o["rotation"] ?? 0; }
     }
 
-    public class MText : Entity
-    {
-        public Point3d Location { get; set; }
-        public string Contents { get; set; } = "";
-        public string Text => Contents;
-        public double TextHeight { get; set; } = 2.5;
-        public double Width { get; set; }
-        public double Rotation { get; set; }
-        public AttachmentPoint Attachment { get; set; }
-        internal override IEnumerable<Point3d> ExtentPoints() { yield return Location; }
-        internal override void Save(JObject o) { base.Save(o); o["position"] = P(Location); o["text"] = Contents; o["height"] = TextHeight; }
-        internal override void Load(JObject o) { base.Load(o); Location = P(o["position"]); Contents = (string)o["text"] ?? ""; TextHeight = (double?)o["height"] ?? 2.5; }
-    }
-
-    public enum HatchPatternType { UserDefined = 0, PreDefined = 1, CustomDefined = 2 }
-    [Flags] public enum HatchLoopTypes { Default = 0, External = 1, Polyline = 2, Derived = 4, Textbox = 8, Outermost = 16 }
-
     public class Hatch : Entity
     {
         internal List<List<Point3d>> loops = new List<List<Point3d>>();
-        public string PatternName { get; private set; } = "SOLID";
-        public HatchPatternType PatternType { get; private set; } = HatchPatternType.PreDefined;
-        public bool Associative { get; set; }
-        public double PatternScale { get; set; } = 1;
-        public double PatternAngle { get; set; }
-        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
-        public double Elevation { get; set; }
-        public int NumberOfLoops => loops.Count;
-        public void SetHatchPattern(HatchPatternType t, string name) { PatternType = t; PatternName = name; }
-        public void AppendLoop(HatchLoopTypes t, ObjectIdCollection ids)
-        {
-            foreach (ObjectId id in ids) if (id.GetObject(OpenMode.ForRead) is Curve c) loops.Add(c.Chain);
-        }
-        public void AppendLoop(HatchLoopTypes t, Point2dCollection pts, DoubleCollection bulges) { loops.Add(pts.Select(p => new Point3d(p.X, p.Y, Elevation)).ToList()); }
-        public void EvaluateHatch(bool underEstimateNumLines) { }
+        internal string PatternName = "SOLID";
         public double Area
         {
             get { double s = 0; foreach (var l in loops) { double a = 0; for (int i = 0; i < l.Count; i++) { var p = l[i]; var q = l[(i + 1) % l.Count]; a += p.X * q.Y - q.X * p.Y; } s += Math.Abs(a) / 2; } return s; }
@@ -364,7 +278,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public string Tag { get; set; } = "";
         public string Prompt { get; set; } = "";
         public bool Constant { get; set; }
-        public bool Invisible { get; set; }
+        internal bool Invisible;
         public AttributeDefinition() { }
         public AttributeDefinition(Point3d position, string text, string tag, string prompt, ObjectId style) { Position = position; TextString = text; Tag = tag; Prompt = prompt; }
         internal override void Save(JObject o) { base.Save(o); o["tag"] = Tag; o["prompt"] = Prompt; o["constant"] = Constant; }
@@ -374,7 +288,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public class AttributeReference : DBText
     {
         public string Tag { get; set; } = "";
-        public bool Invisible { get; set; }
+        internal bool Invisible;
         public AttributeReference() { }
         public AttributeReference(Point3d position, string text, string tag, ObjectId style) { Position = position; TextString = text; Tag = tag; }
         public void SetAttributeFromBlock(AttributeDefinition def, Matrix3d blockTransform)
@@ -407,7 +321,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public ObjectId BlockTableRecord { get; set; }
         public Scale3d ScaleFactors { get; set; } = new Scale3d(1);
         public double Rotation { get; set; }
-        public Vector3d Normal { get; set; } = Vector3d.ZAxis;
         public AttributeCollection AttributeCollection { get; private set; }
         BlockReference() : this(Point3d.Origin, ObjectId.Null) { }
         public BlockReference(Point3d position, ObjectId blockTableRecord) { Position = position; BlockTableRecord = blockTableRecord; AttributeCollection = new AttributeCollection(this); }

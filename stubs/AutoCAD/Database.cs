@@ -12,7 +12,7 @@ using Transparency = Autodesk.AutoCAD.Colors.Transparency;
 
 namespace Autodesk.AutoCAD.DatabaseServices
 {
-    public enum OpenMode { ForRead = 0, ForWrite = 1, ForNotify = 2 }
+    public enum OpenMode { ForRead = 0, ForWrite = 1 }
     public enum Intersect { OnBothOperands = 0, ExtendThis = 1, ExtendArgument = 2, ExtendBoth = 3 }
     public enum CellAlignment { TopLeft = 1, TopCenter = 2, TopRight = 3, MiddleLeft = 4, MiddleCenter = 5, MiddleRight = 6, BottomLeft = 7, BottomCenter = 8, BottomRight = 9 }
 
@@ -36,7 +36,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public override int GetHashCode() => Value.GetHashCode();
     }
 
-    public struct ObjectId : IComparable<ObjectId>
+    public struct ObjectId
     {
         internal readonly DBObject obj;
         internal ObjectId(DBObject o) { obj = o; }
@@ -44,11 +44,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsNull => obj == null;
         public bool IsValid => obj != null;
         public bool IsErased => obj != null && obj.IsErased;
-        public bool IsEffectivelyErased => IsErased;
         public Handle Handle => obj == null ? new Handle(0) : obj.Handle;
         public Database Database => obj?.Database;
         public RXClass ObjectClass => obj == null ? null : RXClass.GetClass(obj.GetType());
-        public long OldIdPtr => obj == null ? 0 : obj.Handle.Value;
         public DBObject GetObject(OpenMode mode) => GetObject(mode, false);
         public DBObject GetObject(OpenMode mode, bool openErased)
         {
@@ -60,7 +58,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public static bool operator !=(ObjectId a, ObjectId b) => !ReferenceEquals(a.obj, b.obj);
         public override bool Equals(object o) => o is ObjectId i && i == this;
         public override int GetHashCode() => obj == null ? 0 : obj.Handle.Value.GetHashCode();
-        public int CompareTo(ObjectId o) => Handle.Value.CompareTo(o.Handle.Value);
         public override string ToString() => "(" + (obj == null ? 0 : obj.Handle.Value) + ")";
     }
 
@@ -150,12 +147,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal TransactionManager(Database db) { this.db = db; }
         public Transaction StartTransaction() { var t = new Transaction(this); stack.Push(t); return t; }
         public Transaction StartOpenCloseTransaction() => StartTransaction();
-        public Transaction TopTransaction => stack.Count > 0 ? stack.Peek() : null;
-        public int NumberOfActiveTransactions => stack.Count;
         public DBObject GetObject(ObjectId id, OpenMode mode) => id.GetObject(mode);
         public DBObject GetObject(ObjectId id, OpenMode mode, bool openErased) => id.GetObject(mode, openErased);
         public void AddNewlyCreatedDBObject(DBObject o, bool add) { }
-        public void QueueForGraphicsFlush() { }
     }
 
     // Objects live in the drawing as soon as they are appended; a transaction only hands them out.
@@ -185,9 +179,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public ObjectId Id => ObjectId;
         public ObjectId OwnerId { get; internal set; }
         public bool IsErased { get; internal set; }
-        public bool IsWriteEnabled => true;
-        public bool IsReadEnabled => true;
-        public bool IsNewObject => false;
 
         // XData: setting replaces the data of each application named in the buffer (1001 starts an application's data).
         public ResultBuffer XData
@@ -230,7 +221,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public void Erase() { Erase(true); }
         public void Erase(bool erasing) { IsErased = erasing; }
         public void UpgradeOpen() { }
-        public void DowngradeOpen() { }
         public void Close() { }
         public void Dispose() { }
         public virtual object Clone()
@@ -252,20 +242,13 @@ namespace Autodesk.AutoCAD.DatabaseServices
     {
         string layer = "0";
         public string Layer { get => layer; set { layer = value; db?.EnsureLayer(value); } }
-        public ObjectId LayerId => db == null ? ObjectId.Null : db.LayerTable[layer];
         public AcColor Color { get; set; } = AcColor.FromColorIndex(Colors.ColorMethod.ByLayer, 256);
         public int ColorIndex { get => Color.ColorIndex; set => Color = AcColor.FromColorIndex(Colors.ColorMethod.ByAci, (short)value); }
-        public string Linetype { get; set; } = "ByLayer";
         public double LinetypeScale { get; set; } = 1.0;
-        public double LineWeight { get; set; }
         public Transparency Transparency { get; set; }
-        public bool Visible { get; set; } = true;
-        public ObjectId BlockId => OwnerId;
         public void SetDatabaseDefaults() { }
-        public void SetDatabaseDefaults(Database d) { }
-        public bool Highlighted { get; private set; }
-        public void Highlight() { Highlighted = true; }
-        public void Unhighlight() { Highlighted = false; }
+        public void Highlight() { }
+        public void Unhighlight() { }
         public virtual void TransformBy(Matrix3d m) { }
         public void IntersectWith(Entity other, Intersect mode, Point3dCollection points, IntPtr thisGsMarker, IntPtr otherGsMarker) { EntityIntersections.Find(this, other, mode, points); }
         public void IntersectWith(Entity other, Intersect mode, Point3dCollection points, long thisGsMarker, long otherGsMarker) { EntityIntersections.Find(this, other, mode, points); }

@@ -13,8 +13,6 @@ using AcColor = Autodesk.AutoCAD.Colors.Color;
 
 namespace Autodesk.AutoCAD.DatabaseServices
 {
-    public enum FileOpenMode { OpenForReadAndReadShare = 1, OpenForReadAndWriteNoShare = 2, OpenForReadAndAllShare = 3, OpenTryForReadShare = 4 }
-
     public partial class Database
     {
         internal readonly Dictionary<string, object> lisp = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
@@ -25,10 +23,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
         public static Database Open(string path)
         {
-            var db = new Database(); db.ReadDwgFile(path, FileOpenMode.OpenForReadAndAllShare, true, ""); return db;
+            var db = new Database(); db.ReadDwgFile(path); return db;
         }
-        public void ReadDwgFile(string path, FileOpenMode mode, bool allowCPConversion, string password) { ReadDwgFile(path, FileShare.Read, allowCPConversion, password); }
-        public void ReadDwgFile(string path, FileShare share, bool allowCPConversion, string password)
+        void ReadDwgFile(string path)
         {
             Filename = path;
             var j = JObject.Parse(File.ReadAllText(path));
@@ -109,6 +106,5 @@ namespace Autodesk.AutoCAD.DatabaseServices
             File.WriteAllText(path, j.ToString(Formatting.Indented));
             Filename = path;
         }
-        public void SaveAs(string path, bool bakAndRename, DwgVersion version, object security) { SaveAs(path, version); }
     }
 }

@@ -25,9 +25,8 @@ namespace Autodesk.AutoCAD.EditorInput
     public class PromptIntegerResult : PromptResult { public int Value { get; internal set; } }
     public class PromptDoubleResult : PromptResult { public double Value { get; internal set; } }
     public class PromptDistanceResult : PromptDoubleResult { }
-    public class PromptAngleResult : PromptDoubleResult { }
     public class PromptPointResult : PromptResult { public Point3d Value { get; internal set; } }
-    public class PromptEntityResult : PromptResult { public ObjectId ObjectId { get; internal set; } public Point3d PickedPoint { get; internal set; } }
+    public class PromptEntityResult : PromptResult { public ObjectId ObjectId { get; internal set; } }
     public class PromptSelectionResult : PromptResult { public SelectionSet Value { get; internal set; } }
 
     public class SelectedObject
@@ -44,14 +43,12 @@ namespace Autodesk.AutoCAD.EditorInput
         public ObjectId[] GetObjectIds() => ids.ToArray();
         public SelectedObject this[int i] => new SelectedObject(ids[i]);
         public IEnumerator GetEnumerator() => ids.Select(i => new SelectedObject(i)).GetEnumerator();
-        public static SelectionSet FromObjectIds(ObjectId[] ids) => new SelectionSet(ids);
     }
 
     public class SelectionFilter
     {
         internal readonly TypedValue[] list;
         public SelectionFilter(TypedValue[] value) { list = value ?? new TypedValue[0]; }
-        public TypedValue[] GetFilter() => list;
 
         // AND over the list, with -4 <AND AND> <OR OR> <NOT NOT> <XOR XOR> groups and relational operators before a value.
         internal bool Match(Entity e)
@@ -119,10 +116,8 @@ namespace Autodesk.AutoCAD.EditorInput
     {
         public string Message { get; set; }
         public bool AllowNone { get; set; }
-        public bool AppendKeywordsToMessage { get; set; }
         public KeywordCollection Keywords { get; } = new KeywordCollection();
         public PromptOptions(string message) { Message = message; }
-        public void SetMessageAndKeywords(string message, string keywords) { Message = message; foreach (var k in keywords.Split(' ')) if (k.Length > 0) Keywords.Add(k); }
     }
     public class Keyword { public string GlobalName { get; set; } public string LocalName { get; set; } public string DisplayName { get; set; } }
     public class KeywordCollection : IEnumerable
@@ -130,9 +125,6 @@ namespace Autodesk.AutoCAD.EditorInput
         internal readonly List<string> list = new List<string>();
         public string Default { get; set; }
         public void Add(string name) { list.Add(name); }
-        public void Add(string global, string local) { list.Add(global); }
-        public void Add(string global, string local, string display) { list.Add(global); }
-        public void Add(string global, string local, string display, bool visible, bool enabled) { list.Add(global); }
         public int Count => list.Count;
         public IEnumerator GetEnumerator() => list.Select(k => new Keyword { GlobalName = k, LocalName = k, DisplayName = k }).GetEnumerator();
         internal string Find(string s) => list.FirstOrDefault(k => k.Equals(s, StringComparison.OrdinalIgnoreCase)) ?? list.FirstOrDefault(k => s.Length > 0 && k.StartsWith(s, StringComparison.OrdinalIgnoreCase));
@@ -148,7 +140,6 @@ namespace Autodesk.AutoCAD.EditorInput
     public class PromptIntegerOptions : PromptNumericalOptions
     {
         int dv; public int DefaultValue { get => dv; set { dv = value; UseDefaultValue = true; } }
-        public int LowerLimit { get; set; } = int.MinValue; public int UpperLimit { get; set; } = int.MaxValue;
         public PromptIntegerOptions(string m) : base(m) { }
     }
     public class PromptDoubleOptions : PromptNumericalOptions
@@ -158,12 +149,10 @@ namespace Autodesk.AutoCAD.EditorInput
     }
     public class PromptDistanceOptions : PromptDoubleOptions
     {
-        public Point3d BasePoint { get; set; } public bool UseBasePoint { get; set; } public bool Only2d { get; set; }
         public PromptDistanceOptions(string m) : base(m) { }
     }
     public class PromptPointOptions : PromptOptions
     {
-        public Point3d BasePoint { get; set; } public bool UseBasePoint { get; set; } public bool UseDashedLine { get; set; }
         public PromptPointOptions(string m) : base(m) { }
     }
     public class PromptStringOptions : PromptOptions
@@ -176,13 +165,11 @@ namespace Autodesk.AutoCAD.EditorInput
     public class PromptKeywordOptions : PromptOptions
     {
         public PromptKeywordOptions(string m) : base(m) { }
-        public PromptKeywordOptions(string m, string globalKeywords) : base(m) { foreach (var k in globalKeywords.Split(' ')) if (k.Length > 0) Keywords.Add(k); }
     }
     public class PromptEntityOptions : PromptOptions
     {
         internal readonly List<(Type t, bool exact)> allowed = new List<(Type, bool)>();
         internal string reject = "";
-        public bool AllowObjectOnLockedLayer { get; set; }
         public PromptEntityOptions(string m) : base(m) { }
         public void SetRejectMessage(string m) { reject = m; }
         public void AddAllowedClass(Type t, bool exactMatch) { allowed.Add((t, exactMatch)); }
@@ -191,11 +178,7 @@ namespace Autodesk.AutoCAD.EditorInput
     public class PromptSelectionOptions
     {
         public string MessageForAdding { get; set; } = "Select objects: ";
-        public string MessageForRemoval { get; set; }
         public bool RejectObjectsFromNonCurrentSpace { get; set; }
-        public bool SingleOnly { get; set; }
-        public bool AllowDuplicates { get; set; }
-        public KeywordCollection Keywords { get; } = new KeywordCollection();
     }
 
     public class Editor
@@ -203,9 +186,7 @@ namespace Autodesk.AutoCAD.EditorInput
         readonly Document doc;
         SelectionSet implied;
         internal Editor(Document d) { doc = d; }
-        public Document Document => doc;
         public Matrix3d CurrentUserCoordinateSystem { get; set; } = Matrix3d.Identity;
-        public bool IsQuiescent => true;
 
         public void WriteMessage(string message) { Console.Write(message); }
         public void WriteMessage(string format, params object[] args) { Console.Write(args == null || args.Length == 0 ? format : string.Format(format, args)); }
@@ -227,7 +208,6 @@ namespace Autodesk.AutoCAD.EditorInput
             return new PromptResult(PromptStatus.OK, o.AllowSpaces ? s : s.Trim().Split(' ')[0]);
         }
 
-        public PromptResult GetKeywords(string message, params string[] keywords) { var o = new PromptKeywordOptions(message); foreach (var k in keywords) o.Keywords.Add(k); return GetKeywords(o); }
         public PromptResult GetKeywords(PromptKeywordOptions o)
         {
             while (true)
@@ -272,7 +252,6 @@ namespace Autodesk.AutoCAD.EditorInput
         public PromptDoubleResult GetDouble(PromptDoubleOptions o) => Number(o, ParseD, v => new PromptDoubleResult { Value = v }, o.DefaultValue);
         public PromptDistanceResult GetDistance(string message) => GetDistance(new PromptDistanceOptions(message));
         public PromptDistanceResult GetDistance(PromptDistanceOptions o) => Number(o, ParseD, v => new PromptDistanceResult { Value = v }, o.DefaultValue);
-        public PromptDoubleResult GetAngle(PromptAngleOptions o) => Number(o, ParseD, v => new PromptAngleResult { Value = v * Math.PI / 180 }, 0);
 
         internal static bool ParsePoint(string s, out Point3d p)
         {
@@ -293,7 +272,6 @@ namespace Autodesk.AutoCAD.EditorInput
                 Console.WriteLine("Point or option keyword required.");
             }
         }
-        public PromptPointResult GetCorner(PromptCornerOptions o) => GetPoint(o);
 
         DBObject ByHandle(string h)
         {
@@ -314,11 +292,9 @@ namespace Autodesk.AutoCAD.EditorInput
                 var e = ByHandle(parts[0]) as Entity;
                 if (e == null) { Console.WriteLine("Nothing selected."); continue; }
                 if (!o.Allows(e)) { Console.WriteLine(o.reject); continue; }
-                var pick = Point3d.Origin; if (parts.Length > 1) ParsePoint(parts[1], out pick);
-                return new PromptEntityResult { Status = PromptStatus.OK, ObjectId = e.ObjectId, PickedPoint = pick };
+                return new PromptEntityResult { Status = PromptStatus.OK, ObjectId = e.ObjectId };
             }
         }
-        public PromptNestedEntityResult GetNestedEntity(PromptNestedEntityOptions o) { var r = GetEntity(o); return new PromptNestedEntityResult { Status = r.Status, ObjectId = r.ObjectId, PickedPoint = r.PickedPoint }; }
 
         IEnumerable<Entity> Space => doc.Database.AllEntities();
         PromptSelectionResult Result(IEnumerable<Entity> ents)
@@ -347,21 +323,14 @@ namespace Autodesk.AutoCAD.EditorInput
             }
             else pick = t.Split(new[] { ' ', ',', ';' }, StringSplitOptions.RemoveEmptyEntries).Select(ByHandle).OfType<Entity>().Distinct();
             if (f != null) pick = pick.Where(f.Match);
-            if (o.SingleOnly) pick = pick.Take(1);
             return Result(pick.ToList());
         }
         public PromptSelectionResult SelectAll() => Result(Space.ToList());
         public PromptSelectionResult SelectAll(SelectionFilter f) => Result(Space.Where(e => f == null || f.Match(e)).ToList());
         public PromptSelectionResult SelectCrossingPolygon(Point3dCollection poly) => SelectCrossingPolygon(poly, null);
         public PromptSelectionResult SelectCrossingPolygon(Point3dCollection poly, SelectionFilter f) => Result(Space.Where(e => Geo.Crosses(e, poly) && (f == null || f.Match(e))).ToList());
-        public PromptSelectionResult SelectWindowPolygon(Point3dCollection poly) => SelectWindowPolygon(poly, null);
-        public PromptSelectionResult SelectWindowPolygon(Point3dCollection poly, SelectionFilter f) => Result(Space.Where(e => Geo.Inside(e, poly) && (f == null || f.Match(e))).ToList());
-        public PromptSelectionResult SelectFence(Point3dCollection fence) => SelectFence(fence, null);
-        public PromptSelectionResult SelectFence(Point3dCollection fence, SelectionFilter f) => Result(Space.Where(e => Geo.Fence(e, fence) && (f == null || f.Match(e))).ToList());
-        public PromptSelectionResult SelectLast() => Result(Space.Where(e => e.ObjectId == doc.Database.LastEntity).ToList());
         public PromptSelectionResult SelectImplied() => implied == null || implied.Count == 0 ? new PromptSelectionResult { Status = PromptStatus.Error } : new PromptSelectionResult { Status = PromptStatus.OK, Value = implied };
         public void SetImpliedSelection(SelectionSet s) { implied = s; if (s != null) Console.WriteLine("(" + s.Count + " objects selected)"); }
-        public void SetImpliedSelection(ObjectId[] ids) { SetImpliedSelection(new SelectionSet(ids)); }
 
         ViewTableRecord view = new ViewTableRecord();
         public ViewTableRecord GetCurrentView() => view;
@@ -370,14 +339,8 @@ namespace Autodesk.AutoCAD.EditorInput
         public void UpdateScreen() { }
         public void UpdateTiledViewportsFromDatabase() { }
         public void UpdateTiledViewportsInDatabase() { }
-        public void ZoomExtents() { }
-        public object Command(params object[] args) { AcadHost.Queue(string.Join(" ", args)); return null; }
     }
 
-    public class PromptAngleOptions : PromptDoubleOptions { public PromptAngleOptions(string m) : base(m) { } }
-    public class PromptCornerOptions : PromptPointOptions { public PromptCornerOptions(string m, Point3d basePoint) : base(m) { BasePoint = basePoint; } }
-    public class PromptNestedEntityOptions : PromptEntityOptions { public PromptNestedEntityOptions(string m) : base(m) { } }
-    public class PromptNestedEntityResult : PromptEntityResult { }
 
     // Plan-view geometry tests for polygon selections.
     internal static class Geo

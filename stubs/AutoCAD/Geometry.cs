@@ -17,7 +17,6 @@ namespace Autodesk.AutoCAD.Geometry
         public static bool operator !=(Point2d a, Point2d b) => !(a == b);
         public static Point2d operator +(Point2d a, Vector2d v) => new Point2d(a.X + v.X, a.Y + v.Y);
         public static Vector2d operator -(Point2d a, Point2d b) => new Vector2d(a.X - b.X, a.Y - b.Y);
-        public bool IsEqualTo(Point2d p) => GetDistanceTo(p) < 1e-10;
         public override bool Equals(object o) => o is Point2d p && p == this;
         public override int GetHashCode() => X.GetHashCode() ^ Y.GetHashCode();
         public override string ToString() => "(" + X + "," + Y + ")";
@@ -34,7 +33,6 @@ namespace Autodesk.AutoCAD.Geometry
             double a = Math.Abs(Math.Atan2(X * v.Y - Y * v.X, X * v.X + Y * v.Y));
             return a;
         }
-        public Vector2d GetNormal() { double l = Length; return new Vector2d(X / l, Y / l); }
         public static Vector2d operator *(Vector2d v, double d) => new Vector2d(v.X * d, v.Y * d);
     }
 
@@ -42,29 +40,23 @@ namespace Autodesk.AutoCAD.Geometry
     {
         public double X, Y, Z;
         public Vector3d(double x, double y, double z) { X = x; Y = y; Z = z; }
-        public static Vector3d XAxis => new Vector3d(1, 0, 0);
-        public static Vector3d YAxis => new Vector3d(0, 1, 0);
-        public static Vector3d ZAxis => new Vector3d(0, 0, 1);
+        internal static Vector3d ZAxis => new Vector3d(0, 0, 1);
         public double Length => Math.Sqrt(X * X + Y * Y + Z * Z);
-        public Vector3d GetNormal() { double l = Length; return new Vector3d(X / l, Y / l, Z / l); }
+        internal Vector3d GetNormal() { double l = Length; return new Vector3d(X / l, Y / l, Z / l); }
         public static Vector3d operator *(Vector3d v, double d) => new Vector3d(v.X * d, v.Y * d, v.Z * d);
         public static Vector3d operator -(Vector3d v) => new Vector3d(-v.X, -v.Y, -v.Z);
-        public Vector3d TransformBy(Matrix3d m) { var p = new Point3d(X, Y, Z).TransformBy(m) - new Point3d(0, 0, 0).TransformBy(m); return p; }
     }
 
     public struct Point3d
     {
         public double X, Y, Z;
         public Point3d(double x, double y, double z) { X = x; Y = y; Z = z; }
-        public Point3d(double[] c) { X = c[0]; Y = c[1]; Z = c.Length > 2 ? c[2] : 0; }
         public static Point3d Origin => new Point3d(0, 0, 0);
         public double this[int i] => i == 0 ? X : i == 1 ? Y : Z;
         public double Coordinate(int i) => this[i];
         public double DistanceTo(Point3d p) => Math.Sqrt((p.X - X) * (p.X - X) + (p.Y - Y) * (p.Y - Y) + (p.Z - Z) * (p.Z - Z));
-        public Point2d Convert2d() => new Point2d(X, Y);
+        internal Point2d Convert2d() => new Point2d(X, Y);
         public Point3d TransformBy(Matrix3d m) => m.Apply(this);
-        public Vector3d GetVectorTo(Point3d p) => p - this;
-        public bool IsEqualTo(Point3d p) => DistanceTo(p) < 1e-10;
         public static Vector3d operator -(Point3d a, Point3d b) => new Vector3d(a.X - b.X, a.Y - b.Y, a.Z - b.Z);
         public static Point3d operator +(Point3d a, Vector3d v) => new Point3d(a.X + v.X, a.Y + v.Y, a.Z + v.Z);
         public static Point3d operator -(Point3d a, Vector3d v) => new Point3d(a.X - v.X, a.Y - v.Y, a.Z - v.Z);
@@ -95,7 +87,7 @@ namespace Autodesk.AutoCAD.Geometry
             return new Point3d(a[0] * p.X + a[1] * p.Y + a[2] * p.Z + a[3], a[4] * p.X + a[5] * p.Y + a[6] * p.Z + a[7], a[8] * p.X + a[9] * p.Y + a[10] * p.Z + a[11]);
         }
         public static Matrix3d Displacement(Vector3d v) => new Matrix3d(new double[] { 1, 0, 0, v.X, 0, 1, 0, v.Y, 0, 0, 1, v.Z, 0, 0, 0, 1 });
-        public static Matrix3d Scaling(double s, Point3d c) => new Matrix3d(new double[] { s, 0, 0, c.X * (1 - s), 0, s, 0, c.Y * (1 - s), 0, 0, s, c.Z * (1 - s), 0, 0, 0, 1 });
+        internal static Matrix3d Scaling(double s, Point3d c) => new Matrix3d(new double[] { s, 0, 0, c.X * (1 - s), 0, s, 0, c.Y * (1 - s), 0, 0, s, c.Z * (1 - s), 0, 0, 0, 1 });
         public static Matrix3d Rotation(double ang, Vector3d axis, Point3d c)
         {
             // rotation about an axis through c (Rodrigues)
@@ -146,11 +138,5 @@ namespace Autodesk.AutoCAD.Geometry
     {
         public Point3dCollection() { }
         public Point3dCollection(Point3d[] a) : base(a) { }
-    }
-
-    public class Tolerance
-    {
-        public static Tolerance Global => new Tolerance();
-        public double EqualPoint => 1e-10;
     }
 }

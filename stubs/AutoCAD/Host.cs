@@ -52,7 +52,7 @@ namespace AcadStandIn
         public static Document Open(string path)
         {
             if (!File.Exists(path)) { var n = New(); n.Database.Filename = path; return n; }
-            return AcApp.DocumentManager.Open(path, false);
+            return AcApp.DocumentManager.Open(path);
         }
 
         public static void Answer(params string[] lines) { foreach (var l in lines) answers.Enqueue(l); }
@@ -109,7 +109,7 @@ namespace AcadStandIn
                 case "QSAVE": Document.Database.SaveAs(Document.Database.Filename, DwgVersion.Current); return true;
                 case "SELECT":
                     var ids = (arg ?? "").Split(new[] { ' ', ',' }, StringSplitOptions.RemoveEmptyEntries).Select(h => Document.Database.GetObjectId(false, new Handle(Convert.ToInt64(h, 16)), 0)).ToArray();
-                    Document.Editor.SetImpliedSelection(ids); return true;
+                    Document.Editor.SetImpliedSelection(new Autodesk.AutoCAD.EditorInput.SelectionSet(ids)); return true;
             }
             if (!commands.TryGetValue(cmd, out var m)) { Console.WriteLine("Unknown command \"" + cmd.ToUpperInvariant() + "\".  Press F1 for help."); return false; }
             try

@@ -23,7 +23,7 @@ namespace Autodesk.Gis.Map.Utilities
         public string StrValue { get; private set; } = "";
         public Point3d Point { get; private set; }
         public MapValue() { }
-        public MapValue(Constants.DataType t) { Type = t; }
+        internal MapValue(Constants.DataType t) { Type = t; }
         public MapValue Assign(int v) { Type = Constants.DataType.Integer; Int32Value = v; return this; }
         public MapValue Assign(double v) { Type = Constants.DataType.Real; DoubleValue = v; return this; }
         public MapValue Assign(string v) { Type = Constants.DataType.Character; StrValue = v; return this; }
@@ -52,15 +52,12 @@ namespace Autodesk.Gis.Map.ObjectData
         public string Name { get; set; } = "";
         public string Description { get; set; } = "";
         public Constants.DataType Type { get; set; } = Constants.DataType.Character;
-        public static FieldDefinition Create(string name, string description, Constants.DataType type) => new FieldDefinition { Name = name, Description = description, Type = type };
     }
     public class FieldDefinitions : IEnumerable
     {
         internal readonly List<FieldDefinition> list = new List<FieldDefinition>();
         public int Count => list.Count;
         public FieldDefinition this[int i] => list[i];
-        public FieldDefinition AddColumn(FieldDefinition f, int index) { list.Insert(Math.Min(index, list.Count), f); return f; }
-        public static FieldDefinitions Create() => new FieldDefinitions();
         public IEnumerator GetEnumerator() => list.GetEnumerator();
     }
 
@@ -97,8 +94,6 @@ namespace Autodesk.Gis.Map.ObjectData
             foreach (var f in FieldDefinitions.list) r.values.Add(new MapValue(f.Type));
         }
         public void AddRecord(Record r, ObjectId id) { r.TableName = Name; r.owner = id.Handle.Value; records.Add(r); }
-        public Records GetObjectTableRecords(uint context, ObjectId id, Constants.OpenMode mode, bool openErased) =>
-            new Records(records.Where(r => r.owner == id.Handle.Value).ToList());
     }
 
     // The Object Data tables of a drawing.
@@ -106,10 +101,7 @@ namespace Autodesk.Gis.Map.ObjectData
     {
         internal readonly List<Table> list = new List<Table>();
         public int TablesCount => list.Count;
-        public Table this[string name] { get { var t = list.FirstOrDefault(x => x.Name.Equals(name, StringComparison.OrdinalIgnoreCase)); if (t == null) throw new MapException("Table " + name + " not found"); return t; } }
-        public bool IsTableDefined(string name) => list.Any(x => x.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
-        public IList<string> GetTableNames() => list.Select(x => x.Name).ToList();
-        public void Add(string name, FieldDefinitions defs, string description, bool xdata) { list.Add(new Table { Name = name, FieldDefinitions = defs, Description = description }); }
+        public Table this[string name] { get { var t = list.FirstOrDefault(x => x.Name.Equals(name, StringComparison.OrdinalIgnoreCase)); if (t == null) throw new KeyNotFoundException("Table " + name + " not found"); return t; } }
         public Records GetObjectRecords(uint context, ObjectId id, Constants.OpenMode mode, bool openErased) =>
             new Records(list.SelectMany(t => t.records.Where(r => r.owner == id.Handle.Value)).ToList());
 
@@ -139,7 +131,6 @@ namespace Autodesk.Gis.Map.ObjectData
 
 namespace Autodesk.Gis.Map
 {
-    public class MapException : System.Exception { public int ErrorCode { get; } public MapException(string m) : base(m) { } }
     public class MapImportExportException : System.Exception { public int ErrorCode { get; } public MapImportExportException(string m) : base(m) { } }
 
     public class ProjectModel

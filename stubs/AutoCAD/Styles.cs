@@ -9,9 +9,9 @@ using AcColor = Autodesk.AutoCAD.Colors.Color;
 namespace Autodesk.Civil.DatabaseServices.Styles
 {
     public enum SurfaceDisplayStyleType { Points = 0, Triangles = 1, Border = 2, Boundary = 2, MajorContour = 3, MinorContour = 4, UserContours = 5, Gridded = 6, Directions = 7, Elevations = 8, Slopes = 9, SlopeArrows = 10, Watersheds = 11 }
-    public enum ContourSmoothingType { AddVertices = 1, SplineCurve = 2 }
-    public enum ColorSchemeType { Rainbow = 0, RedToBlue = 1, Black = 40, Land = 2 }
-    public enum SurfaceDisplay3dType { UseSurfaceElevation = 0, FlattenToElevation = 1, Exaggerate = 2 }
+    public enum ContourSmoothingType { AddVertices = 1 }
+    public enum ColorSchemeType { RedToBlue = 1, Black = 40 }
+    public enum SurfaceDisplay3dType { FlattenToElevation = 1 }
 
     public class DisplayStyle
     {
@@ -19,7 +19,6 @@ namespace Autodesk.Civil.DatabaseServices.Styles
         public AcColor Color { get; set; } = AcColor.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByAci, 7);
         public string Layer { get; set; } = "0";
         public double LinetypeScale { get; set; } = 1;
-        public string Linetype { get; set; } = "ByLayer";
     }
     public class ContourStyle
     {
@@ -38,8 +37,6 @@ namespace Autodesk.Civil.DatabaseServices.Styles
         public double PrimaryGridInterval { get; set; } = 10; public double SecondaryGridInterval { get; set; } = 10;
         public SurfaceDisplay3dType DisplayMode { get; set; } public double FlattenToElevationBy { get; set; }
     }
-    public class ElevationStyle { public ColorSchemeType ColorScheme { get; set; } }
-    public class SlopeStyle { public ColorSchemeType ColorScheme { get; set; } }
 
     public class SurfaceStyle : DBObject
     {
@@ -50,8 +47,6 @@ namespace Autodesk.Civil.DatabaseServices.Styles
         public BoundaryStyle BoundaryStyle { get; } = new BoundaryStyle();
         public SlopeArrowStyle SlopeArrowStyle { get; } = new SlopeArrowStyle();
         public GridStyle GridStyle { get; } = new GridStyle();
-        public ElevationStyle ElevationStyle { get; } = new ElevationStyle();
-        public SlopeStyle SlopeStyle { get; } = new SlopeStyle();
         static DisplayStyle Get(Dictionary<SurfaceDisplayStyleType, DisplayStyle> d, SurfaceDisplayStyleType t) { if (!d.TryGetValue(t, out var s)) d[t] = s = new DisplayStyle(); return s; }
         public DisplayStyle GetDisplayStylePlan(SurfaceDisplayStyleType t) => Get(plan, t);
         public DisplayStyle GetDisplayStyleModel(SurfaceDisplayStyleType t) => Get(model, t);

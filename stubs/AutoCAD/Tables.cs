@@ -30,11 +30,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     public class LayerTable : SymbolTable { }
     public class RegAppTable : SymbolTable { }
     public class BlockTable : SymbolTable { }
-    public class TextStyleTable : SymbolTable { }
-    public class LinetypeTable : SymbolTable { }
     public class RegAppTableRecord : SymbolTableRecord { }
-    public class TextStyleTableRecord : SymbolTableRecord { }
-    public class LinetypeTableRecord : SymbolTableRecord { }
     public class TableStyle : DBObject { public string Name { get; set; } = "Standard"; }
 
     public class LayerTableRecord : SymbolTableRecord
@@ -43,10 +39,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsOff { get; set; }
         public bool IsFrozen { get; set; }
         public bool IsLocked { get; set; }
-        public bool IsPlottable { get; set; } = true;
-        public bool IsHidden { get; set; }
-        public ObjectId LinetypeObjectId { get; set; }
-        public Transparency Transparency { get; set; }
     }
 
     public class BlockTableRecord : SymbolTableRecord, IEnumerable
@@ -56,10 +48,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal readonly List<Entity> entities = new List<Entity>();
         internal IEnumerable<Entity> Entities => entities.Where(e => !e.IsErased);
         public Point3d Origin { get; set; }
-        public bool IsLayout => Name.StartsWith("*");
+        internal bool IsLayout => Name.StartsWith("*");
         public bool HasAttributeDefinitions => Entities.Any(e => e is AttributeDefinition);
-        public bool IsAnonymous => Name.StartsWith("*U");
-        public string Comments { get; set; } = "";
         public ObjectId AppendEntity(Entity e)
         {
             entities.Add(e);
@@ -68,8 +58,6 @@ namespace Autodesk.AutoCAD.DatabaseServices
             return e.ObjectId;
         }
         public IEnumerator GetEnumerator() => Entities.Select(e => (object)e.ObjectId).ToList().GetEnumerator();
-        public ObjectIdCollection GetBlockReferenceIds(bool directOnly, bool includeErased) =>
-            new ObjectIdCollection(db.AllEntities().OfType<BlockReference>().Where(b => b.BlockTableRecord == ObjectId).Select(b => b.ObjectId).ToArray());
     }
 
     public partial class Database : IDisposable
@@ -78,14 +66,12 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal long handSeed = 1;
         internal Entity lastEntity;
         internal readonly Dictionary<string, object> sysvars = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
-        public LayerTable LayerTable { get; }
-        public BlockTable BlockTable { get; }
-        public RegAppTable RegAppTable { get; }
-        public TextStyleTable TextStyleTable { get; }
-        public LinetypeTable LinetypeTable { get; }
+        internal LayerTable LayerTable { get; }
+        internal BlockTable BlockTable { get; }
+        internal RegAppTable RegAppTable { get; }
         internal BlockTableRecord Model { get; }
         internal TableStyle tableStyle;
-        public string Filename { get; internal set; } = "";
+        internal string Filename { get; set; } = "";
 
         public Database() : this(true, false) { }
         public Database(bool buildDefaultDrawing, bool noDocument)
@@ -94,12 +80,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
             LayerTable = new LayerTable(); Add(LayerTable, ObjectId.Null);
             BlockTable = new BlockTable(); Add(BlockTable, ObjectId.Null);
             RegAppTable = new RegAppTable(); Add(RegAppTable, ObjectId.Null);
-            TextStyleTable = new TextStyleTable(); Add(TextStyleTable, ObjectId.Null);
-            LinetypeTable = new LinetypeTable(); Add(LinetypeTable, ObjectId.Null);
             LayerTable.Add(new LayerTableRecord { Name = "0" });
             RegAppTable.Add(new RegAppTableRecord { Name = "ACAD" });
-            TextStyleTable.Add(new TextStyleTableRecord { Name = "Standard" });
-            LinetypeTable.Add(new LinetypeTableRecord { Name = "Continuous" });
             Model = new BlockTableRecord { Name = BlockTableRecord.ModelSpace }; BlockTable.Add(Model);
             BlockTable.Add(new BlockTableRecord { Name = BlockTableRecord.PaperSpace });
             tableStyle = new TableStyle(); Add(tableStyle, ObjectId.Null);
@@ -130,12 +112,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public ObjectId BlockTableId => BlockTable.ObjectId;
         public ObjectId LayerTableId => LayerTable.ObjectId;
         public ObjectId RegAppTableId => RegAppTable.ObjectId;
-        public ObjectId TextStyleTableId => TextStyleTable.ObjectId;
-        public ObjectId LinetypeTableId => LinetypeTable.ObjectId;
         public ObjectId CurrentSpaceId => Model.ObjectId;
         public ObjectId Tablestyle => tableStyle.ObjectId;
-        public ObjectId Clayer { get => LayerTable[(string)Sys("CLAYER", "0")]; set { sysvars["CLAYER"] = ((LayerTableRecord)value.GetObject(OpenMode.ForRead)).Name; } }
-        public ObjectId Textstyle => TextStyleTable["Standard"];
         public int Pdmode { get => Convert.ToInt32(Sys("PDMODE", 0)); set => sysvars["PDMODE"] = value; }
         public double Pdsize { get => Convert.ToDouble(Sys("PDSIZE", 0.0)); set => sysvars["PDSIZE"] = value; }
         public bool TileMode { get => Convert.ToBoolean(Sys("TILEMODE", true)); set => sysvars["TILEMODE"] = value; }
@@ -145,14 +123,12 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public Point3d Extmax => Ext.MaxPoint;
         public Point3d Pextmin => Ext.MinPoint;
         public Point3d Pextmax => Ext.MaxPoint;
-        public void UpdateExt(bool b) { }
 
         public ObjectId GetObjectId(bool createIfNotFound, Handle h, int identifier)
         {
             if (objects.TryGetValue(h.Value, out var o)) return o.ObjectId;
             throw new Exception(ErrorStatus.KeyNotFound, "eUnknownHandle");
         }
-        public bool TryGetObjectId(Handle h, out ObjectId id) { id = objects.TryGetValue(h.Value, out var o) ? o.ObjectId : ObjectId.Null; return !id.IsNull; }
         public void Dispose() { }
     }
 }
