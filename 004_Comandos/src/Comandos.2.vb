@@ -153,12 +153,12 @@ Public Sub AgkAcAg()
     Public Sub TaxasVariaveis()
         ' The shared point list is cleared first so points from a previous dialog do not reach
         ' ModeloTX.
-        TxVar.AGK_TXVAR_POINTS.Clear()
+        TxVar.DORLATIA_TXVAR_POINTS.Clear()
         Dim tela As New TxVar()
         tela.ShowDialog()
         ' ModeloTX runs only when the dialog closes with OK.
         If tela.DialogResult = System.Windows.Forms.DialogResult.OK Then
-            ModeloTX(TxVar.AGK_TXVAR_POINTS)
+            tela.ModeloTXVAR(TxVar.DORLATIA_TXVAR_POINTS)
         End If
 
     End Sub

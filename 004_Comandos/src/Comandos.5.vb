@@ -106,7 +106,7 @@ Partial Public Class Comandos
                             Dim listpt As New List(Of Point3d)
                             Dim difdist As Double
                             Dim ang As Double
-                            ptatu = tr.GetObject(SSet(i).ObjectId, OpenMode.ForRead)
+                            ptatu = tr.GetObject(SSet(i).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                             If i > 0 Then
 
                                 ' Plain 2D distance, ignoring Z. For example, (0,0) to (3,4) gives
@@ -363,7 +363,7 @@ Partial Public Class Comandos
                             ' filter already limits the selection to that type, and TryCast checks
                             ' again.
                             If item.ObjectClass.Name.Equals("AcDbPolyline") Then
-                                Dim poly As Polyline = TryCast(tr.GetObject(item, OpenMode.ForRead), Polyline)
+                                Dim poly As Polyline = TryCast(tr.GetObject(item, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Polyline)
                                 If poly IsNot Nothing Then
                                     Dim pos As Double = 0
                                     Dim lispoint As New List(Of Point3d)
