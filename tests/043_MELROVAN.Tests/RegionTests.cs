@@ -72,6 +72,28 @@ namespace MELROVAN.Tests
         }
 
         [Fact]
+        public void ClassifyFromObjectData_k6478741_D()
+        {
+            // a drawing written by hand in the stand-in's file format, with a Map 3D Object Data table on the outline
+            var dir = Acad.Dir();
+            File.WriteAllText(Path.Combine(dir, "od.dwj"), @"{
+  ""layers"": [ { ""name"": ""CAMPOS"", ""color"": ""aci:3"" } ],
+  ""entities"": [
+    { ""type"": ""Polyline"", ""handle"": ""2A"", ""layer"": ""CAMPOS"", ""color"": ""aci:256"", ""closed"": true,
+      ""vertices"": [ [0, 0], [100, 0], [100, 50], [0, 50] ] }
+  ],
+  ""odtables"": [
+    { ""name"": ""TALHOES"", ""fields"": [ { ""name"": ""CLIENTE"", ""type"": ""Character"" }, { ""name"": ""FAZENDA"", ""type"": ""Character"" },
+        { ""name"": ""TALHAO"", ""type"": ""Integer"" }, { ""name"": ""AREA"", ""type"": ""Real"" } ],
+      ""records"": [ { ""handle"": ""2A"", ""values"": [ [3, ""JOSE""], [3, ""BOA VISTA""], [1, 12], [2, 5.0] ] } ] }
+  ]
+}");
+            var output = Acad.Run(dir, "od.dwj", "ODL k6478741", "2A\n2A\nD|-1|0|0|1|2|3|0|0|0|0|1\n");
+            var back = Acad.All<Polyline>(Acad.Load(dir, "od.dwj")).Single();
+            Assert.StartsWith("JOSE#BOA VISTA#12#", Acad.XString(back, "AGKEXPORT"));
+        }
+
+        [Fact]
         public void ObjectDataList_ODL_RunsWithoutChange()
         {
             var dir = Acad.Dir();
