@@ -261,11 +261,11 @@ namespace ShapeCleaner
 
                 if (ckbFiltra.Checked)
                 {
-                    status.Text = I18n.TXT("@SHP_CLEAN_status_Processando") + ": " + string.Format("{0,0:N0}", recno) + " " + I18n.TXT("@SHP_CLEAN_status_De") + " " + string.Format("{0,0:N0}", contTotal) + ". " + I18n.TXT("@SHP_CLEAN_status_Filtrados") + ": " + string.Format("{0,0:N0}", contFiltros) + ". " + I18n.TXT("@SHP_CLEAN_status_Apagados") + ": " + string.Format("{0,0:N0}", contFiltrosApagar);
+                    this.Invoke(new Action(() => status.Text = I18n.TXT("@SHP_CLEAN_status_Processando") + ": " + string.Format("{0,0:N0}", recno) + " " + I18n.TXT("@SHP_CLEAN_status_De") + " " + string.Format("{0,0:N0}", contTotal) + ". " + I18n.TXT("@SHP_CLEAN_status_Filtrados") + ": " + string.Format("{0,0:N0}", contFiltros) + ". " + I18n.TXT("@SHP_CLEAN_status_Apagados") + ": " + string.Format("{0,0:N0}", contFiltrosApagar)));
                 }
                 else
                 {
-                    status.Text = I18n.TXT("@SHP_CLEAN_status_Processando") + ": " + string.Format("{0,0:N0}", recno) + " " + I18n.TXT("@SHP_CLEAN_status_De") + " " + string.Format("{0,0:N0}", contTotal) + ". " + I18n.TXT("@SHP_CLEAN_status_Apagados") + ": " + string.Format("{0,0:N0}", contFiltrosApagar);
+                    this.Invoke(new Action(() => status.Text = I18n.TXT("@SHP_CLEAN_status_Processando") + ": " + string.Format("{0,0:N0}", recno) + " " + I18n.TXT("@SHP_CLEAN_status_De") + " " + string.Format("{0,0:N0}", contTotal) + ". " + I18n.TXT("@SHP_CLEAN_status_Apagados") + ": " + string.Format("{0,0:N0}", contFiltrosApagar)));
                 }
 
                 pbrImport.Invoke(
@@ -643,7 +643,7 @@ namespace ShapeCleaner
                 shp_saida = shp_entrada.Substring(0, shp_entrada.Length - 4) + "_" + sufiPara + ".shp";
                 FileInfo info = new FileInfo(shp_saida);
 
-                status.Text = I18n.TXT("@SHP_CLEAN_status_SalvaShape") + ": \"" + info.Name + "\"";
+                this.Invoke(new Action(() => status.Text = I18n.TXT("@SHP_CLEAN_status_SalvaShape") + ": \"" + info.Name + "\""));
 
                 fs.SaveAs(shp_saida, true);
 
@@ -656,7 +656,7 @@ namespace ShapeCleaner
                         shp_saida = shp_entrada.Substring(0, shp_entrada.Length - 4) + "_" + sufiPara + ".shp";
                         info = new FileInfo(shp_saida);
 
-                        status.Text = I18n.TXT("@SHP_CLEAN_status_SalvaShape") + ": \"" + info.Name + "\"";
+                        this.Invoke(new Action(() => status.Text = I18n.TXT("@SHP_CLEAN_status_SalvaShape") + ": \"" + info.Name + "\""));
 
                         fsf.SaveAs(shp_saida, true);
                     }
@@ -673,7 +673,7 @@ namespace ShapeCleaner
                     shp_saida = shp_entrada.Substring(0, shp_entrada.Length - 4) + "_" + sufiPara + ".shp";
                     info = new FileInfo(shp_saida);
 
-                    status.Text = I18n.TXT("@SHP_CLEAN_status_SalvaShape") + ": \"" + info.Name + "\"";
+                    this.Invoke(new Action(() => status.Text = I18n.TXT("@SHP_CLEAN_status_SalvaShape") + ": \"" + info.Name + "\""));
 
                     fsrem.SaveAs(shp_saida, true);
                 }
@@ -786,7 +786,7 @@ namespace ShapeCleaner
 
             if (_fs_ori.GetColumn(campo).DataType == typeof(Double))
             {
-                status.Text = I18n.TXT("@SHP_CLEAN_status_Carregando");
+                this.Invoke(new Action(() => status.Text = I18n.TXT("@SHP_CLEAN_status_Carregando")));
                 var lista = ExtraiValores(campo, worker, e);
                 // A null list means the read was cancelled, so the range boxes are left untouched.
                 if (lista != null)
@@ -814,7 +814,7 @@ namespace ShapeCleaner
                         })
                     );
                 }
-                status.Text = I18n.TXT("@SHP_CLEAN_status_Carregado");
+                this.Invoke(new Action(() => status.Text = I18n.TXT("@SHP_CLEAN_status_Carregado")));
             }
             else
             {
@@ -840,7 +840,7 @@ namespace ShapeCleaner
                         ckbFiltra.Checked = false;
                     })
                 );
-                status.Text = I18n.TXT("@SHP_CLEAN_status_CampoTexto");
+                this.Invoke(new Action(() => status.Text = I18n.TXT("@SHP_CLEAN_status_CampoTexto")));
             }
 
             Botoes(Processamento.CARREGADO);
@@ -891,7 +891,7 @@ namespace ShapeCleaner
             string shp_saida = ProcessaSHP(shp_entrada, worker, e);
             if (shp_saida != null)
             {
-                status.Text = shp_saida;
+                this.Invoke(new Action(() => status.Text = shp_saida));
             }
             Botoes(Processamento.LIBERADO);
         }

@@ -123,6 +123,7 @@ namespace DotSpatial.Data
                 item.DataRow = row;
             }
             item.ParentFeatureSet = _parent;
+            _parent._envelopes = null;
             base.InsertItem(index, item);
         }
 
@@ -130,6 +131,7 @@ namespace DotSpatial.Data
         {
             DataRow row = this[index].DataRow;
             if (row != null && row.Table == _parent.DataTable) _parent.DataTable.Rows.Remove(row);
+            _parent._envelopes = null;
             base.RemoveItem(index);
         }
 
@@ -298,13 +300,17 @@ namespace DotSpatial.Data
 
         public IFeature GetFeature(int index) { return _features[index]; }
 
+        internal List<Nts.Envelope> _envelopes;
+
         /// <summary>Indices of the features whose envelope touches the region.</summary>
         public List<int> SelectIndices(Extent region)
         {
+            if (_envelopes == null || _envelopes.Count != _features.Count)
+                _envelopes = _features.Select(f => f.BasicGeometry == null ? new Nts.Envelope() : FeatureExt.ToNts(f).EnvelopeInternal).ToList();
             var env = region.ToEnvelope();
             var result = new List<int>();
-            for (int i = 0; i < _features.Count; i++)
-                if (FeatureExt.ToNts(_features[i]).EnvelopeInternal.Intersects(env)) result.Add(i);
+            for (int i = 0; i < _envelopes.Count; i++)
+                if (_envelopes[i].Intersects(env)) result.Add(i);
             return result;
         }
 
@@ -369,6 +375,7 @@ namespace DotSpatial.Data
             if (coords.Count > 0) DotSpatial.Projections.Reproject.ReprojectPoints(xy, null, Projection, targetProjection, 0, coords.Count);
             for (int i = 0; i < coords.Count; i++) { coords[i].X = xy[2 * i]; coords[i].Y = xy[2 * i + 1]; }
             Projection = targetProjection;
+            _envelopes = null;
         }
 
         /// <summary>Attributes are read with the shapes, so there is nothing left to fill.</summary>

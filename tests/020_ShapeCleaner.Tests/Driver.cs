@@ -32,6 +32,7 @@ namespace ShapeCleaner.Tests
                 switch (step++)
                 {
                     case 0:
+                        Field<BackgroundWorker>(form, "bgw").RunWorkerCompleted += (o, a) => { if (a.Error != null) Console.WriteLine("ERROR " + a.Error.GetType().Name + ": " + a.Error.Message + " " + a.Error.StackTrace); };
                         string shp = Environment.GetEnvironmentVariable("SC_SHP");
                         form.GetType().GetField("_shapefile", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(form, shp);
                         form.GetType().GetMethod("BuscaAttList", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(form, new object[] { shp });

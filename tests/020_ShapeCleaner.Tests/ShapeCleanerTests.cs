@@ -115,6 +115,24 @@ namespace ShapeCleaner.Tests
         }
 
         [Fact]
+        public void AFileOfThousandsOfPointsIsProcessedToTheEnd()
+        {
+            var fs = new FeatureSet(FeatureType.Point);
+            fs.DataTable.Columns.Add("NOME", typeof(string));
+            for (int i = 0; i < 3000; i++) fs.AddFeature(new Point(i % 60, i / 60)).DataRow["NOME"] = "p" + i;
+            for (int i = 0; i < 10; i++) fs.AddFeature(new Point(i, 0)).DataRow["NOME"] = "copy" + i;
+            string shp = Path.Combine(work, "muitos.shp");
+            fs.SaveAs(shp, true);
+
+            string output = Run(new Dictionary<string, string> { ["SC_SHP"] = shp, ["SC_FIELD"] = "NOME" });
+
+            Assert.Contains("STATUS Finalizado", output);
+            IFeatureSet clean = FeatureSet.Open(Path.Combine(work, "muitos_limpo.shp"));
+            Assert.Equal(3000, clean.Features.Count);
+            Assert.DoesNotContain(Names(clean), n => n.StartsWith("copy"));
+        }
+
+        [Fact]
         public void CopiesOfAPolygonAreRemovedAndHolesKept()
         {
             var fs = new FeatureSet(FeatureType.Polygon);
