@@ -143,7 +143,9 @@ namespace GarraTix.Models
                     var products = op.ProductIds.Select(p => _catalog.Products.FirstOrDefault(x => x.Id.ReferenceId == p)).Where(p => p != null).ToList();
                     var records = op.GetSpatialRecords().ToList();
                     DateTime date = records.Count > 0 ? records[0].Timestamp : DateTime.MinValue;
-                    string product = products.Count > 0 ? products[0].Description : null;
+                    // Named as ExtraiDadosOperacaoISOXML names the points' product: the description, else the crop of a variety.
+                    string product = products.Select(p => p.Description ?? (p is AgGateway.ADAPT.ApplicationDataModel.Products.CropVarietyProduct v
+                        ? _catalog.Crops.FirstOrDefault(c => c.Id.ReferenceId == v.CropId)?.Name : null)).FirstOrDefault(n => n != null) ?? "";
                     ids.OPERACOES.Add(new OperacaoCampo(NomeAmigavel(op.OperationType.ToString()), log.Description ?? "", product,
                         op.ProductIds.Select(p => (int?)p).ToList(), date, new List<LoggedData> { log }, new List<OperationData> { op }, records.Count));
                 }
@@ -167,6 +169,7 @@ namespace GarraTix.Models
 
             if (ids.LIMITES != null && item.StartsWith(NomeAmigavel("Boundary")))
             {
+                if (!Check(ids.LIMITES.SpatialData.Polygons.FirstOrDefault()?.ExteriorRing.Points.FirstOrDefault())) return (false, new Featureset(Teltano.GeoAPI.GeometryType.Polygon));
                 var rings = ids.LIMITES.SpatialData.Polygons.Select(p => new LINHAS(p.ExteriorRing.Points, "BEX", ids.LIMITES.Description ?? TALHAO)).ToList();
                 _qtPontosImportados = _qtPontosTotal = rings.Sum(r => r.PONTOS.Count);
                 return (rings.Count > 0, ToFeatureset(rings, CLIENTE, FAZENDA, TALHAO, null, Teltano.GeoAPI.GeometryType.Polygon, null, EPSG_OUT));
@@ -177,6 +180,8 @@ namespace GarraTix.Models
                 var lines = new List<LINHAS>();
                 foreach (var pattern in _catalog.GuidancePatterns.Where(p => guidance.GuidancePatternIds.Contains(p.Id.ReferenceId)))
                 {
+                    if (!Check(pattern is AbLine a ? a.A : pattern is AbCurve c ? c.Shape.FirstOrDefault()?.Points.FirstOrDefault() : (pattern as PivotGuidancePattern)?.Center))
+                        return (false, new Featureset(Teltano.GeoAPI.GeometryType.Line));
                     if (pattern is AbLine ab) lines.Add(new LINHAS(new List<Shapes.Point> { ab.A, ab.B }, "LAB", guidance.NOME));
                     else if (pattern is AbCurve cu) lines.AddRange(cu.Shape.Select(s => new LINHAS(s.Points, "CAB", guidance.NOME)));
                     else if (pattern is PivotGuidancePattern pv)
@@ -191,6 +196,7 @@ namespace GarraTix.Models
                 var points = flags.FLAGS.SelectMany(l => l.ShapeLookups).Select(s => s.Shape).OfType<Shapes.Point>()
                     .Select(p => new LINHAS(new List<Shapes.Point> { p }, "FLG", flags.NOME)).ToList();
                 _qtPontosImportados = _qtPontosTotal = points.Count;
+                if (points.Count > 0 && !Check(points[0].PONTOS[0])) return (false, new Featureset(Teltano.GeoAPI.GeometryType.Point));
                 return (points.Count > 0, ToFeatureset(points, CLIENTE, FAZENDA, TALHAO, null, Teltano.GeoAPI.GeometryType.Point, null, EPSG_OUT));
             }
             var operacao = ids.OPERACOES?.FirstOrDefault(o => item.StartsWith(o.NOME_TELA));
@@ -200,6 +206,18 @@ namespace GarraTix.Models
                 return ExtraiDadosOperacaoISOXML(operacao);
             }
             return (false, new Featureset(Teltano.GeoAPI.GeometryType.Point));
+        }
+    }
+
+    partial class ADAPT
+    {
+        /// <summary>As for logged operations: the first position approves the coordinate system and may pick EPSG_OUT.</summary>
+        private bool Check(Shapes.Point p)
+        {
+            if (p == null) return false;
+            var pair = IMPORT.CS_CHECK(p.Y, p.X, EPSG_OUT);
+            EPSG_OUT = pair.Item2;
+            return pair.Item1;
         }
     }
 

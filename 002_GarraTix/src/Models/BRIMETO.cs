@@ -27,7 +27,7 @@ namespace GarraTix.Models
         internal static double _fator = 1;
         internal Summary summaryR;
         private readonly string _folder;
-        private readonly int EPSG;
+        private int EPSG;
 
         internal BRIMETO(string folder, int epsg)
         {
@@ -125,6 +125,7 @@ namespace GarraTix.Models
         /// <summary>The item behind a tree node (BOUNDARY, Pattern, List&lt;Landmark&gt; or TASK) as a featureset.</summary>
         internal (bool, Featureset) ExtraiDados(object tag, string item, string client, string farm, string field)
         {
+            if (!Check(First(tag))) return (false, new Featureset(GeometryType.Point) { EPSG = EPSG });
             var named = new List<(string name, Feature feature)>();
             switch (tag)
             {
@@ -151,6 +152,32 @@ namespace GarraTix.Models
                 fs.AddFeature(n.feature);
             }
             return (true, AddAtts(fs, client, farm, field));
+        }
+
+        private static Brimeto.Ag.FarmModel.Spatial.Point First(IGeometry g) =>
+            g as Brimeto.Ag.FarmModel.Spatial.Point ?? (g as Line)?.FirstOrDefault() ?? (g as Brimeto.Ag.FarmModel.Spatial.Polygon)?.FirstOrDefault()?.FirstOrDefault()
+            ?? (g as Brimeto.Ag.FarmModel.Spatial.MultiPolygon)?.FirstOrDefault()?.FirstOrDefault()?.FirstOrDefault();
+
+        private static Brimeto.Ag.FarmModel.Spatial.Point First(object tag)
+        {
+            switch (tag)
+            {
+                case BOUNDARY b: return First(b.POLIGONOS);
+                case ABLine ab: return ab.A;
+                case Curve cu: return cu.Points.FirstOrDefault();
+                case List<Landmark> l: return l.Select(x => First(x.Geometry)).FirstOrDefault(x => x != null);
+                case TASK t: return t.TAREFA.Sessions.SelectMany(s => s.DataSets).SelectMany(d => d.Samples).Select(x => First(x.Geometry)).FirstOrDefault(x => x != null);
+            }
+            return null;
+        }
+
+        /// <summary>The first position approves the coordinate system and may pick the projection, as for the other sources.</summary>
+        private bool Check(Brimeto.Ag.FarmModel.Spatial.Point p)
+        {
+            if (p == null) return false;
+            var pair = IMPORT.CS_CHECK(p.Latitude, p.Longitude, EPSG);
+            EPSG = pair.Item2;
+            return pair.Item1;
         }
 
         /// <summary>The logged samples of a task as points (a coverage polygon by its first vertex), thinned by _fator.</summary>

@@ -26,7 +26,7 @@ namespace GarraTix.Models
         internal List<Landmark> _LLandmarks;
         internal List<CropZone> _LCropZones;
         internal List<FieldOperation> _LFieldOperations;
-        private readonly int EPSG;
+        private int EPSG;
 
         internal BRIMETO_AG(int epsg) { EPSG = epsg; }
 
@@ -68,6 +68,10 @@ namespace GarraTix.Models
             else if (tag is List<Landmark> ll) items.AddRange(ll.Select(l => (l.Name, l.Geometry)));
             else if (tag is GuidanceLine g) items.Add((g.Name, g.Geometry));
 
+            var start = items.Select(i => First(i.geometry)).FirstOrDefault(c => c != null);
+            var pair = start == null ? (false, EPSG) : IMPORT.CS_CHECK(start[1], start[0], EPSG);
+            EPSG = pair.Item2;
+            if (!pair.Item1) return (false, new Featureset(GeometryType.Point));
             var features = items.Where(i => i.geometry != null).Select(i => (i.name, feature: ToFeature(i.geometry))).Where(f => f.feature != null).ToList();
             if (features.Count == 0) return (false, new Featureset(GeometryType.Point));
             Feature first = features[0].feature;
@@ -82,6 +86,18 @@ namespace GarraTix.Models
                 fs.AddFeature(f.feature);
             }
             return (true, fs);
+        }
+
+        private static List<double> First(Geometry g)
+        {
+            switch (g)
+            {
+                case Teltano.BRIMETO.AgAPI.Models.Point p: return p.Coordinates;
+                case LineString l: return l.Coordinates.FirstOrDefault();
+                case Teltano.BRIMETO.AgAPI.Models.Polygon pg: return pg.Coordinates.FirstOrDefault()?.FirstOrDefault();
+                case Teltano.BRIMETO.AgAPI.Models.MultiPolygon mp: return mp.Coordinates.FirstOrDefault()?.FirstOrDefault()?.FirstOrDefault();
+            }
+            return null;
         }
 
         private Teltano.FieldData.Point P(List<double> c) =>

@@ -21,7 +21,7 @@ namespace GarraTix.Models
         internal List<CN1_OBJ> LCFTG = new List<CN1_OBJ>();
         internal List<CN1_OBJ> LCFTT = new List<CN1_OBJ>();
         private readonly string _folder;
-        private readonly int EPSG;
+        private int EPSG;
         private ICNHV2Card _card;
 
         internal class CN1_OBJ
@@ -99,6 +99,24 @@ namespace GarraTix.Models
             return res;
         }
 
+        /// <summary>Latitude and longitude of the item's first position.</summary>
+        private static Tuple<double, double> First(object item)
+        {
+            ICNHV2SpatialPointColl pts = null;
+            switch (item)
+            {
+                case ICNHV2Boundary b: pts = b.BoundaryPolygonCollection.Count > 0 ? b.BoundaryPolygonCollection.Entry(0).SpatialPolygon.SpatialPointCollection : null; break;
+                case ICNHV2ObstacleColl obs: pts = obs.Cast<ICNHV2Obstacle>().FirstOrDefault()?.SpatialPolygon.SpatialPointCollection; break;
+                case ICNHV2Guidance g: pts = g.SpatialPointCollection; break;
+                case ICNHV2Task t:
+                    for (int d = 0; d < t.DatasetCollection.Count; d++)
+                        foreach (ICNHV2DatasetSample s in t.DatasetCollection[d].DatasetSampleCollection)
+                            return Tuple.Create(s.Latitude, s.Longitude);
+                    break;
+            }
+            return pts != null && pts.Count > 0 ? Tuple.Create(pts.Entry(0).Latitude, pts.Entry(0).Longitude) : null;
+        }
+
         private Featureset New(GeometryType type) => new Featureset(type) { EPSG = EPSG };
 
         private void Add(Featureset fs, Feature feat, CN1_OBJ o, string name)
@@ -111,6 +129,10 @@ namespace GarraTix.Models
         /// <summary>The item as a featureset: boundary polygons (holes as inner rings), obstacle polygons, a guidance line, or task points.</summary>
         internal (bool, Featureset) ExtraiDados(CN1_OBJ o, string item)
         {
+            var first = First(o.ITEM);
+            var pair = first == null ? (false, EPSG) : IMPORT.CS_CHECK(first.Item1, first.Item2, EPSG);
+            EPSG = pair.Item2;
+            if (!pair.Item1) return (false, New(GeometryType.Point));
             Featureset fs;
             switch (o.ITEM)
             {
