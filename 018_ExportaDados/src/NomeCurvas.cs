@@ -208,6 +208,7 @@ namespace ExportaDados
 
         private void dataGridView_CellFormatting(object sender, DataGridViewCellFormattingEventArgs e)
         {
+            if (_libera == null) return; // Mono formats cells while ListaCurvas adds rows, before the flags exist
             // Column indexes follow the designer order: 5 is NOVACURVA and 6 is NOVAGLEBA.
             if (e.ColumnIndex == 5) //NovaCurva
             {

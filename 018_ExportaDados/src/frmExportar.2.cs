@@ -99,6 +99,7 @@ namespace ExportaDados
             {
                 rcdModelFactory = CommandCenterModelFactory.Create(usbPath, _hostID, true);
             }
+            else if (rdbGS21800.Checked) rcdModelFactory = GS3BModelFactory.Create(usbPath, _hostID, true, false);
             ISetupStream setupStreamAux = null;
             setupStreamAux = this.CarregaSetup(rcdModelFactory, cbxSetup.SelectedItem.ToString());
             List<IField> listaTaux = new List<IField>();
@@ -167,6 +168,7 @@ namespace ExportaDados
             {
                 rcdModelFactory = CommandCenterModelFactory.Create(usbPath, _hostID, true);
             }
+            else if (rdbGS21800.Checked) rcdModelFactory = GS3BModelFactory.Create(usbPath, _hostID, true, false);
             ISetupStream setupStreamAux = null;
             setupStreamAux = this.CarregaSetup(rcdModelFactory, cbxSetup.SelectedItem.ToString());
             List<IField> listaTaux = new List<IField>();
@@ -215,6 +217,7 @@ namespace ExportaDados
             {
                 rcdModelFactory = CommandCenterModelFactory.Create(usbPath, _hostID, true);
             }
+            else if (rdbGS21800.Checked) rcdModelFactory = GS3BModelFactory.Create(usbPath, _hostID, true, false);
             ISetupStream setupStreamAux = null;
 
             setupStreamAux = this.CarregaSetup(rcdModelFactory, cbxSetup.SelectedItem.ToString());

@@ -675,11 +675,11 @@ namespace ExportaDados
 								IFeatureSet _Poly = new FeatureSet(FeatureType.Polygon);
 								foreach (Boundary Pol in fieldBoundaryOut)
 								{
-									var Points1 = PointExtension.ToCoordinate(Pol.Points);
+									var Points1 = Teltano.WELBEBEX.PointExtension.ToCoordinate(Pol.Points);
 									IBasicGeometry _cordEx = new Polygon(Points1);
 									_Poly.AddFeature(_cordEx);
 								}
-								Points = PointExtension.ToPoint(UneLimites(_Poly));
+								Points = Teltano.WELBEBEX.PointExtension.ToPoint(UneLimites(_Poly));
 							}
 							else
 							{
@@ -853,7 +853,7 @@ namespace ExportaDados
 							((IExport)flagStream).Export();
 							Console.WriteLine("Flag layer exported successfully.");
 
-							var cardModel = exportContainer.CreateCardModel();
+							RallaRia.VALVIDEX.Models.RCD.RcdCardModel cardModel = exportContainer.CreateCardModel();
 							// Debug.Assert runs only in debug builds.
 							Debug.Assert(cardModel.GetStreams(RallaRia.VALVIDEX.Models.RCD.Enums.TargetStreamType.Flag).Count > 0);
 						}

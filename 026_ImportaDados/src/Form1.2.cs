@@ -1188,7 +1188,7 @@ namespace ImportaDados
                 files = Directory.GetFiles(_dirDados, "Transfer*.shp");
 
                 // Curve output is merged as Z points with the three owner columns.
-                FeatureSet limites = new FeatureSet(FeatureType.Point);
+                FeatureSet limites = new FeatureSet(FeatureType.Line);
 
                 limites.CoordinateType = CoordinateType.Z;
 
@@ -1634,11 +1634,11 @@ namespace ImportaDados
                                     limitesContorno.AddFeature(f);
                                     limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow.BeginEdit();
                                     limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow[I18n.TXT("@JD_IMP_ATT_CLIENTE")] = f.DataRow[I18n.TXT("@JD_IMP_ATT_CLIENTE")];
-                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow["ATT_FAZENDA"] = f.DataRow["ATT_FAZENDA"];
-                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow["ATT_TALHAO"] = f.DataRow["ATT_TALHAO"];
-                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow["ATT_TIPO"] = f.DataRow["ATT_TIPO"];
-                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow["ATT_NOME"] = f.DataRow["ATT_NOME"];
-                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow["ATT_PASSAVEL"] = f.DataRow["ATT_PASSAVEL"];
+                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow[I18n.TXT("@JD_IMP_ATT_FAZENDA")] = f.DataRow[I18n.TXT("@JD_IMP_ATT_FAZENDA")];
+                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow[I18n.TXT("@JD_IMP_ATT_TALHAO")] = f.DataRow[I18n.TXT("@JD_IMP_ATT_TALHAO")];
+                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow[I18n.TXT("@JD_IMP_ATT_TIPO")] = f.DataRow[I18n.TXT("@JD_IMP_ATT_TIPO")];
+                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow[I18n.TXT("@JD_IMP_ATT_NOME")] = f.DataRow[I18n.TXT("@JD_IMP_ATT_NOME")];
+                                    limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow[I18n.TXT("@JD_IMP_ATT_PASSAVEL")] = f.DataRow[I18n.TXT("@JD_IMP_ATT_PASSAVEL")];
 
                                     limitesContorno.Features[limitesContorno.Features.Count - 1].DataRow.EndEdit();
                                 }

@@ -559,7 +559,7 @@ namespace ImportaDados
 				// The file number is the count of existing Transfer shapefiles plus 1, so the num
 				// argument is always overwritten. Numbers are zero-padded to three digits, for
 				// example 7 becomes 007 and 42 becomes 042.
-				num = Directory.GetFiles(_dirDados, "*Transfer*.SHP", SearchOption.TopDirectoryOnly).Length + 1;
+				num = Directory.GetFiles(_dirDados, "*Transfer*.shp", SearchOption.TopDirectoryOnly).Length + 1;
 
 				string numZeros;
 

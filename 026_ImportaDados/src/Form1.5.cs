@@ -122,7 +122,7 @@ namespace ImportaDados
                 if (fs.Features.Count > 0)
                 {
                     //Salva
-                    num = Directory.GetFiles(_dirDados, "*Transfer*.SHP", SearchOption.TopDirectoryOnly).Length + 1;
+                    num = Directory.GetFiles(_dirDados, "*Transfer*.shp", SearchOption.TopDirectoryOnly).Length + 1;
 
                     string num2;
 
@@ -202,7 +202,7 @@ namespace ImportaDados
             if (fs.Features.Count > 0)
             {
                 //Salva
-                num = Directory.GetFiles(_dirDados, "*CONTORNO.SHP", SearchOption.TopDirectoryOnly).Length + 1;
+                num = Directory.GetFiles(_dirDados, "*CONTORNO.shp", SearchOption.TopDirectoryOnly).Length + 1;
 
                 string num2;
 
@@ -430,7 +430,7 @@ namespace ImportaDados
                 if (fs.Features.Count > 0)
                 {
                     //Salva
-                    num = Directory.GetFiles(_dirDados, "*Transfer*.SHP", SearchOption.TopDirectoryOnly).Length + 1;
+                    num = Directory.GetFiles(_dirDados, "*Transfer*.shp", SearchOption.TopDirectoryOnly).Length + 1;
 
 
 
@@ -528,7 +528,7 @@ namespace ImportaDados
             if (fs.Features.Count > 0)
             {
                 //Salva
-                num = Directory.GetFiles(_dirDados, "*FLAGS.SHP", SearchOption.TopDirectoryOnly).Length + 1;
+                num = Directory.GetFiles(_dirDados, "*FLAGS.shp", SearchOption.TopDirectoryOnly).Length + 1;
 
                 string num2;
 

@@ -120,7 +120,7 @@ namespace ImportaDados
                         // The next file number is one more than the FLAGS shapefiles already in
                         // the folder, padded to three digits: 0 files gives FLAGS_001, 11 files
                         // gives FLAGS_012, and from 99 files on there is no padding.
-                        num = Directory.GetFiles(_dirDados, "*FLAGS.SHP", SearchOption.TopDirectoryOnly).Length + 1;
+                        num = Directory.GetFiles(_dirDados, "*FLAGS.shp", SearchOption.TopDirectoryOnly).Length + 1;
                         string numero;
                         if (num < 10)
                             numero = "00" + num.ToString();
@@ -271,7 +271,7 @@ namespace ImportaDados
 
                 // The numbering counts any shapefile with Transfer in its name, so other such
                 // files in the folder also move the next number on.
-                num = Directory.GetFiles(_dirDados, "*Transfer*.SHP", SearchOption.TopDirectoryOnly).Length + 1;
+                num = Directory.GetFiles(_dirDados, "*Transfer*.shp", SearchOption.TopDirectoryOnly).Length + 1;
                 string numero;
                 if (num < 10)
                     numero = "00" + num.ToString();

@@ -11,7 +11,7 @@ namespace ImportaDados
     internal static class Program
     {
         internal static CultureInfo myCultureInfo = new CultureInfo(CultureInfo.CurrentCulture.Name);
-        internal static string _dirDados = @"C:\Teltano\AgroCAD\Data";
+        internal static string _dirDados = @"C:\Teltano\AgroCAD\Data".Replace('\\', Path.DirectorySeparatorChar);
 
         [STAThread]
         static void Main()
@@ -19,7 +19,7 @@ namespace ImportaDados
             I18n.Load();
 
             if (!Directory.Exists(Program._dirDados))
-            { Program._dirDados = @"C:\Teltano\AgroCAD\Dados"; }
+            { Program._dirDados = @"C:\Teltano\AgroCAD\Dados".Replace('\\', Path.DirectorySeparatorChar); }
 
             Application.EnableVisualStyles();
             Application.SetCompatibleTextRenderingDefault(false);

@@ -78,4 +78,5 @@ namespace RallaRia.RepresentationSystem
     }
 }
 
-namespace RallaRia.RepresentationSystem.DefinedTypes { }
+namespace RallaRia.RepresentationSystem.DefinedTypes { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
+    static class NamespaceMarker { } }

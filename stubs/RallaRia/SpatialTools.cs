@@ -300,7 +300,7 @@ namespace RallaRia.VALVIDEX.SpatialTools
         [JsonIgnore]
         public double Value
         {
-            get { return Values[Layer.CurrentIndex]; }
+            get { return Layer.CurrentIndex < Values.Count ? Values[Layer.CurrentIndex] : double.NaN; }
             set { while (Values.Count <= Layer.CurrentIndex) Values.Add(double.NaN); Values[Layer.CurrentIndex] = value; }
         }
     }
@@ -382,6 +382,9 @@ namespace RallaRia.VALVIDEX.SpatialTools
     }
 }
 
-namespace RallaRia.VALVIDEX.SpatialTools.Common { }
-namespace RallaRia.VALVIDEX.SpatialTools.DotSpatial { }
-namespace RallaRia.VALVIDEX.SpatialTools.Interfaces.Operation { }
+namespace RallaRia.VALVIDEX.SpatialTools.Common { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
+    static class NamespaceMarker { } }
+namespace RallaRia.VALVIDEX.SpatialTools.DotSpatial { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
+    static class NamespaceMarker { } }
+namespace RallaRia.VALVIDEX.SpatialTools.Interfaces.Operation { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
+    static class NamespaceMarker { } }
