@@ -452,11 +452,15 @@ namespace Autodesk.Civil.DatabaseServices
             base.Save(o); o["name"] = Name; o["style"] = StyleName; o["points"] = Pts(points);
             if (BuildOptions.UseMaximumTriangleLength) o["maxtrianglelength"] = BuildOptions.MaximumTriangleLength;
             o["boundaries"] = new JArray(boundaries.SelectMany(b => b.list).Select(b => new JObject { ["type"] = b.BoundaryType.ToString(), ["vertices"] = Pts(b.Vertices) }));
+            if (elevationData.Count > 0) o["elevationanalysis"] = new JArray(elevationData.Select(d => new JArray(d.MinimumElevation, d.MaximumElevation, d.Scheme?.Save())));
+            if (slopeData.Count > 0) o["slopeanalysis"] = new JArray(slopeData.Select(d => new JArray(d.MinimumSlope, d.MaximumSlope, d.Scheme?.Save())));
         }
         internal override void Load(JObject o)
         {
             base.Load(o); Name = (string)o["name"] ?? ""; styleName = (string)o["style"] ?? ""; points = Pts(o["points"]);
             if (o["maxtrianglelength"] != null) { BuildOptions.UseMaximumTriangleLength = true; BuildOptions.MaximumTriangleLength = (double)o["maxtrianglelength"]; }
+            foreach (var d in o["elevationanalysis"] ?? new JArray()) elevationData.Add(new SurfaceAnalysisElevationData((double)d[0], (double)d[1], AcColor.Load((string)d[2])));
+            foreach (var d in o["slopeanalysis"] ?? new JArray()) slopeData.Add(new SurfaceAnalysisSlopeData((double)d[0], (double)d[1], AcColor.Load((string)d[2])));
             foreach (var b in o["boundaries"] ?? new JArray())
             {
                 var op = new SurfaceOperationAddBoundary { Name = "Boundary" + (boundaries.Count + 1) };

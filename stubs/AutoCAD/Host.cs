@@ -30,10 +30,8 @@ namespace AcadStandIn
     {
         static readonly Dictionary<string, MethodInfo> commands = new Dictionary<string, MethodInfo>(StringComparer.OrdinalIgnoreCase);
         static readonly Dictionary<Type, object> instances = new Dictionary<Type, object>();
-        static readonly Queue<string> answers = new Queue<string>();
         static readonly Queue<string> pending = new Queue<string>();
         public static TextReader Input { get; set; }
-        public static IReadOnlyCollection<string> Commands => commands.Keys;
 
         // How a plug-in's dialog is shown; tests replace it to drive the form through its own handlers.
         public static Func<Form, bool, DialogResult> DialogHandler { get; set; } = (f, modal) =>
@@ -55,14 +53,9 @@ namespace AcadStandIn
             return AcApp.DocumentManager.Open(path);
         }
 
-        public static void Answer(params string[] lines) { foreach (var l in lines) answers.Enqueue(l); }
         internal static void Queue(string s) { foreach (var c in s.Replace("\r", "").Split('\n')) if (c.Trim().Length > 0) pending.Enqueue(c.Trim()); }
-        // The next answer: queued answers first, then the input reader; null at the end.
-        public static string ReadAnswer()
-        {
-            if (answers.Count > 0) return answers.Dequeue();
-            return Input?.ReadLine();
-        }
+        // The next answer line of the input; null at the end.
+        public static string ReadAnswer() => Input?.ReadLine();
 
         // Windows-style paths (c:\\...\\x.dll) as a script or a caller gives them
         static string Local(string path) => Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path;
