@@ -17,9 +17,12 @@ namespace ICN1
         /// <summary>List of the files written by a run: "1" on its first line, then one path a line.</summary>
         internal static string _arqGra => _DadosPath + @"\ltransfer.txt";
 
+        /// <summary>The path as this platform's file tests take it (Windows separators are mapped where '/' is the separator).</summary>
+        static string Local(string path) => path.Replace('\\', Path.DirectorySeparatorChar);
+
         internal static void GravaNomeSHP(string arq)
         {
-            bool semArq = !File.Exists(_arqGra);
+            bool semArq = !File.Exists(Local(_arqGra));
             using (var sw = new StreamWriter(new FileStream(_arqGra, FileMode.Append, FileAccess.Write), Encoding.Default))
             {
                 if (semArq)
@@ -31,26 +34,26 @@ namespace ICN1
         /// <summary>Deletes the shapefiles the list names (with their .shx/.dbf/.prj) and the list itself.</summary>
         internal static void ApagaLogShapes()
         {
-            if (!File.Exists(_arqGra))
+            if (!File.Exists(Local(_arqGra)))
                 return;
             foreach (var line in File.ReadAllLines(_arqGra, Encoding.Default))
             {
                 if (!line.EndsWith(".shp", StringComparison.OrdinalIgnoreCase))
                     continue;
                 foreach (var ext in new[] { ".shp", ".shx", ".dbf", ".prj" })
-                    try { File.Delete(Path.ChangeExtension(line, ext)); } catch { }
+                    try { File.Delete(Local(Path.ChangeExtension(line, ext))); } catch { }
             }
-            try { File.Delete(_arqGra); } catch { }
+            try { File.Delete(Local(_arqGra)); } catch { }
         }
 
         /// <summary>Deletes the *.json files of the data folder and the list, before a JSON run.</summary>
         internal static void ApagaLogsJSon()
         {
-            string dir = _DadosPath.Replace('\\', Path.DirectorySeparatorChar);
+            string dir = Local(_DadosPath);
             if (Directory.Exists(dir))
                 foreach (var file in Directory.GetFiles(dir, "*.json"))
                     File.Delete(file);
-            try { File.Delete(_arqGra); } catch { }
+            try { File.Delete(Local(_arqGra)); } catch { }
         }
 
         internal static void Exit()
