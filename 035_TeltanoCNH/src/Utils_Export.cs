@@ -12,7 +12,8 @@ namespace Teltano.CNH
         /// <summary>Copies the files of src into dst (made if missing), and its subfolders too when recursive.</summary>
         internal static void DirectoryCopy(string src, string dst, bool recursive)
         {
-            var dir = new DirectoryInfo(src);
+            // The caller builds src with '\\' (Windows): the same path where '/' is the separator.
+            var dir = new DirectoryInfo(src.Replace('\\', Path.DirectorySeparatorChar));
             Directory.CreateDirectory(dst);
             foreach (var file in dir.GetFiles())
                 file.CopyTo(Path.Combine(dst, file.Name), true);
