@@ -419,11 +419,74 @@ namespace Autodesk.Civil.DatabaseServices
             }
             return ids;
         }
-        public ObjectIdCollection ExtractGridded(SurfaceExtractionSettingsType type) => new ObjectIdCollection();
+        // Grid lines of the style's grid (primary interval along X, secondary along Y) over the surface, as 3D polylines
+        // at the surface elevation (Model) or flat (Plan), added to the drawing.
+        public ObjectIdCollection ExtractGridded(SurfaceExtractionSettingsType type)
+        {
+            var ids = new ObjectIdCollection(); var g = GetGeneralProperties(); if (Tris.Count == 0) return ids;
+            var st = StyleId.IsNull ? null : (SurfaceStyle)StyleId.GetObject(OpenMode.ForRead);
+            double dx = st?.GridStyle.PrimaryGridInterval ?? 10, dy = st?.GridStyle.SecondaryGridInterval ?? 10;
+            var lines = new List<(Point3d, Point3d)>();
+            for (double x = Math.Ceiling(g.MinimumCoordinateX / dx) * dx; x <= g.MaximumCoordinateX; x += dx) lines.Add((new Point3d(x, g.MinimumCoordinateY, 0), new Point3d(x, g.MaximumCoordinateY, 0)));
+            for (double y = Math.Ceiling(g.MinimumCoordinateY / dy) * dy; y <= g.MaximumCoordinateY; y += dy) lines.Add((new Point3d(g.MinimumCoordinateX, y, 0), new Point3d(g.MaximumCoordinateX, y, 0)));
+            foreach (var (a, b) in lines)
+            {
+                var pts = SampleElevations(a, b).Cast<Point3d>().Select(p => type == SurfaceExtractionSettingsType.Model ? p : new Point3d(p.X, p.Y, 0)).ToArray();
+                if (pts.Length >= 2) ids.Add(Database.Model.AppendEntity(new Polyline3d(new Point3dCollection(pts), false)));
+            }
+            return ids;
+        }
 
-        public SurfaceOperationSmooth SmoothSurfaceByNNI(SurfacePointOutputOptions o) => new SurfaceOperationSmooth();
-        public SurfaceOperationSmooth SmoothSurfaceByKriging(KrigingMethodOptions k, SurfacePointOutputOptions o) => new SurfaceOperationSmooth();
-        public void SimplifySurface(SurfaceSimplifyOptions o) { }
+        // Smoothing: the output locations (grid 2^20, triangle centroids 2^21, random points 2^22, the given edges' midpoints
+        // 2^23; random points where no location type is set) inside the output regions and the surface get an elevation
+        // interpolated from the nearest sample vertices (inverse distance) and are added to the surface.
+        public SurfaceOperationSmooth SmoothSurfaceByNNI(SurfacePointOutputOptions o) => Smooth(o, null);
+        public SurfaceOperationSmooth SmoothSurfaceByKriging(KrigingMethodOptions k, SurfacePointOutputOptions o) => Smooth(o, k.SampleVertices);
+        SurfaceOperationSmooth Smooth(SurfacePointOutputOptions o, TinSurfaceVertexCollection samples)
+        {
+            var g = GetGeneralProperties(); var loc = new List<Point2d>(); int t = o.OutputLocations;
+            if ((t & 1 << 20) != 0 && o.GridSpacingX > 0 && o.GridSpacingY > 0)
+                for (double x = g.MinimumCoordinateX; x <= g.MaximumCoordinateX + 1e-9; x += o.GridSpacingX)
+                    for (double y = g.MinimumCoordinateY; y <= g.MaximumCoordinateY + 1e-9; y += o.GridSpacingY) loc.Add(new Point2d(x, y));
+            if ((t & 1 << 21) != 0) loc.AddRange(Tris.Select(x => new Point2d((x.A.X + x.B.X + x.C.X) / 3, (x.A.Y + x.B.Y + x.C.Y) / 3)));
+            if ((t & 1 << 22) != 0 || t == 0)
+            {
+                var r = new Random(o.RandomPointsNumber);
+                for (int i = 0; i < o.RandomPointsNumber; i++) loc.Add(new Point2d(g.MinimumCoordinateX + r.NextDouble() * (g.MaximumCoordinateX - g.MinimumCoordinateX), g.MinimumCoordinateY + r.NextDouble() * (g.MaximumCoordinateY - g.MinimumCoordinateY)));
+            }
+            if ((t & 1 << 23) != 0 && o.Edges != null) loc.AddRange(o.Edges.Select(e => new Point2d((e.Vertex1.Location.X + e.Vertex2.Location.X) / 2, (e.Vertex1.Location.Y + e.Vertex2.Location.Y) / 2)));
+            var src = (samples != null && samples.Count > 0 ? samples.Select(v => v.Location) : UsedPoints).ToList();
+            var have = new HashSet<(double, double)>(points.Select(p => (p.X, p.Y)));
+            var outp = new Point3dCollection();
+            foreach (var p in loc)
+            {
+                if (o.OutputRegions != null && o.OutputRegions.Length > 0 && !o.OutputRegions.Any(r => Autodesk.AutoCAD.EditorInput.Geo.InPoly(new Point3d(p.X, p.Y, 0), r))) continue;
+                if (!have.Add((p.X, p.Y)) || !Tris.Any(x => x.Barycentric(p.X, p.Y, out _))) continue;
+                double sw = 0, sz = 0;
+                foreach (var q in src.OrderBy(q => (q.X - p.X) * (q.X - p.X) + (q.Y - p.Y) * (q.Y - p.Y)).Take(8))
+                {
+                    double d2 = (q.X - p.X) * (q.X - p.X) + (q.Y - p.Y) * (q.Y - p.Y); if (d2 < 1e-18) { sw = 1; sz = q.Z; break; }
+                    sw += 1 / d2; sz += q.Z / d2;
+                }
+                outp.Add(new Point3d(p.X, p.Y, sz / sw));
+            }
+            AddVertices(outp);
+            return new SurfaceOperationSmooth { OutPutPoints = outp };
+        }
+        // Simplify: removes the given share (0..1) of the inner vertices whose removal changes the surface least (their
+        // offset from the mean of their neighbours), within the maximum change in elevation when that is used.
+        public void SimplifySurface(SurfaceSimplifyOptions o)
+        {
+            var nb = new Dictionary<Point3d, HashSet<Point3d>>();
+            foreach (var x in Tris) foreach (var (p, q) in new[] { (x.A, x.B), (x.B, x.C), (x.C, x.A) }) { if (!nb.ContainsKey(p)) nb[p] = new HashSet<Point3d>(); if (!nb.ContainsKey(q)) nb[q] = new HashSet<Point3d>(); nb[p].Add(q); nb[q].Add(p); }
+            var gf = new GeometryFactory(); var hull = gf.CreateMultiPointFromCoords(nb.Keys.Select(p => new Coordinate(p.X, p.Y)).ToArray()).ConvexHull();
+            var inner = nb.Where(kv => !hull.Boundary.IsWithinDistance(gf.CreatePoint(new Coordinate(kv.Key.X, kv.Key.Y)), 1e-9))
+                .Select(kv => (p: kv.Key, d: Math.Abs(kv.Key.Z - kv.Value.Average(n => n.Z)))).OrderBy(x => x.d).ToList();
+            if (o.UseMaximumChangeInElevation) inner = inner.Where(x => x.d <= o.MaximumChangeInElevation).ToList();
+            int n = o.UsePercentageToRemove ? (int)Math.Round(nb.Count * (o.PercentageToRemove > 1 ? o.PercentageToRemove / 100 : o.PercentageToRemove)) : inner.Count;
+            var drop = new HashSet<Point3d>(inner.Take(n).Select(x => x.p));
+            points.RemoveAll(drop.Contains); Dirty();
+        }
 
         internal List<Point3d> Sinks()
         {
