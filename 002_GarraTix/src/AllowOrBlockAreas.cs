@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using AGE;
+using Teltano.FieldData;
 using Teltano.GeoAPI;
 
 namespace GarraTix
@@ -27,13 +28,21 @@ namespace GarraTix
 
         static string Value(dynamic feature, string name) => ((Feature)feature).GetAttribute(name)?.Value?.ToString();
 
-        /// <summary>Adds the areas of the fields exported to the account's list, once the server has given it.</summary>
+        /// <summary>
+        /// Sends the fields not yet registered, with their size in hectares, to the area server to be registered;
+        /// only the list the server hands back (AGENGINE.AGE_ALLOWED_LIMITS) ever allows an area.
+        /// </summary>
         internal static void RegisterAreas(List<Teltano.FieldData.Field> fields, int epsg)
         {
-            if (AGENGINE.AGE_ALLOWED_LIMITS == null) return;
-            foreach (var f in fields)
-                if (!Allowed(Key(f.ClientName, f.FarmName, f.FieldName)))
-                    AGENGINE.AGE_ALLOWED_LIMITS.Add(Key(f.ClientName, f.FarmName, f.FieldName));
+            var areas = new Dictionary<string, double>();
+            foreach (var f in fields.Where(f => !Allowed(Key(f.ClientName, f.FarmName, f.FieldName))))
+            {
+                string key = Key(f.ClientName, f.FarmName, f.FieldName);
+                areas[key] = (areas.ContainsKey(key) ? areas[key] : 0) + f.Boundaries
+                    .Where(b => b.Type == Teltano.FieldData.Boundary.BoundaryType.External).Sum(b => b.Points.Area()) / 10000.0;
+            }
+            if (areas.Count > 0)
+                new AGAreaManager.AREAS("&&^cei2;;", "ha").RegisterAreas(areas);
         }
     }
 }

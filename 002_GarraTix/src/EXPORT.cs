@@ -240,7 +240,7 @@ namespace GarraTix
 				_pathJDSetups = Path.Combine(Utils.basePath, "CONFIG\\RallaRia\\Setups");
 				_pathJDDefaultSetup = Path.Combine(Utils.basePath, "CONFIG\\RallaRia\\Default\\GS3_2630");
 			}
-			if (!Directory.Exists(_pathJDSetups))
+			if (!Directory.Exists(_pathJDSetups.Replace('\\', Path.DirectorySeparatorChar)))
 			{
 				throw new DirectoryNotFoundException(_pathJDSetups);
 			}
@@ -1178,6 +1178,7 @@ namespace GarraTix
 					{
 						exportOK = pp.ExportPP(field);
 					}
+					pp.cfgFile();
 					if (!exportOK)
 					{
 						_error = pp._exception;
@@ -1889,7 +1890,7 @@ namespace GarraTix
 
 		private void Populate_cbxJD_Setup()
 		{
-			DirectoryInfo di = new DirectoryInfo(_pathJDSetups);
+			DirectoryInfo di = new DirectoryInfo(_pathJDSetups.Replace('\\', Path.DirectorySeparatorChar));
 			foreach (var subDir in di.GetDirectories())
 			{
 				if (File.Exists(Path.Combine(subDir.FullName, "setup.fds")))

@@ -64,9 +64,11 @@ namespace GarraTix.Models
         internal (bool, Featureset) ExtraiDados(object tag, string item, string client, string farm, string field)
         {
             var items = new List<(string name, Geometry geometry)>();
-            if (tag is List<Boundary> lb) items.AddRange(lb.Select(b => (b.Name, b.Geometry)));
+            // The lists carry each geometry's type only: boundaries and guidance lines are read one by one for their
+            // coordinates (the landmarks of a node were read so already).
+            if (tag is List<Boundary> lb) items.AddRange(lb.Select(b => (b.Name, _apiClient.GetBoundary(orgId, b.Id).GetAwaiter().GetResult().Geometry)));
             else if (tag is List<Landmark> ll) items.AddRange(ll.Select(l => (l.Name, l.Geometry)));
-            else if (tag is GuidanceLine g) items.Add((g.Name, g.Geometry));
+            else if (tag is GuidanceLine g) items.Add((g.Name, _apiClient.GetGuidanceLine(orgId, g.Id).GetAwaiter().GetResult().Geometry));
 
             var start = items.Select(i => First(i.geometry)).FirstOrDefault(c => c != null);
             var pair = start == null ? (false, EPSG) : IMPORT.CS_CHECK(start[1], start[0], EPSG);
