@@ -169,5 +169,31 @@ namespace GarraTix.Tests
             Assert.Equal(12.5, Att(fs.Features[2], "Rate"));
             Assert.Equal(700.0, ((Teltano.GeoAPI.Point)fs.Features[0]).point.Z);
         }
+        [Fact]
+        public void PrecisionPlanting2020FilesAreReadThroughTheirPlugin()
+        {
+            // A .2020 file: the model the PP plug-in stand-in keeps, as a monitor would leave it on the stick.
+            var model = new PluginFactory(Path.Combine(work, "DLLs", "Plugins")).GetPlugin("ISOv4Plugin").Import(WriteTaskData(Path.Combine(work, "iso", "TASKDATA"))).First();
+            var pp = new PrecisionPlanting.ADAPT._2020.Plugin();
+            pp.Export(model, Path.Combine(work, "pp"));
+            string usb = Path.Combine(work, "usb", "2020");
+            Directory.CreateDirectory(usb);
+            File.Copy(Path.Combine(work, "pp", "PrecisionPlanting2020", "adapt-model.json"), Path.Combine(usb, "Plantio.2020"));
+            var f = Open();
+            Choose(f, "PRECISION_PLANTING", Path.Combine(work, "usb"));
+            Tick(f, n => n.Text.Contains("pts"));
+            var ret = Ok(f);
+            var log = Assert.Single(ret.Featuresets);
+            Assert.Equal(20, log.Features.Count);
+            Assert.Equal("Talhao Z", Att(log.Features[0], "FIELD"));
+        }
+
+        [Fact]
+        public void SelvatroTapOpensTheTransferDialog()
+        {
+            var f = Open();
+            Choose(f, "SELVATRO_TAP", work);
+            Assert.Contains(boxes, b => b.Contains("TAP"));
+        }
     }
 }
