@@ -95,7 +95,7 @@ namespace Display_Format_Converter
         {
             // This folder must exist. GetDirectories throws if it does not, and that would fail
             // the form constructor.
-            DirectoryInfo di = new DirectoryInfo("C:\\Teltano\\AgroCAD\\JDPlugin\\Setups");
+            DirectoryInfo di = new DirectoryInfo("C:\\Teltano\\AgroCAD\\JDPlugin\\Setups".Replace('\\', Path.DirectorySeparatorChar));
 
             foreach (var di2 in di.GetDirectories())
             {
@@ -120,8 +120,8 @@ namespace Display_Format_Converter
                 //Brimeto
                 case Formatos.BRIMETO:
 
-                    var listSHPs = Utils.SearchRecursivo(selectedFolder, "LineFeature.SHP");
-                    listSHPs = Utils.SearchRecursivo(selectedFolder, "Swaths.SHP");
+                    var listSHPs = Utils.SearchRecursivo(selectedFolder, "LineFeature.shp");
+                    listSHPs = Utils.SearchRecursivo(selectedFolder, "Swaths.shp");
 
                     if (listSHPs.Count == 0)
                     {
@@ -137,7 +137,7 @@ namespace Display_Format_Converter
                 case Formatos.SHP_GENERICO:
                     this.CFT_Enable_Disable(true);
 
-                    var listSHPs1 = Utils.SearchRecursivo(selectedFolder, "*.SHP");
+                    var listSHPs1 = Utils.SearchRecursivo(selectedFolder, "*.shp");
                     
 
                     if (listSHPs1.Count == 0)
