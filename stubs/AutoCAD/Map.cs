@@ -159,14 +159,47 @@ namespace Autodesk.Gis.Map.ImportExport
         public void SetDataMapping(ImportDataMapping m, string table) { }
     }
     public class ImportResults { public int ObjectsImported { get; internal set; } }
-    // Import of GIS files; the stand-in has no format drivers, so Import reports it.
+    // Import of GIS files; the stand-in's only driver is SHP (read by NetTopologySuite): points become DBPoints, lines
+    // polylines and polygon rings closed polylines, on a layer named after the file. Other formats are reported.
     public class Importer : IEnumerable
     {
         readonly List<InputLayer> layers = new List<InputLayer>();
-        public bool ImportPolygonsAsClosedPolylines { get; set; }
+        string file;
+        public bool ImportPolygonsAsClosedPolylines { get; set; } = true;
         public bool AuditClassifiedAfterImport { get; set; }
-        public void Init(string format, string path) { }
-        public ImportResults Import(bool useTransaction) => throw new MapImportExportException("No import driver in the stand-in host.");
+        public void Init(string format, string path)
+        {
+            if (!format.Equals("SHP", StringComparison.OrdinalIgnoreCase)) throw new MapImportExportException("No " + format + " import driver in the stand-in host.");
+            file = System.IO.Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path;
+            if (!System.IO.File.Exists(file)) throw new MapImportExportException("File not found: " + path);
+            layers.Clear(); layers.Add(new InputLayer { Name = System.IO.Path.GetFileNameWithoutExtension(file), ImportFromInputLayerOn = true });
+        }
+        public ImportResults Import(bool useTransaction)
+        {
+            var r = new ImportResults(); if (file == null) throw new MapImportExportException("Importer not initialised.");
+            var ms = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database.Model;
+            foreach (var layer in layers.Where(l => l.ImportFromInputLayerOn))
+                foreach (var g in NetTopologySuite.IO.Esri.Shapefile.ReadAllGeometries(file))
+                    for (int i = 0; i < g.NumGeometries; i++)
+                    {
+                        var part = g.GetGeometryN(i);
+                        var rings = part is NetTopologySuite.Geometries.Polygon pg ? new[] { (NetTopologySuite.Geometries.Geometry)pg.ExteriorRing }.Concat(pg.InteriorRings) : new[] { part };
+                        foreach (var ring in rings)
+                        {
+                            Entity e; var c = ring.Coordinates;
+                            if (ring is NetTopologySuite.Geometries.Point) e = new DBPoint(new Point3d(c[0].X, c[0].Y, double.IsNaN(c[0].Z) ? 0 : c[0].Z));
+                            else
+                            {
+                                var pl = new Autodesk.AutoCAD.DatabaseServices.Polyline(); bool closed = part is NetTopologySuite.Geometries.Polygon && ImportPolygonsAsClosedPolylines;
+                                int n = closed && c.Length > 1 && c[0].Equals2D(c[c.Length - 1]) ? c.Length - 1 : c.Length;
+                                for (int k = 0; k < n; k++) pl.AddVertexAt(k, new Point2d(c[k].X, c[k].Y), 0, 0, 0);
+                                pl.Closed = closed; e = pl;
+                            }
+                            e.Layer = layer.Name; ms.AppendEntity(e); r.ObjectsImported++;
+                        }
+                    }
+            return r;
+        }
         public IEnumerator GetEnumerator() => layers.GetEnumerator();
     }
 }
