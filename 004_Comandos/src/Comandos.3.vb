@@ -203,13 +203,13 @@ Partial Public Class Comandos
         Try
 
             'Inicializa o importador com as opções necessárias
-            Dim importer As Autodesk.Gis.Map.ImportExport.Importer
+            Dim importer As Autodesk.Gis.Map.ImportExport.Importer = Autodesk.Gis.Map.HostMapApplicationServices.Application.Importer
             importer.Init("SHP", "f:\coverage.shp")
 
             'Configura opções
             importer.ImportPolygonsAsClosedPolylines = True '/True por padrão
             importer.AuditClassifiedAfterImport = False  '/False por padrão
-            Dim currentlayer As Autodesk.Gis.Map.ImportExport.InputLayer
+            Dim currentlayer As Autodesk.Gis.Map.ImportExport.InputLayer = importer.Cast(Of Autodesk.Gis.Map.ImportExport.InputLayer)().First()
             currentlayer.ImportFromInputLayerOn = True '/True por padrão
 
             'Executa importação

@@ -174,7 +174,7 @@ Partial Public Class DRENAGEM
 
         arq = "c:\teltano\agrocad\data\canal.txt"
         lin = ""
-        If System.IO.File.Exists(arq) Then
+        If System.IO.File.Exists(arq.Replace("\"c, IO.Path.DirectorySeparatorChar)) Then
             Dim sr As New System.IO.StreamReader(arq)
 
             Do While sr.Peek <> -1

@@ -285,7 +285,7 @@ Partial Public Class DRENAGEM
                     Dim FileDecliv As String = "c:\teltano\agrocad\data\RANGES.SLO"
                     Dim strarrTxt1 As String() = New String(-1) {}
                     Dim strarrNumber As String() = New String(-1) {}
-                    If IO.File.Exists(FileDecliv) Then
+                    If IO.File.Exists(FileDecliv.Replace("\"c, IO.Path.DirectorySeparatorChar)) Then
                         Dim objReader As New System.IO.StreamReader(FileDecliv)
                         ' The first line holds the lower slope bounds in percent and the second
                         ' the ACI colour per class, both comma separated. A missing line or a

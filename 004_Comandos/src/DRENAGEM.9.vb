@@ -41,7 +41,7 @@ Partial Public Class DRENAGEM
                     ' The first line holds ascending slope thresholds in percent and the second
                     ' one ACI colour per class, both comma separated. Without the file both lists
                     ' are empty, nothing is drawn and the log gets a single 0.
-                    If File.Exists(strfilename) Then
+                    If File.Exists(strfilename.Replace("\"c, IO.Path.DirectorySeparatorChar)) Then
                         sr = New StreamReader(strfilename)
                         SLRANGES = sr.ReadLine().Split(",")
                         CLRANGES = sr.ReadLine().Split(",")
@@ -467,7 +467,7 @@ Partial Public Class DRENAGEM
                     Dim filename As String = "c:\\teltano\\agrocad\\data\\legtema.txt"
                     ' Encoding.Default is the system ANSI code page, so the reader must use the
                     ' same encoding.
-                    Dim objWriter As New System.IO.StreamWriter(filename, False, System.Text.Encoding.Default)
+                    Dim objWriter As New System.IO.StreamWriter(filename.Replace("\"c, IO.Path.DirectorySeparatorChar), False, System.Text.Encoding.Default)
                     objWriter.WriteLine(tinSurf.Name)
                     Dim slj As Integer = surfdata.Count() - 1
                     For ictr As Integer = 0 To slj

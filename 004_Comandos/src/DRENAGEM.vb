@@ -29,6 +29,7 @@ Partial Public Class DRENAGEM
     Public Sub New()
         ' Carrega o arquivo de tradução via biblioteca centralizada
         LNG = AGK_Translation_Loader.I18n.Load()
+        RODAR = False
         ' This call is required by the designer.
         InitializeComponent()
 

@@ -285,7 +285,7 @@ Public Class STATS
     End Sub
 
     Private Sub DgStats_SelectionChanged(sender As Object, e As EventArgs) Handles dgStats.SelectionChanged
-        If dgStats.SelectedRows.Count = 0 Then Exit Sub
+        If dgStats.SelectedRows.Count = 0 OrElse dgStats.SelectedRows.Item(0).Cells.Item(9).Value Is Nothing Then Exit Sub
         ' MultiSelect is off, so the first selected row is the only one. An empty selection, such
         ' as while rows are being filled, is skipped.
         DRENAGEM.Pan(dgStats.SelectedRows.Item(0).Cells.Item(9).Value.ToString)

@@ -36,7 +36,7 @@ Public Class TxVar
         Try
             Dim arquivoTextoTaxas As String = "F:\CIVIL 3D\Aula 001\Pontos GPS II.txt"
             Dim linha As Integer = 0
-            If (System.IO.File.Exists(arquivoTextoTaxas) = True) Then
+            If (System.IO.File.Exists(arquivoTextoTaxas.Replace("\"c, IO.Path.DirectorySeparatorChar)) = True) Then
                 Dim objReader As New System.IO.StreamReader(arquivoTextoTaxas)
                 Do While objReader.Peek() <> -1
                     Dim words As String() = objReader.ReadLine().Split(New Char() {","c})
