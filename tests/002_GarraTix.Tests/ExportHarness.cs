@@ -35,7 +35,13 @@ namespace GarraTix.Tests
             string setups = Path.Combine(work, "CONFIG", "RallaRia", "Setups", "Setup1");
             Directory.CreateDirectory(setups);
             File.WriteAllText(Path.Combine(setups, "setup.fds"), "SETUP1");
+            Directory.CreateDirectory(Path.Combine(work, "CONFIG\\RallaRia\\Setups", "Setup1"));
+            File.WriteAllText(Path.Combine(work, "CONFIG\\RallaRia\\Setups", "Setup1", "setup.fds"), "SETUP1");
             Directory.CreateDirectory(Path.Combine(work, "CONFIG\\RallaRia\\Default\\GS3_2630", "AgroCAD\\RCD\\VALVIDEX"));
+            // The default setup as installed (the Mono checks of the exporter take the system separator).
+            string def = Path.Combine(work, "CONFIG", "RallaRia", "Default", "GS3_2630", "AgroCAD", "RCD", "VALVIDEX");
+            Directory.CreateDirectory(def);
+            File.WriteAllText(Path.Combine(def, "setup.fds"), "DEFAULT");
             SetStatic("GarraTix.Utils", "basePath", work);
             guard.Tick += (s, e) =>
             {
