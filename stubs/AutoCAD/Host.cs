@@ -65,11 +65,11 @@ namespace AcadStandIn
         {
             Type[] types;
             try { types = asm.GetTypes(); } catch (ReflectionTypeLoadException e) { types = e.Types.Where(t => t != null).ToArray(); }
-            foreach (var t in types.Where(t => t.IsPublic))
+            foreach (var t in types.Where(t => t.IsVisible))
                 foreach (var m in t.GetMethods(BindingFlags.Public | BindingFlags.Static | BindingFlags.Instance | BindingFlags.DeclaredOnly))
                     foreach (CommandMethodAttribute a in m.GetCustomAttributes(typeof(CommandMethodAttribute), false))
                         commands[a.GlobalName] = m;
-            foreach (var t in types.Where(t => t.IsPublic && !t.IsAbstract && typeof(IExtensionApplication).IsAssignableFrom(t)))
+            foreach (var t in types.Where(t => t.IsVisible && !t.IsAbstract && typeof(IExtensionApplication).IsAssignableFrom(t)))
             {
                 try { ((IExtensionApplication)Activator.CreateInstance(t)).Initialize(); }
                 catch (System.Exception e) { Console.WriteLine("\n" + t.FullName + ".Initialize: " + (e.InnerException ?? e).Message); }
