@@ -8,13 +8,18 @@ namespace AgroCAD_ABOUT
     /// <summary>About box of AgroCAD: the running program's name, version and copyright, and an OK button.</summary>
     public class SOBRE : Form
     {
-        public SOBRE()
+        public SOBRE() : this("AgroCAD")
+        {
+        }
+
+        /// <summary>The same box under another product's name (JalvaVik_ABOUT.SOBRE).</summary>
+        protected SOBRE(string product)
         {
             Assembly program = Assembly.GetEntryAssembly() ?? Assembly.GetExecutingAssembly();
             FileVersionInfo info = FileVersionInfo.GetVersionInfo(program.Location);
             string name = string.IsNullOrWhiteSpace(info.ProductName) ? program.GetName().Name : info.ProductName;
 
-            Text = "AgroCAD - " + name;
+            Text = product + " - " + name;
             FormBorderStyle = FormBorderStyle.FixedDialog;
             MaximizeBox = MinimizeBox = false;
             StartPosition = FormStartPosition.CenterScreen;
@@ -23,7 +28,7 @@ namespace AgroCAD_ABOUT
             Label label = new Label
             {
                 Name = "lbInfo",
-                Text = "AgroCAD\n" + name + "\n" + program.GetName().Version + "\n" + info.LegalCopyright,
+                Text = product + "\n" + name + "\n" + program.GetName().Version + "\n" + info.LegalCopyright,
                 TextAlign = ContentAlignment.MiddleCenter,
                 Location = new Point(12, 12),
                 Size = new Size(336, 90),
