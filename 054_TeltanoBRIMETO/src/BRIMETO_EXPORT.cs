@@ -11,7 +11,7 @@ using FData = Teltano.FieldData;
 namespace Teltano.BRIMETO
 {
     /// <summary>
-    /// Fields to a Brimeto display card: client, farm and field with boundary (internal boundaries as its holes),
+    /// Fields to a Brimeto display card: client, farm and field with boundary (internal boundaries as area landmarks),
     /// AB lines, AB curves, adaptive curves (one guidance group per adaptive group, or per curve with segment; with
     /// newFieldPerAdaptiveGroup each adaptive group is a field of its own, named "field - group") and flags as
     /// point landmarks, put in the farm model and written by 044's FMX writer (AgGPS\Data\client\farm\field).
@@ -33,7 +33,7 @@ namespace Teltano.BRIMETO
 
         static Point P(FData.Point p) => new Point { Longitude = p.X, Latitude = p.Y };
 
-        /// <summary>A field of the summary with the boundaries (internals as holes of the polygon) and flags of f.</summary>
+        /// <summary>A field of the summary with the boundaries and flags of f; internal boundaries are area landmarks.</summary>
         static Field NewField(Summary summary, Farm farm, string name, FData.Field f)
         {
             var field = new Field(farm.Key + "\\" + name) { Name = name, Farm = farm };
@@ -43,9 +43,10 @@ namespace Teltano.BRIMETO
                 field.Boundary = new MultiPolygon();
                 foreach (var b in outer)
                     field.Boundary.Add(new Polygon { new Line(b.Points.Select(P).ToList()) });
-                foreach (var b in f.Boundaries.Where(b => b.Type == FData.Boundary.BoundaryType.Internal))
-                    field.Boundary[0].Add(new Line(b.Points.Select(P).ToList()));
             }
+            // Internal boundaries are area landmarks (the card keeps one ring per boundary polygon).
+            foreach (var b in f.Boundaries.Where(b => b.Type == FData.Boundary.BoundaryType.Internal))
+                field.Landmarks.Add(new Landmark(field.Key + "\\" + b.Name) { Name = b.Name, Type = LandmarkType.Default, Geometry = new Polygon { new Line(b.Points.Select(P).ToList()) } });
             foreach (var flag in f.Flags ?? new List<FData.Flag>())
                 field.Landmarks.Add(new Landmark(field.Key + "\\" + flag.Name) { Name = flag.Name, Type = LandmarkType.SinglePoint, Geometry = P(flag.Point) });
             summary.Fields.Add(field);

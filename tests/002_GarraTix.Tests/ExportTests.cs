@@ -237,6 +237,15 @@ namespace GarraTix.Tests
             Assert.True(File.Exists(Path.Combine(outDir, "GS3_2630", "AGROCAD", "adapt-model.json")));
         }
 
+        static Brimeto.Ag.FarmModel.Summary ReadBrimeto(string folder)
+        {
+            var summary = new Brimeto.Ag.FarmModel.Summary();
+            var reader = new Brimeto.Ag.FarmModel.FMX.FMXReader().ValidateFolder(folder);
+            Assert.NotNull(reader);
+            reader.ReadFiles(summary);
+            return summary;
+        }
+
         [Fact]
         public void BrimetoWritesTheAgGpsTree()
         {
@@ -244,11 +253,118 @@ namespace GarraTix.Tests
             Choose(f, "BRIMETO", outDir);
             Ok(f);
             Assert.DoesNotContain(boxes, b => b.Contains("Erro"));
-            var summary = new Brimeto.Ag.FarmModel.Summary();
-            var files = Files(outDir).ToList();
-            Assert.Contains(files, p => p.Contains("Field 1") && p.EndsWith("Boundary.shp"));
-            Assert.Contains(files, p => p.Contains("Field 2"));
-            Assert.Contains(files, p => p.Contains("Field 1") && p.EndsWith("PointFeature.shp"));
+            Assert.Single(Shp(outDir, "AgGPS", "Data", "Client A", "Farm 1", "Field 1", "Boundary.shp"));
+            var summary = ReadBrimeto(outDir);
+            Assert.Equal(new[] { "Field 1", "Field 2" }, summary.Fields.Select(x => x.Name).OrderBy(x => x));
+            var field = summary.Fields.Single(x => x.Name == "Field 1");
+            Assert.Equal("Farm 1", field.Farm.Name);
+            Assert.Equal("Client A", field.Farm.Client.Name);
+            Assert.Single(field.Boundary.Single());
+            // The obstacle is an area landmark.
+            Assert.Contains(field.GetLandmarks(true, false), l => l.Name == "Obst" && l.Geometry is Brimeto.Ag.FarmModel.Spatial.Polygon);
+            var patterns = field.GuidanceGroups.SelectMany(g => g.Patterns).ToList();
+            Assert.Contains(patterns, p => p is Brimeto.Ag.FarmModel.Guidance.ABLine && p.Name == "AB1");
+            Assert.Contains(patterns, p => p is Brimeto.Ag.FarmModel.Guidance.Curve && p.Name == "Curve1");
+            Assert.Equal(2, patterns.Count(p => p.Name == "Adp"));
+            Assert.Contains(field.GetLandmarks(false, false), l => l.Name == "Rock");
+        }
+
+        [Fact]
+        public void BrimetoOptionsNameFieldsAndSplitAdaptives()
+        {
+            var f = Open(new List<Field> { MakeField("Client A", "Farm 1", "Field 1") });
+            Choose(f, "BRIMETO", outDir);
+            Check(f, "ckbAddFarmName");
+            Check(f, "ckbNewFieldPerAdaptiveGroup");
+            Check(f, "ckbSegmenta");
+            Ok(f);
+            var summary = ReadBrimeto(outDir);
+            Assert.Equal(new[] { "Farm 1 - Field 1", "Farm 1 - Field 1 - G1" }, summary.Fields.Select(x => x.Name).OrderBy(x => x));
+            var adaptive = summary.Fields.Single(x => x.Name.EndsWith("G1"));
+            Assert.Equal(2, adaptive.GuidanceGroups.Count(g => g.Patterns.All(p => p.Name == "Adp")));
+            Assert.NotNull(adaptive.Boundary);
+        }
+
+        [Fact]
+        public void BrimetoAgUploadsFieldsToTheService()
+        {
+            using (var server = new BrimetoAgServerStandIn.BrimetoAgServer())
+            {
+                Teltano.BRIMETO.AgAPI.ApiURLs._baseApi = server.ApiBase;
+                Teltano.BRIMETO.AgAPI.ApiURLs._baseAuth = server.AuthBase;
+                Teltano.BRIMETO.AgAPI.ApiURLs._basePlatformUrl = server.PlatformBase;
+                string org = server.AddOrganization("Org A");
+                var auth = new Teltano.BRIMETO.AgAPI.ApiClient(null, Teltano.BRIMETO.AgAPI.ApiURLs._baseAuth);
+                var token = ((System.Threading.Tasks.Task<Teltano.BRIMETO.AgAPI.Token>)typeof(Teltano.BRIMETO.AgAPI.ApiClient).GetMethod("TokenGenerate", Any)
+                    .Invoke(auth, new object[] { "ABCDEFGHIJKLMNOPQRSTUVWXYZ012345678" })).GetAwaiter().GetResult();
+                var creds = new Teltano.BRIMETO.AgAPI.ApiCredentials { AccessToken = token.AccessToken, RefreshToken = token.RefreshToken, IdToken = token.IdToken, ExpireToken = DateTime.Now.AddSeconds(token.Expiration) };
+                var api = new Teltano.BRIMETO.AgAPI.ApiClient(creds, Teltano.BRIMETO.AgAPI.ApiURLs._baseApi);
+                Teltano.BRIMETO.AgAPI.ApiCredentials.apiClientAuth = auth;
+                Teltano.BRIMETO.AgAPI.ApiCredentials._apiCredentials = creds;
+                Teltano.BRIMETO.AgAPI.ApiCredentials.apiClient = api;
+                // The client is there already: the upload finds it by name.
+                string client = api.CreateClient(org, "Client A").GetAwaiter().GetResult().Id;
+                SetStatic("GarraTix.Models.BRIMETO_AG", "_apiClient", api);   // signed in already
+                try
+                {
+                    var f = Open(TwoFields());
+                    Choose(f, "BRIMETO_AG", outDir);
+                    Assert.Equal("Org A", C<ComboBox>(f, "cbxOrgs").Text);
+                    Assert.True(C<Button>(f, "btnOK").Enabled);
+                    Ok(f);
+                    Assert.Contains(boxes, b => b.Contains("BRIMETO_AG: @JD_EXP_EXPORTACAO_OK"));
+                    Assert.Single(api.GetAllClients(org).GetAwaiter().GetResult());
+                    var farms = api.GetAllFarms(org).GetAwaiter().GetResult();
+                    Assert.Equal(new[] { "Farm 1", "Farm 2" }, farms.Select(x => x.Name).OrderBy(x => x));
+                    var fields = api.GetAllFields(org).GetAwaiter().GetResult();
+                    Assert.Equal(new[] { "Field 1", "Field 2" }, fields.Select(x => x.Name).OrderBy(x => x));
+                    Assert.Equal(4, api.GetAllBoundaries(org).GetAwaiter().GetResult().Count);
+                    Assert.Equal(2, api.GetAllGuidanceLines(org).GetAwaiter().GetResult().Count);
+                    Assert.Empty(Files(outDir));
+                }
+                finally
+                {
+                    SetStatic("GarraTix.Models.BRIMETO_AG", "_apiClient", null);
+                    Teltano.BRIMETO.AgAPI.ApiCredentials._apiCredentials = null;
+                    Teltano.BRIMETO.AgAPI.ApiCredentials.apiClient = null;
+                }
+            }
+        }
+
+        [Fact]
+        public void SelvatroWritesShapesTaskdataAndKeepsTheFolderForTap()
+        {
+            var f = Open(TwoFields());
+            Choose(f, "SELVATRO", outDir);
+            Ok(f);
+            Assert.Single(Shp(outDir, "Client A#Farm 1#Field 1#Boundary.shp"));
+            Assert.Contains("Field 2", File.ReadAllText(Path.Combine(outDir, "TASKDATA", "TASKDATA.XML")));
+            Assert.Equal(outDir, Teltano.Selvatro.TAP.IMPORT_EXPORT._lastFolder);
+            using (var key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(@"Teltano\TAP"))
+                Assert.Equal(outDir, key.GetValue("LastFolder"));
+        }
+
+        [Fact]
+        public void WelvedexWritesShapesAndTaskdata()
+        {
+            var f = Open(TwoFields());
+            Choose(f, "WELVEDEX", outDir);
+            Ok(f);
+            Assert.Single(Shp(outDir, "Client A#Farm 2#Field 2#Boundary.shp"));
+            Assert.Contains("Field 1", File.ReadAllText(Path.Combine(outDir, "TASKDATA", "TASKDATA.XML")));
+        }
+
+        [Theory]
+        [InlineData("HEXAGON")]
+        [InlineData("PLA")]
+        public void ShapefileBrandsSplitFoldersWhenAsked(string brand)
+        {
+            var f = Open(TwoFields());
+            Choose(f, brand, outDir);
+            Check(f, "ckbSplitFolder");
+            Ok(f);
+            Assert.Single(Shp(outDir, "Client A", "Farm 1", "Field 1", "Boundary.shp"));
+            Assert.Single(Shp(outDir, "Client A", "Farm 2", "Field 2", "Boundary.shp"));
         }
 
         [Fact]
