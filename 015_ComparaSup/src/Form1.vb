@@ -14,7 +14,7 @@ Public Class Form1
         Dim caminho As String = "C:\Teltano\AgroCAD\Dados\transf-shp.txt"
         Dim linha As String
 
-        If IO.File.Exists(caminho) Then
+        If IO.File.Exists(caminho.Replace("\", IO.Path.DirectorySeparatorChar)) Then
             Dim reader As New IO.StreamReader(caminho, System.Text.Encoding.Default)
 
             Dim fs As New FeatureSet

@@ -5,10 +5,104 @@ Imports DotSpatial.Data
 Imports DotSpatial.Topology
 Imports Xunit
 
-' J015 "Analisar": the planned and executed polygon shapefiles named in transf-shp.txt are drawn in grey
+' J015.1 "Analisar": the planned and executed polygon shapefiles named in transf-shp.txt are drawn in grey
 ' bands of the chosen fields (PLANEJADO.PNG, EXECUTADO.PNG), put side by side (JUNTAS.PNG) and compared
 ' pixel by pixel (COMPARACAO.PNG: green where equal, blue where more was applied than planned...).
+' J015.2 the hidden test buttons on their fixed files: centroids with a value as Z (Button1), union
+' (Button2), intersection of two layers (Button3).
 Public Class ComparaSupTests
+
+    Private Shared Function Driven(work As String, env As Dictionary(Of String, String)) As String
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "015_ComparaSup.Tests.exe") & """")
+        start.WorkingDirectory = work
+        start.UseShellExecute = False
+        start.RedirectStandardOutput = True
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        For Each pair In env
+            start.EnvironmentVariables(pair.Key) = pair.Value
+        Next
+        Using p As Process = Process.Start(start)
+            Dim output = p.StandardOutput.ReadToEndAsync()
+            If Not p.WaitForExit(120000) Then
+                p.Kill()
+                Throw New TimeoutException("ComparaSup did not end")
+            End If
+            Return output.Result
+        End Using
+    End Function
+
+    Private Shared Function Squares(path As String, field As String, values() As Double, Optional x0 As Double = 0) As String
+        Dim fs As New FeatureSet(FeatureType.Polygon)
+        fs.DataTable.Columns.Add(field, GetType(Double))
+        For i = 0 To values.Length - 1
+            Dim f = fs.AddFeature(New Polygon(New List(Of Coordinate) From {
+                New Coordinate(x0 + 10 * i, 0), New Coordinate(x0 + 10 * i, 10), New Coordinate(x0 + 10 * i + 10, 10), New Coordinate(x0 + 10 * i + 10, 0)}))
+            f.DataRow(field) = values(i)
+        Next
+        Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
+        fs.SaveAs(path, True)
+        Return path
+    End Function
+
+    Private Shared Function NewWork() As String
+        Dim work As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(Path.Combine(work, "C:", "Teltano", "AgroCAD", "Dados"))
+        Return work
+    End Function
+
+    <Fact>
+    Public Sub Button1PutsTheCentroidsOfEachListedFileWithTheirValueAsHeight()
+        Dim work = NewWork()
+        Dim a = Squares(Path.Combine(work, "a.shp"), "calcario", {1000, 2000})
+        Dim b = Squares(Path.Combine(work, "b.shp"), "calcario", {3000}, 100)
+        ' Every line is read as a shapefile here; Load needs four lines.
+        File.WriteAllLines(Path.Combine(work, "C:", "Teltano", "AgroCAD", "Dados", "transf-shp.txt"), {a, b, a, b})
+
+        Dim output = Driven(work, New Dictionary(Of String, String) From {{"CMP_CLICK", "Button1"}})
+
+        Assert.Contains("DONE", output)
+        Dim pts = FeatureSet.Open(Path.Combine(work, "f:", "Valreto PTS.shp"))
+        Assert.Equal(CoordinateType.Z, pts.CoordinateType)
+        Assert.Equal(6, pts.Features.Count)
+        Dim c = pts.Features(1).Coordinates(0)
+        Assert.Equal((15.0, 5.0, 2000.0), (c.X, c.Y, c.Z))
+        c = pts.Features(5).Coordinates(0)
+        Assert.Equal((105.0, 5.0, 3000.0), (c.X, c.Y, c.Z))
+    End Sub
+
+    <Fact>
+    Public Sub Button2SavesTheUnionOfTheFixedFileWhereTheUserSays()
+        Dim work = NewWork()
+        Squares(Path.Combine(work, "f:", "valreto", "Galrevan Gleba 01 - Calcário Pt 1.shp"), "V", {1, 2, 3})
+        ' The save dialog opens on the desktop of the user's home.
+        Directory.CreateDirectory(Path.Combine(work, "Desktop"))
+
+        Dim output = Driven(work, New Dictionary(Of String, String) From {{"CMP_CLICK", "Button2"}, {"CMP_SAVE", Path.Combine(work, "uniao.shp")}, {"HOME", work}})
+
+        Assert.Contains("DONE", output)
+        Dim union = FeatureSet.Open(Path.Combine(work, "uniao.shp"))
+        Dim shape = union.Features.Single().Coordinates
+        Assert.Equal(30.0, shape.Max(Function(k) k.X))
+        Assert.Equal(0.0, shape.Min(Function(k) k.X))
+        Assert.Equal(10.0, shape.Max(Function(k) k.Y))
+    End Sub
+
+    <Fact>
+    Public Sub Button3IntersectsTheTwoFixedFilesWhenAValueIsInRange()
+        Dim work = NewWork()
+        Squares(Path.Combine(work, "f:", "Galrevan Gleba 01 - Gesso Pt 01.shp"), "GESSO", {2000, 500})
+        Squares(Path.Combine(work, "f:", "real.shp"), "REAL", {7}, 5)
+
+        Dim output = Driven(work, New Dictionary(Of String, String) From {{"CMP_CLICK", "Button3"}})
+
+        Assert.Contains("DONE", output)
+        Dim result = FeatureSet.Open(Path.Combine(work, "C:", "Teltano", "AgroCAD", "Dados", "resultado.shp"))
+        Assert.Equal(2, result.Features.Count)
+        Assert.Equal({2000.0, 500.0}, result.Features.Select(Function(f) CDbl(f.DataRow("GESSO"))).ToArray())
+        Assert.Equal({7.0, 7.0}, result.Features.Select(Function(f) CDbl(f.DataRow("REAL"))).ToArray())
+        Assert.Equal(5.0, result.Features(0).Coordinates.Min(Function(k) k.X))
+        Assert.Equal(15.0, result.Features(1).Coordinates.Max(Function(k) k.X))
+    End Sub
 
     Private Shared Sub Square(fs As FeatureSet, x0 As Double, y0 As Double, size As Double, dose As Double)
         Dim f = fs.AddFeature(New Polygon(New List(Of Coordinate) From {
