@@ -11,6 +11,15 @@ Imports Xunit
 ' J015.2 the hidden test buttons on their fixed files: centroids with a value as Z (Button1), union
 ' (Button2), intersection of two layers (Button3).
 Public Class ComparaSupTests
+    Implements IDisposable
+
+    Private ReadOnly works As New List(Of String)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each work In works
+            Directory.Delete(work, True)
+        Next
+    End Sub
 
     Private Shared Function Driven(work As String, env As Dictionary(Of String, String)) As String
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "015_ComparaSup.Tests.exe") & """")
@@ -44,8 +53,9 @@ Public Class ComparaSupTests
         Return path
     End Function
 
-    Private Shared Function NewWork() As String
+    Private Function NewWork() As String
         Dim work As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        works.Add(work)
         Directory.CreateDirectory(Path.Combine(work, "C:", "Teltano", "AgroCAD", "Dados"))
         Return work
     End Function
@@ -123,7 +133,7 @@ Public Class ComparaSupTests
 
     <Fact>
     Public Sub PlannedAndExecutedMapsAreComparedPixelByPixel()
-        Dim work As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim work As String = NewWork()
         Dim cfg As String = Path.Combine(work, "C:", "Teltano", "AgroCAD", "Dados")
         Directory.CreateDirectory(cfg)
         Dim plan = Layer(Path.Combine(work, "plan.shp"), {1000, 2000})
