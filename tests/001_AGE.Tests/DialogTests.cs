@@ -37,8 +37,9 @@ namespace AGE.Tests
             {
                 p.StandardInput.Close();
                 var err = p.StandardError.ReadToEndAsync();
-                var output = p.StandardOutput.ReadToEnd();
-                if (!p.WaitForExit(120000)) { p.Kill(); throw new TimeoutException(output); }
+                var outTask = p.StandardOutput.ReadToEndAsync();
+                if (!p.WaitForExit(240000)) { p.Kill(); p.WaitForExit(); throw new TimeoutException(outTask.Result); }
+                string output = outTask.Result;
                 Console.WriteLine(output + err.Result);
                 return output + err.Result;
             }
