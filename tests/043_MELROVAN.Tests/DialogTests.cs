@@ -69,6 +69,23 @@ namespace MELROVAN.Tests
         }
 
         [Fact]
+        public void DirectionOptimiser_PickedOutline_MakesPartialSurface()
+        {
+            var dir = Acad.Dir();
+            var db = new Database();
+            Tin(db);
+            var outline = Acad.Add(db, Acad.Poly(true, "0", 10, 10, 90, 10, 90, 90, 10, 90)).Handle.ToString();
+            var d = Acad.Save(db, dir);
+            var output = Acad.Run(dir, d, "k0771", "phNSJC\n" + outline + "\n", "form2");
+            Assert.Contains("DIALOG Form2 (modal)", output);
+            Assert.Contains("ROWS 4", output);
+            var back = Acad.Load(dir);
+            // the temporary PARTIAL surface is gone once the lines are drawn
+            Assert.Equal(new[] { "EG" }, Acad.All<TinSurface>(back).Select(s => s.Name).ToArray());
+            Assert.True(Acad.All<Polyline>(back).Length > 1);
+        }
+
+        [Fact]
         public void DirectionOptimiser_TableGraphAndDefaults()
         {
             var dir = Acad.Dir();
