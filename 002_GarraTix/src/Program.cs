@@ -18,6 +18,9 @@ namespace GarraTix
 
             Application.EnableVisualStyles();
             Application.SetCompatibleTextRenderingDefault(false);
+            // An error a handler does not catch (the licence refusal among them) is shown and the dialog goes on,
+            // as the Windows Forms error dialog does.
+            Application.ThreadException += (s, e) => MessageBox.Show(e.Exception.Message, "AgEngine", MessageBoxButtons.OK, MessageBoxIcon.Error);
 
             // GetCommandLineArgs puts the executable path at index 0: /R secret EPSG [result.json] opens IMPORT
             // and writes the featuresets read to result.json; /W secret EPSG fields.json opens EXPORT on the
@@ -25,8 +28,9 @@ namespace GarraTix
             string[] args = Environment.GetCommandLineArgs();
             if ((args.Length == 4 || args.Length == 5) && args[1].ToUpperInvariant() == "/R")
             {
+                // Shown as the hosts show it, modal: OK with featuresets and Cancel close it through DialogResult.
                 var import = new IMPORT(args[2], Convert.ToInt32(args[3]));
-                Application.Run(import);
+                import.ShowDialog();
                 if (args.Length == 5)
                     File.WriteAllText(args[4], JsonConvert.SerializeObject(import._importRet.Featuresets,
                         new JsonSerializerSettings { TypeNameHandling = TypeNameHandling.Auto }));
@@ -36,8 +40,7 @@ namespace GarraTix
             {
                 var fields = JsonConvert.DeserializeObject<List<Teltano.FieldData.Field>>(File.ReadAllText(args[4]));
                 var export = new EXPORT(args[2], Convert.ToInt32(args[3]), fields);
-                Application.Run(export);
-                return export.DialogResult == DialogResult.OK ? 1 : 0;
+                return export.ShowDialog() == DialogResult.OK ? 1 : 0;
             }
             Console.Error.WriteLine("usage: GarraTix /R secret EPSG [result.json] | /W secret EPSG fields.json");
             return 2;

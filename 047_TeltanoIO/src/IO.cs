@@ -8,10 +8,12 @@ namespace Teltano.IO
     {
         /// <summary>
         /// Files of folder matching filter ("*.shp", or several patterns joined by '|'), also in
-        /// its subfolders when subfolders is true. Each file is listed once, in path order.
+        /// its subfolders when subfolders is true. Each file is listed once, in path order. No folder
+        /// given (a dialog before its folder is picked) lists nothing.
         /// </summary>
         public static List<string> BrowseFiles(string folder, bool subfolders, string filter)
         {
+            if (string.IsNullOrEmpty(folder)) return new List<string>();
             SearchOption option = subfolders ? SearchOption.AllDirectories : SearchOption.TopDirectoryOnly;
             return filter.Split('|')
                 .SelectMany(pattern => Directory.GetFiles(folder, pattern.Trim(), option))
