@@ -32,15 +32,13 @@ namespace BrimetoAgServerStandIn
         private int _nextId;
         private int _tokenCount;
 
-        public int PageSize { get; set; } = 2;
+        private const int PageSize = 2;
         public int Port { get; }
         public string ApiBase => "http://127.0.0.1:" + Port + "/api";
         public string AuthBase => "http://127.0.0.1:" + Port + "/oauth";
         public string PlatformBase => "http://127.0.0.1:" + Port + "/platform";
         /// <summary>Bytes of each uploaded file, by file id.</summary>
         public Dictionary<string, byte[]> Uploads { get; } = new Dictionary<string, byte[]>();
-        /// <summary>Each request seen: "METHOD path".</summary>
-        public List<string> Requests { get; } = new List<string>();
 
         public BrimetoAgServer(int port = 0)
         {
@@ -123,7 +121,6 @@ namespace BrimetoAgServerStandIn
                     content = ms.ToArray();
                 }
                 var path = ctx.Request.Url.AbsolutePath;
-                lock (_lock) Requests.Add(ctx.Request.HttpMethod + " " + ctx.Request.Url.PathAndQuery);
                 if (path.StartsWith("/oauth/"))
                     status = Auth(path.Substring(6), ctx.Request, content, out body);
                 else if (path.StartsWith("/api/"))

@@ -2,17 +2,13 @@ namespace Teltano.BRIMETO.AgAPI.Models
 {
     using Newtonsoft.Json;
     using System;
-    using System.Collections.Generic;
 
     /// <summary>
-    /// A guidance line as the service returns it: the fields of GuidanceLinePost plus the
+    /// A guidance line as the service returns it: the fields of GuidanceLinePost that are read, plus the
     /// resource's own state. Geometry is parsed again by its type (LineString).
     /// </summary>
     public class GuidanceLine
     {
-        [JsonProperty("links")]
-        public List<Link> Links { get; set; }
-
         [JsonProperty("id")]
         public string Id { get; set; }
 
@@ -30,9 +26,6 @@ namespace Teltano.BRIMETO.AgAPI.Models
 
         [JsonProperty("type")]
         public string Type { get; set; }
-
-        [JsonProperty("infillId")]
-        public string InfillId { get; set; }
 
         [JsonProperty("numberOfSwaths")]
         public int? NumberOfSwaths { get; set; }
