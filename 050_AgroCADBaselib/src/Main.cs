@@ -38,7 +38,6 @@ namespace AgroCADBaselib
         private static LogConfig remoteLog;
         private static string language = "pt";
         private static int sessionLevel;
-        private static bool started;
 
         public static void ConfigureLocal(LocalConfig config) { local = config; }
         public static void ConfigureServer(ServerConfig config) { server = config; }
@@ -48,13 +47,11 @@ namespace AgroCADBaselib
 
         public static void StartService()
         {
-            started = true;
             Log("service started: " + local.ProductName + ", server " + server.Url);
         }
 
         public static void OnClose()
         {
-            started = false;
             Log("service stopped");
         }
 

@@ -92,7 +92,7 @@ namespace ManagedBinaryProcessor
         private System.IO.BinaryWriter writer;
         private Block block = new Block();
         private long blockStart, rowsStart;
-        private bool locked, externalLogging;
+        private bool locked;
         private ColumnValue[] values;
 
         // strConnectionInfo: WorkingFolder="..";FileName="..";... (the whole string is kept as the block header).
@@ -119,7 +119,8 @@ namespace ManagedBinaryProcessor
 
         public void ActivateLogging(bool bLog) { block.Logging = bLog; }
 
-        public void ActivateExternalLogging(bool bLog) { externalLogging = bLog; }
+        // This stand-in keeps no external log.
+        public void ActivateExternalLogging(bool bLog) { }
 
         public bool IsOpen() { return stream != null; }
 

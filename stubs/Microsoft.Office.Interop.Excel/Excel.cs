@@ -55,13 +55,12 @@ namespace Microsoft.Office.Interop.Excel
             this.workbook = workbook;
         }
 
-        // Index is 1-based, as in Excel, or a sheet name.
+        // Index is 1-based, as in Excel.
         public object this[object Index]
         {
             get
             {
-                ExcelWorksheet sheet = Index is string name ? workbook.Worksheets[name] : workbook.Worksheets[Convert.ToInt32(Index)];
-                return new Worksheet(sheet);
+                return new Worksheet(workbook.Worksheets[Convert.ToInt32(Index)]);
             }
         }
     }
