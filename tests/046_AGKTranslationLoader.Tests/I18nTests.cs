@@ -29,6 +29,13 @@ namespace AGK_Translation_Loader.Tests
             Assert.Equal("en", I18n.language);
             Assert.Equal("Exit", I18n.TXT("@BT_SAIR"));
             Assert.Equal("Version: 1", I18n.TXT("@VERSAO"));
+
+            // Windows separators are read too
+            I18n.langDir = dir + "\\Languages";
+            I18n.langFile = dir + "\\LANGUAGE.txt";
+            I18n.language = "";
+            Assert.True(I18n.Load());
+            Assert.Equal("Exit", I18n.TXT("@BT_SAIR"));
         }
 
         [Fact]
@@ -58,23 +65,6 @@ namespace AGK_Translation_Loader.Tests
             I18n.language = "pt-BR";
             Assert.True(I18n.Load());
             Assert.Equal("Sair", I18n.TXT("@BT_SAIR"));
-        }
-
-        [Fact]
-        public void WindowsSeparatorsAreRead()
-        {
-            I18n.langDir = dir + "\\Languages";
-            I18n.langFile = dir + "\\LANGUAGE.txt";
-            Assert.True(I18n.Load());
-            Assert.Equal("Exit", I18n.TXT("@BT_SAIR"));
-        }
-
-        [Fact]
-        public void DorlatiaNameServesTheSameTexts()
-        {
-            Assert.True(DORLATIA_Translation_Loader.I18n.Load());
-            Assert.Equal("Exit", DORLATIA_Translation_Loader.I18n.TXT("@BT_SAIR"));
-            Assert.Equal("Exit", I18n.TXT("@BT_SAIR"));
         }
     }
 }

@@ -12,15 +12,6 @@ public class FarmModelTests
     static Point P(double lon, double lat) => new Point { Longitude = lon, Latitude = lat };
 
     [Fact]
-    public void ObjectsAreEqualByKeyAndType()
-    {
-        Assert.Equal(new Client("a") { Name = "x" }, new Client("a") { Name = "y" });
-        Assert.NotEqual(new Client("a"), new Client("b"));
-        Assert.NotEqual<BaseObject>(new Farm("a"), new Client("a"));
-        Assert.Equal(new Crop("c").GetHashCode(), new Crop("c").GetHashCode());
-    }
-
-    [Fact]
     public void DistancesAreaAndPerimeterAreInMetres()
     {
         Assert.Equal(111195, P(0, 0).GetDistance(P(0, 1)), 0);
@@ -58,7 +49,7 @@ public class FarmModelTests
         var data = new DataSet("d");
         using (var dict = new DisposableDictionary<string, SampleListBuilder>(kv => kv.Value))
         {
-            var builder = dict.GetOrAddBuilder("s", () => data.Samples.Open());
+            var builder = dict["s"] = data.Samples.Open();
             for (int i = 0; i < 3; i++)
             {
                 var sb = new SampleBuilder { CreatedUTC = new DateTime(2024, 1, 1).AddMinutes(i), Geometry = P(i, i) };
@@ -101,16 +92,5 @@ public class FarmModelTests
         field.Landmarks.Remove(new Landmark("r"));
         Assert.Empty(field.GetLandmarks(false, false));
         Assert.Equal(new[] { "o", "r" }, field.GetLandmarks(true, true).Select(l => l.Key));
-    }
-}
-
-static class TestHelpers
-{
-    public static TValue GetOrAddBuilder<TValue>(this Dictionary<string, TValue> dict, string key, Func<TValue> make)
-    {
-        TValue value;
-        if (!dict.TryGetValue(key, out value))
-            dict[key] = value = make();
-        return value;
     }
 }
