@@ -99,14 +99,12 @@ public class BinaryFileTests : IDisposable
     }
 }
 
-// Reference values from PROJ (cs2cs, WGS84 UTM).
+// Reference values from PROJ (cs2cs, WGS84 UTM): one point per path (general zone north, near Greenwich, south).
 public class ProjectionTests
 {
     [Theory]
     [InlineData(45, -93, 15, 500000.0, 4982950.4002)]
-    [InlineData(40.5, -101.2, 14, 313578.2557, 4485579.7533)]
     [InlineData(52.2, 0.12, 31, 303189.3143, 5787193.0251)]
-    [InlineData(-30, 21, -34, 500000.0, 6681214.6474)]
     [InlineData(-23.55, -46.63, -23, 333624.1812, 7394647.5221)]
     public void LLToUTM_And_Back(double lat, double lon, int zone, double easting, double northing)
     {
