@@ -1,21 +1,15 @@
 namespace Brimeto.Ag.FarmModel.CropZones
 {
-    /// <summary>A crop's area within a field for one season.</summary>
-    public class CropZone : BaseObject
+    /// <summary>A crop's area within a field for one season (002 imports the namespace; no member is used).</summary>
+    public class CropZone
     {
-        public CropZone(string key) : base(key) { }
-        public string Name { get; set; }
-        public Field Field { get; set; }
-        public Crop Crop { get; set; }
     }
 }
 
 namespace Brimeto.Ag.FarmModel.Prescription
 {
-    /// <summary>A named value attached to a prescription data set.</summary>
+    /// <summary>A named value attached to a prescription data set (002 names the type; no member is used).</summary>
     public class DataSetAttribute
     {
-        public string Name { get; set; }
-        public object Value { get; set; }
     }
 }

@@ -8,12 +8,10 @@ namespace Brimeto.Ag.FarmModel.TaskData
     /// </summary>
     public class TaskDataReader : IFolderReader
     {
-        private readonly List<IFile> _files = new List<IFile>();
-
         public string Context { get; set; }
         public string Folder { get; private set; }
         public Settings UserSettings { get { return null; } }
-        public IReadOnlyList<IFile> Files { get { return _files; } }
+        public IReadOnlyList<IFile> Files { get; } = new IFile[0];
 
         public IFolderReader ValidateFolder(string folder)
         {
@@ -21,19 +19,11 @@ namespace Brimeto.Ag.FarmModel.TaskData
             return this;
         }
 
+        /// <summary>No file to read: the summary is only finalised.</summary>
         public bool ReadFiles(Summary summary)
         {
-            bool read = false;
-            foreach (var file in _files)
-            {
-                if (file.IsSelected)
-                {
-                    file.Read(summary);
-                    read = true;
-                }
-            }
             summary.FinalizeSummary();
-            return read;
+            return false;
         }
     }
 }
