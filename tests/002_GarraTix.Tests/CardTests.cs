@@ -195,5 +195,30 @@ namespace GarraTix.Tests
             Choose(f, "SELVATRO_TAP", work);
             Assert.Contains(boxes, b => b.Contains("TAP"));
         }
+        [Fact]
+        public void DisplayCardProfileIsChosenInTheList()
+        {
+            var factory = new PluginFactory(Path.Combine(work, "DLLs", "Plugins"));
+            foreach (var op in new[] { "Operador 1", "Operador 2" })
+            {
+                var model = factory.GetPlugin("ISOv4Plugin").Import(WriteTaskData(Path.Combine(work, "iso" + op.Last(), "TASKDATA"))).First();
+                model.Catalog.Description = op;
+                model.Catalog.Growers[0].Name = "Cliente de " + op;
+                factory.GetPlugin("GS3_2630").Export(model, Path.Combine(work, "usb"));
+            }
+            var f = Open();
+            ((CheckBox)Get(f, "ckbPerfil")).Checked = true;
+            Choose(f, "RALLARIA", Path.Combine(work, "usb", "GS3_2630"));
+            var perfil = (ComboBox)Get(f, "cbPerfil");
+            Assert.Equal(new[] { "Operador 1", "Operador 2" }, perfil.Items.Cast<string>().OrderBy(p => p));
+            Assert.Empty(Tree(f).Nodes);
+            perfil.SelectedIndex = perfil.Items.IndexOf("Operador 2");
+            Application.DoEvents();
+            Assert.Equal("Cliente de Operador 2", Assert.Single(Tree(f).Nodes.Cast<TreeNode>()).Text);
+            Tick(f, n => n.Text.StartsWith("(AbLine)"));
+            var ret = Ok(f);
+            Assert.Equal("Cliente de Operador 2", Att(Assert.Single(ret.Featuresets).Features[0], "CLIENT"));
+        }
+
     }
 }

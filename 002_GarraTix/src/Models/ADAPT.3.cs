@@ -89,10 +89,10 @@ namespace GarraTix.Models
             return Directory.GetParent(folder).FullName;
         }
 
-        /// <summary>The operator profiles of the card: one subfolder each.</summary>
+        /// <summary>The operator profiles of the card: one subfolder each, in the order the plug-in reads them.</summary>
         internal void LePerfis()
         {
-            lPerfis = Directory.GetDirectories(selectedFolder).Select(d => new DirectoryInfo(d).Name).OrderBy(n => n).ToList();
+            lPerfis = Directory.GetDirectories(selectedFolder).Select(d => new DirectoryInfo(d).Name).ToList();
         }
 
         /// <summary>Reads model number posDoc of the card and adds its fields to _CardContents.</summary>
