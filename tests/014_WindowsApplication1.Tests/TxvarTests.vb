@@ -3,7 +3,7 @@
 Public Class TxvarTests
 
     Private Shared Function Scratch() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "f014_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = NewScratch()
         ' Mono maps the backslashes but keeps the letter case as written: the workbook is read from
         ' c:\Teltano\agrocad\data and the lists are written to C:\teltano\agrocad\data.
         Directory.CreateDirectory(Path.Combine(dir, "c:", "Teltano", "agrocad", "data"))
@@ -18,20 +18,6 @@ Public Class TxvarTests
     Private Shared Function OutFile(dir As String, name As String) As String
         Return Path.Combine(dir, "C:", "teltano", "agrocad", "data", name)
     End Function
-
-    Private Shared Sub RunProgram(dir As String)
-        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WindowsApplication1_014.exe")
-        Dim psi As New ProcessStartInfo("mono", """" & exe & """")
-        psi.UseShellExecute = False
-        psi.WorkingDirectory = dir
-        psi.RedirectStandardError = True
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi)
-            Dim err As String = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            Assert.True(p.ExitCode = 0, err)
-        End Using
-    End Sub
 
     <Fact>
     Public Sub Workbook_BecomesLispList()
@@ -49,7 +35,7 @@ Public Class TxvarTests
             package.Save()
         End Using
 
-        RunProgram(dir)
+        Assert.Equal(0, Run("WindowsApplication1_014.exe", dir))
 
         Dim expected As String = "(list " & vbLf &
             "  (list ""Nome"" ""Taxa"" )" & vbLf &
@@ -70,7 +56,7 @@ Public Class TxvarTests
             package.Save()
         End Using
 
-        RunProgram(dir)
+        Assert.Equal(0, Run("WindowsApplication1_014.exe", dir))
 
         Assert.False(File.Exists(OutFile(dir, "txvar.txt")))
         Assert.False(File.Exists(OutFile(dir, "retorno.txt")))
