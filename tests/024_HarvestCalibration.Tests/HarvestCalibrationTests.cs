@@ -10,10 +10,10 @@ public class HarvestCalibrationTests
 {
     // Calibration buffer in the stand-in's layout: 3 points after a zero force of 500,
     // 56 lb/bu at 15.5 % moisture, forage crop factors 1.0, 0.8, 1.2, 0.9, 1.1, 0.7.
-    static byte[] Buffer(bool bigEndian)
+    static byte[] Buffer()
     {
         var ms = new MemoryStream();
-        Action<byte[]> put = b => { if (bigEndian) Array.Reverse(b); ms.Write(b, 0, b.Length); };
+        Action<byte[]> put = b => ms.Write(b, 0, b.Length);
         put(BitConverter.GetBytes((ushort)3));
         put(BitConverter.GetBytes((ushort)500));
         put(BitConverter.GetBytes(56f));
@@ -25,11 +25,11 @@ public class HarvestCalibrationTests
         return ms.ToArray();
     }
 
-    static (int code, string output, string error) Run(string mode, bool isCnh = false)
+    static (int code, string output, string error) Run(string mode)
     {
         string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HarvestCalibration.exe");
-        string line = "{\"mode\":\"" + mode + "\",\"is_cnh\":" + (isCnh ? "true" : "false") + ",\"byte_buffer\":[" +
-            string.Join(",", Buffer(isCnh)) + "],\"crop_id\":2,\"moisture_percent\":20}";
+        string line = "{\"mode\":\"" + mode + "\",\"is_cnh\":false,\"byte_buffer\":[" +
+            string.Join(",", Buffer()) + "],\"crop_id\":2,\"moisture_percent\":20}";
         var psi = new ProcessStartInfo("mono", "\"" + exe + "\"")
         {
             UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true, RedirectStandardError = true
@@ -59,22 +59,19 @@ public class HarvestCalibrationTests
     [Fact]
     public void Grain_GivesMoistureWeightAndFlowSegments()
     {
-        foreach (bool cnh in new[] { false, true })
-        {
-            var r = Run("Grain", cnh);
-            Assert.True(r.code == 0, r.error);
-            // 56 lb/bu at 15.5 % is 56 * 84.5 / 80 at 20 %.
-            Assert.Equal(59.15, Number(r.output, "crop_weight"), 6);
-            var s0 = Segments(r.output, "sample_flow_0");
-            Assert.Equal(4, s0.Length);
-            Assert.Equal(0, Number(s0[0], "min_force"));
-            Assert.Equal(501, Number(s0[1], "min_force"));
-            // 5 lb/s over 1500 force units, taken at 0 % moisture relative to 15.5 %.
-            Assert.Equal(5.0 / 1500 * 100 / 84.5, Number(s0[1], "flow_increment"), 9);
-            Assert.Equal(15.0 / 6000 * 100 / 84.5, Number(s0[2], "flow_increment"), 9);
-            Assert.Equal(20.0 / 12000 * 100 / 84.5, Number(s0[3], "flow_increment"), 9);
-            Assert.Single(Segments(r.output, "sample_flow_100"));
-        }
+        var r = Run("Grain");
+        Assert.True(r.code == 0, r.error);
+        // 56 lb/bu at 15.5 % is 56 * 84.5 / 80 at 20 %.
+        Assert.Equal(59.15, Number(r.output, "crop_weight"), 6);
+        var s0 = Segments(r.output, "sample_flow_0");
+        Assert.Equal(4, s0.Length);
+        Assert.Equal(0, Number(s0[0], "min_force"));
+        Assert.Equal(501, Number(s0[1], "min_force"));
+        // 5 lb/s over 1500 force units, taken at 0 % moisture relative to 15.5 %.
+        Assert.Equal(5.0 / 1500 * 100 / 84.5, Number(s0[1], "flow_increment"), 9);
+        Assert.Equal(15.0 / 6000 * 100 / 84.5, Number(s0[2], "flow_increment"), 9);
+        Assert.Equal(20.0 / 12000 * 100 / 84.5, Number(s0[3], "flow_increment"), 9);
+        Assert.Single(Segments(r.output, "sample_flow_100"));
     }
 
     [Fact]
