@@ -94,8 +94,7 @@ namespace AgroCADBaselib
 
         private static void EndSession(string action)
         {
-            var (ok, reply) = Ask(action, new NameValueCollection { { "product", local.ProductName }, { "session", ReadSessionFile() } });
-            if (ok)
+            if (Ask(action, new NameValueCollection { { "product", local.ProductName }, { "session", ReadSessionFile() } }).ok)
             {
                 File.Delete(local.SessionFile);
                 File.Delete(local.LockFile);
@@ -145,7 +144,7 @@ namespace AgroCADBaselib
         private static void Log(string line)
         {
             if (local != null && local.LogEnabled && !string.IsNullOrEmpty(local.LogFile))
-                AppendFile(local.LogFile, DateTime.Now.ToString("s") + " " + line + Environment.NewLine);
+                WriteFile(local.LogFile, DateTime.Now.ToString("s") + " " + line + Environment.NewLine, true);
         }
 
         // The file's text, or null when it can't be read (read directly: Mono's File.Exists ignores MONO_IOMAP).
@@ -155,18 +154,12 @@ namespace AgroCADBaselib
             catch (Exception) { return null; }
         }
 
-        internal static void WriteFile(string path, string text)
+        internal static void WriteFile(string path, string text, bool append = false)
         {
             string dir = Path.GetDirectoryName(path);
             if (!string.IsNullOrEmpty(dir)) Directory.CreateDirectory(dir);
-            File.WriteAllText(path, text);
-        }
-
-        private static void AppendFile(string path, string text)
-        {
-            string dir = Path.GetDirectoryName(path);
-            if (!string.IsNullOrEmpty(dir)) Directory.CreateDirectory(dir);
-            File.AppendAllText(path, text);
+            if (append) File.AppendAllText(path, text);
+            else File.WriteAllText(path, text);
         }
     }
 
