@@ -60,7 +60,9 @@ namespace AcadStandIn
         // Windows-style paths (c:\\...\\x.dll) as a script or a caller gives them
         static string Local(string path) => Path.DirectorySeparatorChar == '/' ? path.Replace('\\', '/') : path;
 
-        public static Assembly Load(string path) => Load(Assembly.LoadFrom(Path.GetFullPath(Local(path))));
+        // folders of the loaded plug-ins: their dependencies are looked up there by name (any version, as a binding redirect would)
+        static readonly List<string> pluginDirs = new List<string>();
+        public static Assembly Load(string path) { var f = Path.GetFullPath(Local(path)); pluginDirs.Add(Path.GetDirectoryName(f)); return Load(Assembly.LoadFrom(f)); }
         public static Assembly Load(Assembly asm)
         {
             Type[] types;
@@ -136,8 +138,15 @@ namespace AcadStandIn
             // Started as "<AcadLocation>\\acad.exe" the exe's folder is not searched: its assemblies are looked up there.
             AppDomain.CurrentDomain.AssemblyResolve += (s, e) =>
             {
-                var f = Path.Combine(Path.GetDirectoryName(Local(typeof(AcadHost).Assembly.Location)), new AssemblyName(e.Name).Name + ".dll");
-                return File.Exists(f) ? Assembly.LoadFrom(f) : null;
+                var name = new AssemblyName(e.Name).Name;
+                var loaded = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == name);
+                if (loaded != null) return loaded;
+                foreach (var d in new[] { Path.GetDirectoryName(Local(typeof(AcadHost).Assembly.Location)) }.Concat(pluginDirs))
+                {
+                    var f = Path.Combine(d, name + ".dll");
+                    if (File.Exists(f)) return Assembly.LoadFrom(f);
+                }
+                return null;
             };
             Input = Console.In;
             var cmdline = new Queue<string>(); string drawing = null; string script = null; var plugins = new List<string>();
