@@ -57,6 +57,12 @@ Module Acad
         Return db
     End Function
 
+    Function NewDrawingWithTin() As Database
+        Dim db = NewDrawing()
+        Tin(db)
+        Return db
+    End Function
+
     Function Add(db As Database, e As Entity) As ObjectId
         Using tr = db.TransactionManager.StartTransaction()
             Dim bt = CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)

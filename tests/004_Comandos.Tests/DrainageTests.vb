@@ -116,4 +116,25 @@ Public Class DrainageTests
         Acad.Run(dir, d, "K56h354", "", "!btnLimpar;!btnCancel")
         Assert.Empty(Acad.All(Of Polyline)(Acad.Load(dir)).Where(Function(p) p.Layer.StartsWith("ENXURRADA ")))
     End Sub
+
+    <Fact>
+    Public Sub RainSimulation_SCHUVA_Options_AndManualGrid()
+        Dim dir = Acad.Dir()
+        Dim db = Acad.NewDrawing()
+        Acad.Tin(db)
+        Dim d = Acad.Save(db, dir)
+        ' elevations shown (CalculateElevationRegions on the surface), flow arrows, exits, transparency theme, strong rain
+        Acad.Run(dir, d, "K56h354", "", "chkElevacoes=True;chkSetaEscoa=True;chkSaida=True;chkTema=True;cbIntensidade=3;!btnOk")
+        Dim back = Acad.Load(dir)
+        Dim s = Acad.Surface(back)
+        Assert.NotEmpty(s.Analysis.GetElevationData())
+        Assert.True(Acad.Style(s).GetDisplayStylePlan(Autodesk.Civil.DatabaseServices.Styles.SurfaceDisplayStyleType.Elevations).Visible)
+        Dim drops = Acad.All(Of Polyline)(back)
+        Assert.True(drops.Length > 100)
+        Assert.Contains(drops, Function(p) p.Transparency IsNot Nothing)
+        ' "Especificar manualmente": the dialog closes and the grid spacing is asked on the command line: 20 m gives 5 x 5 drops
+        Dim output = Acad.Run(dir, Acad.Save(Acad.NewDrawingWithTin(), dir, "m.dwj"), "K56h354", "20" & vbLf, "!btnEspTela")
+        Assert.Contains("Grid size: 20", output)
+        Assert.Equal(25, Acad.All(Of Polyline)(Acad.Load(dir, "m.dwj")).Length)
+    End Sub
 End Class
