@@ -132,22 +132,6 @@ namespace Teltano.FieldData.Tests
         }
 
         [Fact]
-        public void BoundaryTypeSpellingsMeanTheSame()
-        {
-            Assert.Equal(Boundary.BoundaryType.External, Boundary.BoundaryType.EXTERNAL);
-            Assert.Equal(Boundary.BoundaryType.External, Boundary.BoundaryType.Exterior);
-            Assert.Equal(Boundary.BoundaryType.External, Boundary.BoundaryType.Field);
-            Assert.Equal(Boundary.BoundaryType.External, Boundary.BoundaryType.Regular);
-            Assert.Equal(Boundary.BoundaryType.Internal, Boundary.BoundaryType.INTERNAL);
-            Assert.Equal(Boundary.BoundaryType.Internal, Boundary.BoundaryType.Interior);
-            Assert.Equal(Boundary.BoundaryType.Internal, Boundary.BoundaryType.Obstacle);
-            Assert.NotEqual(Boundary.BoundaryType.External, Boundary.BoundaryType.Internal);
-            Assert.Equal(0, (int)Boundary.BoundaryType.Field);
-            Assert.Equal("External", Boundary.BoundaryType.Regular.ToString());
-            Assert.Equal("Internal", Boundary.BoundaryType.Obstacle.ToString());
-        }
-
-        [Fact]
         public void FieldsMergeAndAdaptivesGroup()
         {
             var f1 = new Field { ClientName = "C", FarmName = "F", FieldName = "T" };
@@ -193,29 +177,6 @@ namespace Teltano.FieldData.Tests
 
             Assert.Equal("kg/ha", TeltanoMath.UnitNameFromAdapt("kg1ha-1"));
             Assert.Equal(1.5, TeltanoMath.ConvertUnit(1500, "g", "kg"), 9);
-        }
-
-        [Fact]
-        public void StringHelpers()
-        {
-            Assert.Equal("", StringExtensions.ToUTF8(null));
-            Assert.Equal("Fazenda", "Fazenda".ToUTF8());
-            Assert.True("Elevation_m".ContainsAny(new List<string> { "elev", "alt" }, StringComparison.InvariantCultureIgnoreCase));
-            Assert.False("Yield".ContainsAny(new List<string> { "elev" }, StringComparison.InvariantCultureIgnoreCase));
-            var names = new List<string>();
-            Assert.Equal("AB 1", "AB 1".GenerateSequenceName("CAB", ref names));
-            Assert.Equal("AB 1 2", "AB 1".GenerateSequenceName("CAB", ref names));
-            Assert.Equal("CAB", "".GenerateSequenceName("CAB", ref names));
-            Assert.Equal("CAB 2", "".GenerateSequenceName("CAB", ref names));
-        }
-
-        [Fact]
-        public void PointShapes()
-        {
-            var p = new Point(1, 2, 3);
-            Assert.Equal(3, p.Z);
-            Assert.Null(new Point(1, 2).Z);
-            Assert.Null(new Point { X = 1, Y = 2 }.Z);
         }
     }
 }

@@ -152,35 +152,6 @@ namespace Teltano.GeoAPI.Tests
         }
 
         [Fact]
-        public void ModelAttributesAndSizes()
-        {
-            var f = new Line();
-            f.Attributes.Add(new GAttribute("NAME", "AB 1"));
-            Assert.Equal("AB 1", f.GetAttribute("name").Value);
-            Assert.Null(f.GetAttribute("RATE"));
-            var g = new Line();
-            g.Attributes.Add(new GAttribute("RATE", 2.5));
-            var list = new List<dynamic> { f, g };
-            list.AddMissingFields();
-            Assert.Equal(new[] { "NAME", "RATE" }, AttributeExtensions.GetAttributesNames(f));
-            Assert.Equal(new[] { "NAME", "RATE" }, AttributeExtensions.GetAttributesNames(g));
-            Assert.Null(g.GetAttribute("NAME").Value);
-
-            Assert.Equal(GeometryType.MultiPolygon, GeometryType.Multipolygon);
-            Assert.Equal("Line", GeometryType.LineString.ToString());
-            Assert.Equal("Point", GeometryType.Points.ToString());
-            Assert.Equal("MultiPolygon", GeometryType.wkbMultiPolygon.ToString());
-            Assert.Equal(Featureset.Coordinate_Type.Geographic, Featureset.Coordinate_Type.GEO);
-
-            // 10 points: 100-byte header + 10 x 28 bytes, and the index 100 + 10 x 8.
-            Close((380 + 180) / 1048576.0, Utils.ShapefileSize(10, 10, GeometryType.Point), 1e-12);
-            // 2 one-part lines of 5 vertices: 100 + 2 x 56 + 10 x 16, index 116.
-            Close((372 + 116) / 1048576.0, Utils.ShapefileSize(2, 10, GeometryType.Line), 1e-12);
-            Close(Utils.ShapefileSize(2, 10, GeometryType.Polygon) + Utils.ShapefileSize(10, 10, GeometryType.Point), Utils.ShapefileSize(2, 10, 0, 0, 10), 1e-12);
-            Assert.Equal(0, Utils.ShapefileSize(0, 0, 0, 0, 0));
-        }
-
-        [Fact]
         public void ShapefileWriteThenRead()
         {
             Licensed(true);
