@@ -69,6 +69,9 @@ Public Class OtherTests
         Dim x = Acad.Surface(back, "@cmd_string47")
         Assert.Equal(50.0, x.GetGeneralProperties().MinimumElevation)
         Assert.Equal(54.0, x.GetGeneralProperties().MaximumElevation)
+        ' its border extracted flat: the 40 x 40 square
+        Dim border = Acad.All(Of Polyline3d)(back).Single()
+        Assert.Equal(160.0, border.Length, 6)
         ' resampled on a 25 m grid: 5 x 5 points
         Dim g = Acad.Surface(back, "@cmd_string49 25.00")
         Assert.Equal(25, g.GetGeneralProperties().NumberOfPoints)
