@@ -372,7 +372,6 @@ namespace AgGateway.ADAPT.ApplicationDataModel.Documents
 
     public class StampedMeteredValues
     {
-        public TimeScope Stamp { get; set; }
         public IEnumerable<MeteredValue> Values { get; set; } = new List<MeteredValue>();
     }
 
@@ -513,7 +512,6 @@ namespace AgGateway.ADAPT.ApplicationDataModel.LoggedData
     {
         public CompoundIdentifier Id { get; set; } = new CompoundIdentifier();
         public Representations.Representation Representation { get; set; }
-        public int DeviceElementUseId { get; set; }
     }
 
     public class NumericWorkingData : WorkingData

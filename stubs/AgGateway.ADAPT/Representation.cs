@@ -4,14 +4,10 @@ using System;
 using System.Collections.Generic;
 using AgGateway.ADAPT.ApplicationDataModel.Representations;
 
-namespace AgGateway.ADAPT.Representation
-{
-    public static class RepresentationInfo { public const string Name = "ADAPT representation system"; }
-}
-
 namespace AgGateway.ADAPT.Representation.RepresentationSystem
 {
-    public static class RepresentationCodes { public const string WorkingWidth = "vrWorkingWidthActual"; }
+    // Callers import this namespace and use nothing from it; the class only makes the namespace exist.
+    public static class RepresentationCodes { }
 }
 
 namespace AgGateway.ADAPT.Representation.UnitSystem

@@ -62,19 +62,10 @@ namespace RallaRia.VALVIDEX.Models.RCD
 
 namespace RallaRia.VALVIDEX.ModelsImpl
 {
-    /// <summary>Dynamics of the logging equipment (kept for the log readers).</summary>
+    /// <summary>Dynamics of the logging equipment; the one caller makes it and reads nothing back.</summary>
     public class EquipmentDynamicsInfo
     {
-        public EquipmentDynamicsInfo(bool hasPoints, bool usesVariableRate, int maxPoints, int maxBlocks, double minSpeed, double maxSpeed)
-        {
-            HasPoints = hasPoints; UsesVariableRate = usesVariableRate; MaxPoints = maxPoints; MaxBlocks = maxBlocks; MinSpeed = minSpeed; MaxSpeed = maxSpeed;
-        }
-        public bool HasPoints { get; }
-        public bool UsesVariableRate { get; }
-        public int MaxPoints { get; }
-        public int MaxBlocks { get; }
-        public double MinSpeed { get; }
-        public double MaxSpeed { get; }
+        public EquipmentDynamicsInfo(bool hasPoints, bool usesVariableRate, int maxPoints, int maxBlocks, double minSpeed, double maxSpeed) { }
     }
 }
 
@@ -93,13 +84,11 @@ namespace RallaRia.VALVIDEX.ModelsImpl.Factories
         {
             _displayFolder = displayFolder;
             _dataPath = dataPath;
-            HostId = hostId;
             Writable = writable;
             string p = path.Replace('\\', Path.DirectorySeparatorChar).TrimEnd(Path.DirectorySeparatorChar);
             DisplayPath = Path.GetFileName(p) == displayFolder ? p : Path.Combine(p, displayFolder);
         }
 
-        public Guid HostId { get; }
         public bool Writable { get; }
         /// <summary>The display folder of the card (…\GS3_2630, …\GS2_1800 or …\RCD).</summary>
         public string DisplayPath { get; }
