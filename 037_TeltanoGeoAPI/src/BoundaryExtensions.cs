@@ -18,20 +18,10 @@ namespace Teltano.GeoAPI
             foreach (var inn in interiors ?? new List<Boundary>())
             {
                 if (inn.Points == null || inn.Points.Count == 0) continue;
-                var host = mp.Polygons.FirstOrDefault(p => Inside(inn.Points[0], p.OuterRing));
+                var host = mp.Polygons.FirstOrDefault(p => BoundaryGrouping.Contains(p.OuterRing, inn.Points[0]));
                 host?.InnerRings.Add(new Ring { Points = inn.Points.ToList() });
             }
             return mp;
-        }
-
-        static bool Inside(FieldData.Point p, List<FieldData.Point> ring)
-        {
-            bool inside = false;
-            for (int i = 0, j = ring.Count - 1; i < ring.Count; j = i++)
-                if ((ring[i].Y > p.Y) != (ring[j].Y > p.Y)
-                    && p.X < (ring[j].X - ring[i].X) * (p.Y - ring[i].Y) / (ring[j].Y - ring[i].Y) + ring[i].X)
-                    inside = !inside;
-            return inside;
         }
     }
 }

@@ -51,7 +51,8 @@ namespace Teltano.FieldData
             return shape.Count(p => Contains(ring, p)) * 2 > shape.Count;
         }
 
-        static bool Contains(List<Point> ring, Point p)
+        /// <summary>True when p lies inside the ring (even-odd rule).</summary>
+        public static bool Contains(List<Point> ring, Point p)
         {
             bool inside = false;
             for (int i = 0, j = ring.Count - 1; i < ring.Count; j = i++)
