@@ -92,11 +92,6 @@ namespace ICN1
 
     static class Extensions
     {
-        internal static string ToUTF8(this string texto)
-        {
-            return Teltano.Utils.StringExtensions.ToUTF8(texto);
-        }
-
         /// <summary>Sets the bar's value at once (going past it and back skips the animation).</summary>
         internal static void SetProgressNoAnimation(this ProgressBar pb, int value)
         {

@@ -1,3 +1,5 @@
+// The forms call Teltano.IO's drive-letter mapping by its bare name.
+global using Subst = Teltano.IO.Subst;
 using System;
 using System.Windows.Forms;
 
@@ -15,13 +17,5 @@ namespace AGK_ISOXML
             else
                 Environment.Exit(1);
         }
-    }
-
-    /// <summary>The drive-letter mapping of Teltano.IO, under the name the forms use.</summary>
-    static class Subst
-    {
-        internal static char GetAvailable() => Teltano.IO.Subst.GetAvailable();
-        internal static void MapDrive(char letter, string folder) => Teltano.IO.Subst.MapDrive(letter, folder);
-        internal static void UnmapDrive(char letter) => Teltano.IO.Subst.UnmapDrive(letter);
     }
 }
