@@ -63,25 +63,14 @@ namespace Teltano.GeoAPI
             var ext = field.Boundaries.Where(b => b.Type == Boundary.BoundaryType.External).ToList();
             var inn = field.Boundaries.Where(b => b.Type == Boundary.BoundaryType.Internal).ToList();
             var fsField = NewSet(GeometryType.MultiPolygon, epsgIn);
-            if (ext.Count > 0)
+            // Each internal becomes a hole of the first external holding its first vertex.
+            var polys = ext.CreateMultiPolygon(inn).Polygons;
+            for (int i = 0; i < polys.Count; i++)
             {
-                var polys = ext.Select(b => new Polygon { OuterRing = b.Points.ToList() }).ToList();
-                // Each internal becomes a hole of the first external holding its first vertex.
-                var factory = new NtsGeom.GeometryFactory();
-                var shells = polys.Select(p => factory.CreatePolygon(Ring(factory, p.OuterRing))).ToList();
-                foreach (var b in inn.Where(b => b.Points != null && b.Points.Count > 0))
-                {
-                    int i = shells.FindIndex(g => g.Contains(factory.CreatePoint(new NtsGeom.Coordinate(b.Points[0].X, b.Points[0].Y))));
-                    if (i >= 0)
-                        polys[i].InnerRings.Add(new Ring { Points = b.Points.ToList() });
-                }
-                for (int i = 0; i < polys.Count; i++)
-                {
-                    var one = new MultiPolygon { Attributes = Atts(field, ext[i].Name, "BEX", includeAtts) };
-                    one.Polygons.Add(polys[i]);
-                    one.Attributes.Add(new Attribute("RATE", rate ?? 0.0));
-                    fsField.AddFeature(one);
-                }
+                var one = new MultiPolygon { Attributes = Atts(field, ext[i].Name, "BEX", includeAtts) };
+                one.Polygons.Add(polys[i]);
+                one.Attributes.Add(new Attribute("RATE", rate ?? 0.0));
+                fsField.AddFeature(one);
             }
             if (addInternals)
                 foreach (var b in inn)

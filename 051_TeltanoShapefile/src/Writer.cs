@@ -53,9 +53,8 @@ namespace Teltano.Shapefile
                     if (!names.Contains(a.Name))
                         names.Add(a.Name);
 
-            var fields = new List<NetTopologySuite.IO.Esri.Dbf.Fields.DbfField>();
             var dbfNames = new List<string>();
-            var options = new ShapefileWriterOptions(ShapeTypeOf(copy.GeometryType, geometries), fields.ToArray());
+            var options = new ShapefileWriterOptions(ShapeTypeOf(copy.GeometryType, geometries));
             foreach (var n in names)
             {
                 var values = features.Select(f => f.GetAttribute(n)?.Value).Where(v => v != null && !(v is string s && s == "")).ToList();
@@ -158,7 +157,7 @@ namespace Teltano.Shapefile
             return factory.CreatePolygon(R(p.OuterRing), p.InnerRings.Select(r => R(r.Points)).ToArray());
         }
 
-        internal static Geometry ToGeometry(Feature f)
+        static Geometry ToGeometry(Feature f)
         {
             switch (f)
             {
