@@ -36,11 +36,8 @@ namespace AgGateway.ADAPT.Plugins
         public DisplayPlugin(string name, string folder, bool profiles) { Name = name; _folder = folder; _profiles = profiles; }
 
         public string Name { get; }
-        /// <summary>The activation key given to Initialize, kept as given.</summary>
-        public string ActivationKey { get; private set; }
-        bool Profiles => _profiles;
 
-        public void Initialize(string args = null) { ActivationKey = args; }
+        public void Initialize(string args = null) { }
 
         /// <summary>Windows paths (C:\\..., Z:\\) are taken with the system's separator.</summary>
         string CardFolder(string path) => System.IO.Path.Combine(path.Replace('\\', System.IO.Path.DirectorySeparatorChar).TrimEnd(System.IO.Path.DirectorySeparatorChar), _folder);
@@ -49,7 +46,7 @@ namespace AgGateway.ADAPT.Plugins
         {
             string card = CardFolder(path);
             if (!Directory.Exists(card)) return new string[0];
-            if (!Profiles) return File.Exists(System.IO.Path.Combine(card, FileName)) ? new[] { System.IO.Path.Combine(card, FileName) } : new string[0];
+            if (!_profiles) return File.Exists(System.IO.Path.Combine(card, FileName)) ? new[] { System.IO.Path.Combine(card, FileName) } : new string[0];
             return Directory.GetDirectories(card).Select(d => System.IO.Path.Combine(d, FileName));
         }
 
@@ -64,7 +61,7 @@ namespace AgGateway.ADAPT.Plugins
         public void Export(ApplicationDataModel dataModel, string exportPath, Properties properties = null)
         {
             string dir = CardFolder(exportPath);
-            if (Profiles) dir = System.IO.Path.Combine(dir, string.IsNullOrEmpty(dataModel.Catalog.Description) ? "Profile" : dataModel.Catalog.Description);
+            if (_profiles) dir = System.IO.Path.Combine(dir, string.IsNullOrEmpty(dataModel.Catalog.Description) ? "Profile" : dataModel.Catalog.Description);
             Directory.CreateDirectory(dir);
             foreach (var od in dataModel.Documents.LoggedData.SelectMany(l => l.OperationData))
             {

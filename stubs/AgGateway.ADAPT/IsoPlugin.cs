@@ -43,8 +43,7 @@ namespace AgGateway.ADAPT.Plugins
         };
 
         public string Name => "ISOv4Plugin";
-        public string ActivationKey { get; private set; }
-        public void Initialize(string args = null) { ActivationKey = args; }
+        public void Initialize(string args = null) { }
 
         static IEnumerable<string> TaskDataFiles(string path)
         {
