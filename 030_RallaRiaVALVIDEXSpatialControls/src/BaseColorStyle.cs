@@ -3,34 +3,20 @@ using System.Drawing;
 namespace RallaRia.VALVIDEX.SpatialControls
 {
     /// <summary>
-    /// Colour style of one fixed colour (black by default), with its pen and brush made once and kept.
+    /// Colour style of one fixed colour (black), with its pen and brush made once and kept.
     /// </summary>
     public class BaseColorStyle : IColorStyle
     {
-        private Color _color;
         private Pen _pen;
         private Brush _brush;
 
-        public BaseColorStyle() : this(Color.Black)
-        {
-        }
-
-        public BaseColorStyle(Color color)
-        {
-            _color = color;
-        }
-
-        public Color Color
-        {
-            get { return _color; }
-            set { ReleaseResources(); _color = value; }
-        }
+        public Color Color { get; } = Color.Black;
 
         public Pen GetPen()
         {
             if (_pen == null)
             {
-                _pen = new Pen(_color);
+                _pen = new Pen(Color);
             }
             return _pen;
         }
@@ -39,7 +25,7 @@ namespace RallaRia.VALVIDEX.SpatialControls
         {
             if (_brush == null)
             {
-                _brush = new SolidBrush(_color);
+                _brush = new SolidBrush(Color);
             }
             return _brush;
         }
