@@ -15,7 +15,7 @@ namespace LanteLin
         private void ReadCredentialsFile()
         {
             string _credentialsFile = @"C:\Fieldware\AgroCAD\Data\LP.txt";
-            if (File.Exists(_credentialsFile))
+            if (File.Exists(_credentialsFile.Replace('\\', Path.DirectorySeparatorChar)))
             {
                 string[] _fileLines = File.ReadAllLines(_credentialsFile, Encoding.UTF8);
                 bearer = _fileLines[0];

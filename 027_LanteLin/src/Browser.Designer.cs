@@ -27,9 +27,9 @@ namespace LanteLin
 
         private void webBrowser_DocumentCompleted(object sender, WebBrowserDocumentCompletedEventArgs e)
         {
-            if (e.Url.AbsoluteUri == "https://app-staging.vergetech.dev/login#")
+            if (e.Url.GetLeftPart(UriPartial.Path) == "https://app-staging.vergetech.dev/login")
             {
-                var queryParameters = ParseFragment(e.Url.Query, new[] { '&', '?' });
+                var queryParameters = ParseFragment(e.Url.Query + e.Url.Fragment, new[] { '&', '?', '#' });
                 if (queryParameters.ContainsKey("code"))
                 {
                     cod = queryParameters["code"];

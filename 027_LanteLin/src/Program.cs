@@ -106,6 +106,6 @@ namespace LanteLin
             _apiClient = new ApiClient(authResult);
         }
 
-        public static string _baseUrlApi = "https://app.vergeag.com";
+        public static string _baseUrlApi = Environment.GetEnvironmentVariable("LanteLinApi") ?? "https://app.vergeag.com";
     }
 }
