@@ -241,8 +241,6 @@ namespace RallaRia.VALVIDEX.Models.RCD.Log
     }
 }
 
-namespace RallaRia.VALVIDEX { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
-    static class NamespaceMarker { } }
 namespace RallaRia.VALVIDEX.DataModels { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
     static class NamespaceMarker { } }
 namespace RallaRia.VALVIDEX.EICDBDataMap { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
@@ -271,13 +269,7 @@ namespace RallaRia.VALVIDEX.Models.RCD.Setup.Implementation { /// <summary>Marks
     static class NamespaceMarker { } }
 namespace RallaRia.VALVIDEX.Models.RCD.Spatial.Extensions { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
     static class NamespaceMarker { } }
-namespace RallaRia.VALVIDEX.ModelsImpl.RCD { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
-    static class NamespaceMarker { } }
 namespace RallaRia.VALVIDEX.ModelsImpl.RCD.Blocks { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
-    static class NamespaceMarker { } }
-namespace RallaRia.VALVIDEX.ModelsImpl.RCD.Log { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
-    static class NamespaceMarker { } }
-namespace RallaRia.VALVIDEX.ModelsImpl.RCD.Log.Blocks { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
     static class NamespaceMarker { } }
 namespace RallaRia.VALVIDEX.ModelsImpl.RCD.Log.Blocks.MobileSystem { /// <summary>Marks a namespace of the SDK that holds no type the callers use.</summary>
     static class NamespaceMarker { } }
