@@ -11,7 +11,7 @@ namespace AGK_ISOXML
 
         /// <summary>
         /// exe /W|/R &lt;jsonFile&gt; &lt;/AGROCAD|/4AGRI|/LP&gt; [format]: /W opens the export, /R the import;
-        /// anything else opens the about window.
+        /// /W with a target folder in place of the format exports there without a window; anything else opens the about window.
         /// </summary>
         [STAThread]
         static void Main()
@@ -27,6 +27,7 @@ namespace AGK_ISOXML
                 if (args.Length == 5) outputFormat = args[4].ToUpperInvariant();
                 if (produto == "/AGROCAD" | produto == "/4AGRI" | produto == "/LP")
                 {
+                    if (args[1].ToUpperInvariant() == "/W" & args.Length == 5) { new EXPORT_NOFORM().ExportISOXML_Background(args[4]); return; }
                     if (args[1].ToUpperInvariant() == "/W") { Application.Run(new EXPORT()); return; }
                     if (args[1].ToUpperInvariant() == "/R") { Application.Run(new IMPORT()); return; }
                 }

@@ -178,5 +178,14 @@ namespace Teltano.FieldData.Tests
             Assert.Equal("kg/ha", TeltanoMath.UnitNameFromAdapt("kg1ha-1"));
             Assert.Equal(1.5, TeltanoMath.ConvertUnit(1500, "g", "kg"), 9);
         }
+
+        [Fact]
+        public void ConvertUnitAppliesEachBranchToItsOwnPair()
+        {
+            Assert.Equal("18", TeltanoMath.ConvertUnit("5", "m1s-1", "km1hr-1"));
+            Assert.Equal("453.592", TeltanoMath.ConvertUnit("1000", "lb/hr", "kg/hr"));
+            Assert.Equal("10000", TeltanoMath.ConvertUnit("1", "l/m2", "l/ha"));
+            Assert.Equal("10", TeltanoMath.ConvertUnit("1", "cm3/m2", "l/ha"));
+        }
     }
 }
