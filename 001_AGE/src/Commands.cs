@@ -74,7 +74,8 @@ namespace AGE
         [CommandMethod("AGECOPYCLIP")]
         public static void CopyClip()
         {
-            Application.ShowModalDialog(new COPYCLIP());
+            // a passing notice ("MensagemTemp"): nothing on the form closes it, so it is shown for a moment and closed
+            using (var notice = new COPYCLIP()) { notice.Show(); notice.Refresh(); System.Threading.Thread.Sleep(1500); }
         }
     }
 }

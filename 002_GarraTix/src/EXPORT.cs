@@ -1945,11 +1945,11 @@ namespace GarraTix
 		private void CopySetupFileToDefaultFolder(string setupFile)
 		{
 
-			if (!Directory.Exists(_pathJDDefaultSetup))
+			if (!Directory.Exists(_pathJDDefaultSetup.Replace('\\', Path.DirectorySeparatorChar)))
 			{
-				Directory.CreateDirectory(_pathJDDefaultSetup);
+				Directory.CreateDirectory(_pathJDDefaultSetup.Replace('\\', Path.DirectorySeparatorChar));
 			}
-			if (Directory.Exists(_pathJDDefaultSetup))
+			if (Directory.Exists(_pathJDDefaultSetup.Replace('\\', Path.DirectorySeparatorChar)))
 			{
 				string destFile = Path.Combine(_pathJDDefaultSetup, "AgroCAD\\RCD\\VALVIDEX", "setup.fds");
 				// Overwrites any setup.fds copied by an earlier export.

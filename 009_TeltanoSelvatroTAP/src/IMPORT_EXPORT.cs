@@ -796,7 +796,7 @@ namespace Teltano.Selvatro.TAP
             string[] dirs = null;
             // A top-level "taskdata" folder is listed as a single TASKDATA entry. Upload then
             // treats it as a directory and zips it whole.
-            dirs = Directory.GetDirectories(Path, "taskdata", SearchOption.TopDirectoryOnly);
+            dirs = Directory.GetDirectories(Path, "TASKDATA", SearchOption.TopDirectoryOnly);
             if (dirs != null && dirs.Length == 1)
             {
                 ListViewItem li1 = new ListViewItem();

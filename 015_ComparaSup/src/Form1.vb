@@ -253,7 +253,7 @@ Public Class Form1
                 Dim b As New Bitmap(Map1.MapFrame.ImageRectangle.Width, Map1.MapFrame.ImageRectangle.Height)
                 Map1.DrawToBitmap(b, Map1.ClientRectangle)
                 Dim img As Image = b
-                img.Save("C:\teltano\agrocad\dados\PLANEJADO.PNG", Imaging.ImageFormat.Png)
+                img.Save("C:\Teltano\AgroCAD\Dados\PLANEJADO.PNG".Replace("\", IO.Path.DirectorySeparatorChar), Imaging.ImageFormat.Png)
 
                 '============================ Executado =======================================
                 Map1.ClearLayers()
@@ -296,7 +296,7 @@ Public Class Form1
                 ' Reuses b, so the executed image has the same size as the planned one.
                 Map1.DrawToBitmap(b, Map1.ClientRectangle)
                 img = b
-                img.Save("C:\teltano\agrocad\dados\EXECUTADO.PNG", Imaging.ImageFormat.Png)
+                img.Save("C:\Teltano\AgroCAD\Dados\EXECUTADO.PNG".Replace("\", IO.Path.DirectorySeparatorChar), Imaging.ImageFormat.Png)
                 JuntaImagens()
                 ComparaPlEx()
             End If
@@ -371,7 +371,7 @@ Public Class Form1
 
     End Sub
     Private Sub ComparaPlEx()
-        Dim bmp As New Bitmap("C:\teltano\agrocad\dados\JUNTAS.PNG")
+        Dim bmp As New Bitmap("C:\Teltano\AgroCAD\Dados\JUNTAS.PNG".Replace("\", IO.Path.DirectorySeparatorChar))
         ' Only the left 2500 x 2500 is kept, because the loop writes its result colours into the
         ' left-hand pixels.
         Dim SrcRect As New Rectangle(0, 0, 2500, 2500)
@@ -452,7 +452,7 @@ Public Class Form1
             g.DrawImage(bmp, New Rectangle(0, 0, SrcRect.Width, SrcRect.Height), SrcRect, GraphicsUnit.Pixel)
             bmp.Dispose()
 
-            bmpDest.Save("C:\teltano\agrocad\dados\COMPARACAO.PNG")
+            bmpDest.Save("C:\Teltano\AgroCAD\Dados\COMPARACAO.PNG".Replace("\", IO.Path.DirectorySeparatorChar))
         End Using
 
     End Sub
@@ -463,9 +463,9 @@ Public Class Form1
         Dim finalImage As Image = New Bitmap(5000, 2500)
         bitmap1 = Graphics.FromImage(finalImage)
         ' PLANEJADO fills the left half and EXECUTADO the right, the layout ComparaPlEx relies on.
-        bitmap1.DrawImage(Image.FromFile("C:\teltano\agrocad\dados\PLANEJADO.PNG"), New System.Drawing.Point(0, 0))
-        bitmap1.DrawImage(Image.FromFile("C:\teltano\agrocad\dados\EXECUTADO.PNG"), New System.Drawing.Point(2500, 0))
-        finalImage.Save("C:\teltano\agrocad\dados\JUNTAS.PNG", System.Drawing.Imaging.ImageFormat.Png)
+        bitmap1.DrawImage(Image.FromFile("C:\Teltano\AgroCAD\Dados\PLANEJADO.PNG".Replace("\", IO.Path.DirectorySeparatorChar)), New System.Drawing.Point(0, 0))
+        bitmap1.DrawImage(Image.FromFile("C:\Teltano\AgroCAD\Dados\EXECUTADO.PNG".Replace("\", IO.Path.DirectorySeparatorChar)), New System.Drawing.Point(2500, 0))
+        finalImage.Save("C:\Teltano\AgroCAD\Dados\JUNTAS.PNG".Replace("\", IO.Path.DirectorySeparatorChar), System.Drawing.Imaging.ImageFormat.Png)
 
     End Sub
     Public Sub New()

@@ -42,17 +42,17 @@ namespace ExportaDados
                 // Only one trailing display folder is stripped, so the box holds its parent, e.g.
                 // "D:\dados\GS3_2630" becomes "D:\dados" and "D:\RCD" becomes "D:". Matching is
                 // case-sensitive.
-                if (fbd.SelectedPath.EndsWith(@"\GS3_2630"))
+                if (fbd.SelectedPath.EndsWith(@"\GS3_2630".Replace('\\', Path.DirectorySeparatorChar)))
                 {
-                    aux = fbd.SelectedPath.Substring(0, fbd.SelectedPath.LastIndexOf(@"\GS3_2630"));
+                    aux = fbd.SelectedPath.Substring(0, fbd.SelectedPath.LastIndexOf(@"\GS3_2630".Replace('\\', Path.DirectorySeparatorChar)));
                 }
-                else if (fbd.SelectedPath.EndsWith(@"\GS2_1800"))
+                else if (fbd.SelectedPath.EndsWith(@"\GS2_1800".Replace('\\', Path.DirectorySeparatorChar)))
                 {
-                    aux = fbd.SelectedPath.Substring(0, fbd.SelectedPath.LastIndexOf(@"\GS2_1800"));
+                    aux = fbd.SelectedPath.Substring(0, fbd.SelectedPath.LastIndexOf(@"\GS2_1800".Replace('\\', Path.DirectorySeparatorChar)));
                 }
-                else if (fbd.SelectedPath.EndsWith(@"\RCD"))
+                else if (fbd.SelectedPath.EndsWith(@"\RCD".Replace('\\', Path.DirectorySeparatorChar)))
                 {
-                    aux = fbd.SelectedPath.Substring(0, fbd.SelectedPath.LastIndexOf(@"\RCD"));
+                    aux = fbd.SelectedPath.Substring(0, fbd.SelectedPath.LastIndexOf(@"\RCD".Replace('\\', Path.DirectorySeparatorChar)));
                 }
                 else
                 {

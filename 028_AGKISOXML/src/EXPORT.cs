@@ -154,9 +154,9 @@ public partial class EXPORT : Form
                 fbd.SelectedPath = Path.Combine(fbd.SelectedPath, "TASKDATA");
             }
             //Evitar duplicação da pasta TASKDATA
-            if (fbd.SelectedPath.EndsWith(@"\TASKDATA"))
+            if (fbd.SelectedPath.EndsWith(@"\TASKDATA".Replace('\\', Path.DirectorySeparatorChar)))
             {
-                sfolder = fbd.SelectedPath.Substring(0, fbd.SelectedPath.LastIndexOf(@"\TASKDATA"));
+                sfolder = fbd.SelectedPath.Substring(0, fbd.SelectedPath.LastIndexOf(@"\TASKDATA".Replace('\\', Path.DirectorySeparatorChar)));
             }
             else
             {

@@ -176,7 +176,7 @@ namespace Teltano
             string lg = "pt";
             int lng = 0;
 
-            if (File.Exists(langFile))
+            if (File.Exists(langFile.Replace('\\', Path.DirectorySeparatorChar)))
             {
                 string lgk = File.ReadAllText(langFile);
                 if (!string.IsNullOrEmpty(lgk) && lgk.Length >= 2)

@@ -2164,7 +2164,7 @@ namespace MELROVAN
             {
                 // Windows file names are case-insensitive, so this is the same file Form2_Load
                 // reads as default.otm.
-                using (StreamWriter sw = new StreamWriter(@"c:\teltano\agrocad\config\OTM\DEFAULT.OTM"))
+                using (StreamWriter sw = new StreamWriter(@"c:\teltano\agrocad\config\otm\default.otm"))
                 {
                     sw.Write(salva);
                 }

@@ -1140,7 +1140,7 @@ namespace MELROVAN
                                     PromptSelectionOptions pso = new PromptSelectionOptions();
                                     SelectionFilter filter = new SelectionFilter(new TypedValue[1] { new TypedValue((int)DxfCode.Start, RXClass.GetClass(typeof(BlockReference)).DxfName) });
                                     PromptSelectionResult acSSPrompt = acEd.SelectCrossingPolygon(PolyPoints, filter);
-                                    if (acSSPrompt != null)
+                                    if (acSSPrompt.Status == PromptStatus.OK)
                                     {
                                         // Only the first block reference found is read. Its
                                         // attributes are taken by position, so the OPE_ values are
@@ -1181,7 +1181,7 @@ namespace MELROVAN
                                 {
                                     SelectionFilter filter = new SelectionFilter(new TypedValue[1] { new TypedValue((int)DxfCode.Start, RXClass.GetClass(typeof(DBText)).DxfName) });
                                     PromptSelectionResult acSSPrompt = acEd.SelectCrossingPolygon(PolyPoints, filter);
-                                    if (acSSPrompt != null)
+                                    if (acSSPrompt.Status == PromptStatus.OK)
                                     {
                                         if (acSSPrompt.Value.Count > 0)
                                         {

@@ -93,7 +93,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal static bool LineLine(Point2d a, Point2d b, Point2d c, Point2d d, out Point2d x)
         {
             double den = (b.X - a.X) * (d.Y - c.Y) - (b.Y - a.Y) * (d.X - c.X);
-            if (Math.Abs(den) < 1e-12) { x = b; return false; }
+            if (Math.Abs(den) < 1e-9 * (b - a).Length * (d - c).Length) { x = b; return false; }
             double t = ((c.X - a.X) * (d.Y - c.Y) - (c.Y - a.Y) * (d.X - c.X)) / den;
             x = new Point2d(a.X + t * (b.X - a.X), a.Y + t * (b.Y - a.Y)); return true;
         }

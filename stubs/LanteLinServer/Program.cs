@@ -1,5 +1,5 @@
 // Stand-in for the LanteLin (Verge Ag) web service (see LanteLinServer.cs): runs it until Enter is pressed.
-// Start: LanteLinServer [port] — prints the base URL for 027's setting LanteLinApi and a token for LP.txt.
+// Start: LanteLinServer [port] — prints the base URL for 027's setting LanteLinApi and the two lines of LP.txt.
 using System;
 
 namespace LanteLinServerStandIn
@@ -15,6 +15,7 @@ namespace LanteLinServerStandIn
                 server.AddAccessToken(token);
                 Console.WriteLine("LanteLinApi=" + server.BaseUrl);
                 Console.WriteLine("LP.txt line 1: " + token);
+                Console.WriteLine("LP.txt line 2: any Vouch cookie, one word (the stand-in does not check it)");
                 Console.WriteLine("press Enter to stop");
                 Console.ReadLine();
                 foreach (var import in server.Imports)

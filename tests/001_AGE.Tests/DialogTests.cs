@@ -121,7 +121,7 @@ namespace AGE.Tests
         {
             var dir = Dir();
             var output = Run(dir, "d.dwj", "AGECOPYCLIP", "");
-            Assert.Contains("DIALOG COPYCLIP", output);
+            Assert.Contains("Command: AGECOPYCLIP" + Environment.NewLine + "Saved d.dwj", output);
         }
     }
 }

@@ -165,9 +165,9 @@ namespace Teltano.Selvatro.TAP.Tests
             foreach (string ext in new[] { ".shp", ".shx", ".dbf", ".prj" })
                 File.WriteAllText(Path.Combine(local, "roads" + ext), ext);
             File.WriteAllBytes(Path.Combine(local, "card.zip"), new byte[] { 1, 2, 3 });
-            // The code looks for the folder as "taskdata"; Linux matches case, Windows and MONO_IOMAP=all don't.
-            Directory.CreateDirectory(Path.Combine(local, "taskdata"));
-            File.WriteAllText(Path.Combine(local, "taskdata", "TASKDATA.XML"), "<ISO11783_TaskData/>");
+            // TASKDATA as the exporters write it (Linux matches the name's case).
+            Directory.CreateDirectory(Path.Combine(local, "TASKDATA"));
+            File.WriteAllText(Path.Combine(local, "TASKDATA", "TASKDATA.XML"), "<ISO11783_TaskData/>");
             Open();
 
             ListView lViewLocal = Get<ListView>("lViewLocal");
@@ -177,11 +177,11 @@ namespace Teltano.Selvatro.TAP.Tests
             foreach (ListViewItem item in lViewLocal.Items) item.Selected = true;
             Click("btnUpload");
 
-            Assert.Equal(new[] { "card.zip", "roads.zip", "taskdata.zip" }, RemoteList().OrderBy(n => n, StringComparer.Ordinal));
+            Assert.Equal(new[] { "TASKDATA.zip", "card.zip", "roads.zip" }, RemoteList().OrderBy(n => n, StringComparer.Ordinal));
             using (ZipArchive zip = ZipFile.OpenRead(Path.Combine(remote, "roads.zip")))
                 Assert.Equal(new[] { "roads.dbf", "roads.prj", "roads.shp", "roads.shx" }, zip.Entries.Select(e => e.FullName).OrderBy(n => n, StringComparer.Ordinal));
-            using (ZipArchive zip = ZipFile.OpenRead(Path.Combine(remote, "taskdata.zip")))
-                Assert.Equal("taskdata/TASKDATA.XML", zip.Entries.Single(e => e.Length > 0).FullName.Replace('\\', '/'));
+            using (ZipArchive zip = ZipFile.OpenRead(Path.Combine(remote, "TASKDATA.zip")))
+                Assert.Equal("TASKDATA/TASKDATA.XML", zip.Entries.Single(e => e.Length > 0).FullName.Replace('\\', '/'));
             Assert.Equal(new byte[] { 1, 2, 3 }, File.ReadAllBytes(Path.Combine(remote, "card.zip")));
         }
 

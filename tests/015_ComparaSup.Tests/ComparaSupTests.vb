@@ -154,23 +154,21 @@ Public Class ComparaSupTests
         End Using
         Assert.Contains("FIELDS DOSE", output)
 
-        ' Images are saved by libgdiplus, which does not map Windows paths under Mono: the file names are the
-        ' Windows paths as written, in the working folder.
-        Dim dados As String = work
+        Dim dados As String = cfg
         ' Max dose 3000, 10 bands of 300: 1000 is drawn in the band from 900, grey 255 - 76 = 179;
         ' 2000 in the band from 1800, grey 102. The squares fill the 2500 wide map, rows 625 to 1875.
-        Using planned As New Bitmap(Path.Combine(dados, "C:\teltano\agrocad\dados\PLANEJADO.PNG")), executed As New Bitmap(Path.Combine(dados, "C:\teltano\agrocad\dados\EXECUTADO.PNG"))
+        Using planned As New Bitmap(Path.Combine(dados, "PLANEJADO.PNG")), executed As New Bitmap(Path.Combine(dados, "EXECUTADO.PNG"))
             Assert.Equal(New Size(2500, 2500), planned.Size)
             Assert.Equal(Color.FromArgb(179, 179, 179).ToArgb(), planned.GetPixel(600, 1250).ToArgb())
             Assert.Equal(Color.FromArgb(102, 102, 102).ToArgb(), planned.GetPixel(1900, 1250).ToArgb())
             Assert.Equal(Color.White.ToArgb(), planned.GetPixel(600, 300).ToArgb())
             Assert.Equal(Color.FromArgb(179, 179, 179).ToArgb(), executed.GetPixel(1900, 1250).ToArgb())
         End Using
-        Using joined As New Bitmap(Path.Combine(dados, "C:\teltano\agrocad\dados\JUNTAS.PNG"))
+        Using joined As New Bitmap(Path.Combine(dados, "JUNTAS.PNG"))
             Assert.Equal(New Size(5000, 2500), joined.Size)
             Assert.Equal(Color.FromArgb(179, 179, 179).ToArgb(), joined.GetPixel(2500 + 1900, 1250).ToArgb())
         End Using
-        Using result As New Bitmap(Path.Combine(dados, "C:\teltano\agrocad\dados\COMPARACAO.PNG"))
+        Using result As New Bitmap(Path.Combine(dados, "COMPARACAO.PNG"))
             Assert.Equal(New Size(2500, 2500), result.Size)
             ' Same grey: green. Planned 102 against executed 179 (-77): blue 255 - 77 = 178. No data: white.
             Assert.Equal(Color.FromArgb(0, 255, 0).ToArgb(), result.GetPixel(600, 1250).ToArgb())

@@ -135,6 +135,7 @@ namespace Teltano.LicenseSystemTests
         public void GetLanguageReadsLanguageFile(string text, string lang, int number, string offlineText)
         {
             Put(AgroCADLanguageFile, text);
+            Put(AgroCADLanguageFile.Replace('\\', Path.DirectorySeparatorChar), text);  // where its Mono-mended File.Exists looks
             Assert.Equal((lang, number), LicenseSystem.GetLanguage(AgroCADLanguageFile));
             Start("AGROCAD");
             LicenseSystem.CheckLogin();

@@ -89,7 +89,7 @@ namespace MELROVAN.Tests
         public void DirectionOptimiser_TableGraphAndDefaults()
         {
             var dir = Acad.Dir();
-            Directory.CreateDirectory(Path.Combine(dir, "c:/teltano/agrocad/config/OTM"));
+            Directory.CreateDirectory(Path.Combine(dir, "c:/teltano/agrocad/config/otm"));
             var db = new Database();
             var h = Tin(db).Handle.ToString();
             var d = Acad.Save(db, dir);
@@ -99,7 +99,7 @@ namespace MELROVAN.Tests
             Assert.Equal(new Point3d(200, 0, 0), table.Position);
             Assert.True(table.NumRows >= 6, "rows " + table.NumRows);
             Assert.NotEmpty(Acad.All<Polyline>(back).Where(p => p.GetPoint2dAt(0).X >= 250));
-            Assert.StartsWith("5;", File.ReadAllText(Path.Combine(dir, "c:/teltano/agrocad/config/OTM/DEFAULT.OTM")));
+            Assert.StartsWith("5;", File.ReadAllText(Path.Combine(dir, "c:/teltano/agrocad/config/otm/default.otm")));
         }
 
         static Database Fields(out ObjectId[] ids)
