@@ -96,7 +96,8 @@ namespace Teltano.BRIMETO.AgAPI
                     };
                     // The user copies the code shown in the browser into the CODIGO dialog.
                     // ShowDialog blocks until that dialog closes.
-                    Process.Start(ApiClient.MontaURL(ApiURLs._baseAuth + ApiURLs._authorizeUrl, queryParamsAuth));
+                    // Where no program opens the page (Mono on Linux), the dialog still asks for the code.
+                    try { Process.Start(ApiClient.MontaURL(ApiURLs._baseAuth + ApiURLs._authorizeUrl, queryParamsAuth)); } catch (System.ComponentModel.Win32Exception) { }
                     CODIGO form = new CODIGO();
                     form.ShowDialog();
                     var codigo = form.cod;

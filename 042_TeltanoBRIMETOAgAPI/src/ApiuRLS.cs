@@ -11,8 +11,8 @@ namespace Teltano.BRIMETO.AgAPI
         }
 
         public static string _basePlatformUrl = "https://www.brimetoag.com";
-        public static string _baseApi = "https://cloud.api.brimeto.com/Brimeto-Ag-Software/externalApi/3.0";
-        public static string _baseAuth = "https://id.brimeto.com/oauth";
+        public static string _baseApi = System.Environment.GetEnvironmentVariable("BrimetoAgApi") ?? "https://cloud.api.brimeto.com/Brimeto-Ag-Software/externalApi/3.0";
+        public static string _baseAuth = System.Environment.GetEnvironmentVariable("BrimetoAgAuth") ?? "https://id.brimeto.com/oauth";
         public static string _authorizeUrl = "/authorize";
         public static string _tokenUrl = "/token";
         public static string _logoutUrl = "/logout";

@@ -302,8 +302,6 @@ namespace GarraTix.Tests
                 Teltano.BRIMETO.AgAPI.ApiCredentials.apiClientAuth = auth;
                 Teltano.BRIMETO.AgAPI.ApiCredentials._apiCredentials = creds;
                 Teltano.BRIMETO.AgAPI.ApiCredentials.apiClient = api;
-                // The client is there already: the upload finds it by name.
-                string client = api.CreateClient(org, "Client A").GetAwaiter().GetResult().Id;
                 SetStatic("GarraTix.Models.BRIMETO_AG", "_apiClient", api);   // signed in already
                 try
                 {
@@ -313,13 +311,23 @@ namespace GarraTix.Tests
                     Assert.True(C<Button>(f, "btnOK").Enabled);
                     Ok(f);
                     Assert.Contains(boxes, b => b.Contains("BRIMETO_AG: @JD_EXP_EXPORTACAO_OK"));
-                    Assert.Single(api.GetAllClients(org).GetAwaiter().GetResult());
+                    // The second field finds the client the first created; each farm hangs under it.
+                    string client = Assert.Single(api.GetAllClients(org).GetAwaiter().GetResult()).Id;
                     var farms = api.GetAllFarms(org).GetAwaiter().GetResult();
                     Assert.Equal(new[] { "Farm 1", "Farm 2" }, farms.Select(x => x.Name).OrderBy(x => x));
+                    Assert.All(farms, x => Assert.Equal(client, x.ClientId));
                     var fields = api.GetAllFields(org).GetAwaiter().GetResult();
                     Assert.Equal(new[] { "Field 1", "Field 2" }, fields.Select(x => x.Name).OrderBy(x => x));
-                    Assert.Equal(4, api.GetAllBoundaries(org).GetAwaiter().GetResult().Count);
-                    Assert.Equal(2, api.GetAllGuidanceLines(org).GetAwaiter().GetResult().Count);
+                    // One boundary a field, the obstacle its interior ring.
+                    var boundaries = api.GetAllBoundaries(org).GetAwaiter().GetResult();
+                    Assert.Equal(fields.Select(x => x.Id).OrderBy(x => x), boundaries.Select(x => x.FieldId).OrderBy(x => x));
+                    Assert.All(boundaries, b => Assert.Equal(new[] { 5, 5 }, ((Teltano.BRIMETO.AgAPI.Models.Polygon)api.GetBoundary(org, b.Id).GetAwaiter().GetResult().Geometry).Coordinates.Select(r => r.Count)));
+                    var lines = api.GetAllGuidanceLines(org).GetAwaiter().GetResult();
+                    Assert.Equal(new[] { "AB1 AB", "AB1 AB", "Curve1 Curve", "Curve1 Curve" }, lines.Select(x => x.Name + " " + x.Type).OrderBy(x => x));
+                    Assert.Equal(3, ((Teltano.BRIMETO.AgAPI.Models.LineString)api.GetGuidanceLine(org, lines.First(x => x.Type == "Curve").Id).GetAwaiter().GetResult().Geometry).Coordinates.Count);
+                    var landmarks = api.GetAllLandmarks(org).GetAwaiter().GetResult();
+                    Assert.Equal(new[] { "Adp LineString", "Adp LineString", "Adp LineString", "Adp LineString", "Rock Point", "Rock Point" },
+                        landmarks.Select(x => x.Name + " " + x.Geometry.Type).OrderBy(x => x));
                     Assert.Empty(Files(outDir));
                 }
                 finally

@@ -131,7 +131,8 @@ namespace GarraTix.Models
 
         /// <summary>
         /// Uploads each field into the chosen organisation: client, farm and field found by name or created, then
-        /// its boundaries and AB lines. Coordinates are taken as longitude/latitude (the dialog works in 4326).
+        /// its boundaries (holes as interior rings), AB lines, AB curves, adaptive curves and flags. Coordinates are taken
+        /// as longitude/latitude (the dialog works in 4326).
         /// </summary>
         internal bool EXPORT(List<Teltano.FieldData.Field> fields, bool overwrite)
         {
@@ -139,19 +140,30 @@ namespace GarraTix.Models
             {
                 foreach (var f in fields)
                 {
+                    // What is created is kept in the lists, so the next field of the same client or farm finds it.
                     string clientId = _LClients?.FirstOrDefault(c => c.Name == f.ClientName)?.Id
-                        ?? _apiClient.CreateClient(orgId, f.ClientName).GetAwaiter().GetResult().Id;
+                        ?? Added(ref _LClients, new Client { Name = f.ClientName, Id = _apiClient.CreateClient(orgId, f.ClientName).GetAwaiter().GetResult().Id }).Id;
                     string farmId = _LFarms?.FirstOrDefault(c => c.Name == f.FarmName)?.Id
-                        ?? _apiClient.CreateFarm(orgId, f.FarmName, clientId).GetAwaiter().GetResult().Id;
+                        ?? Added(ref _LFarms, new Farm { Name = f.FarmName, Id = _apiClient.CreateFarm(orgId, f.FarmName, clientId).GetAwaiter().GetResult().Id }).Id;
                     string fieldId = _LFields?.FirstOrDefault(c => c.Name == f.FieldName)?.Id
                         ?? _apiClient.CreateField(orgId, f.FieldName, farmId, 0).GetAwaiter().GetResult().Id;
-                    if (f.Boundaries.Count > 0)
-                        _apiClient.CreateFieldBoundaries(orgId, fieldId, f.Boundaries.Select(b => f.FieldName).ToList(),
-                            f.Boundaries.Select(b => (Geometry)new Teltano.BRIMETO.AgAPI.Models.Polygon { Type = "Polygon",
-                                Coordinates = new List<List<List<double>>> { b.Points.Select(p => new List<double> { p.X, p.Y }).ToList() } }).ToList()).GetAwaiter().GetResult();
+                    // One polygon per external boundary, the internal boundaries inside it as its interior rings.
+                    var polygons = f.Boundaries.Where(b => b.Type == Teltano.FieldData.Boundary.BoundaryType.External).ToList()
+                        .CreateMultiPolygon(f.Boundaries.Where(b => b.Type == Teltano.FieldData.Boundary.BoundaryType.Internal).ToList()).Polygons;
+                    if (polygons.Count > 0)
+                        _apiClient.CreateFieldBoundaries(orgId, fieldId, polygons.Select(b => f.FieldName).ToList(),
+                            polygons.Select(b => (Geometry)new Teltano.BRIMETO.AgAPI.Models.Polygon { Type = "Polygon",
+                                Coordinates = new[] { b.OuterRing }.Concat(b.InnerRings.Select(r => r.Points)).Select(Xy).ToList() }).ToList()).GetAwaiter().GetResult();
                     foreach (var ab in f.ABLines)
                         _apiClient.CreateAB(orgId, fieldId, ab.Name, new LineString { Type = "LineString",
                             Coordinates = new List<List<double>> { new List<double> { ab.A.X, ab.A.Y }, new List<double> { ab.B.X, ab.B.Y } } }).GetAwaiter().GetResult();
+                    foreach (var c in f.ABCurves)
+                        _apiClient.CreateAB(orgId, fieldId, c.Name, new LineString { Type = "LineString", Coordinates = Xy(c.Points) }).GetAwaiter().GetResult();
+                    foreach (var a in f.Adaptives)
+                        _apiClient.CreateAdaptiveCurve(orgId, fieldId, a.Name, new LineString { Type = "LineString", Coordinates = Xy(a.Points) }).GetAwaiter().GetResult();
+                    foreach (var fl in f.Flags)
+                        _apiClient.CreateFlag(orgId, fieldId, fl.Name, new Teltano.BRIMETO.AgAPI.Models.Point { Type = "Point",
+                            Coordinates = new List<double> { fl.Point.X, fl.Point.Y } }).GetAwaiter().GetResult();
                 }
                 return true;
             }
@@ -161,5 +173,9 @@ namespace GarraTix.Models
                 return false;
             }
         }
+
+        private static T Added<T>(ref List<T> list, T item) { (list = list ?? new List<T>()).Add(item); return item; }
+
+        private static List<List<double>> Xy(List<Teltano.FieldData.Point> ps) => ps.Select(p => new List<double> { p.X, p.Y }).ToList();
     }
 }
