@@ -528,7 +528,7 @@ namespace ImportaDados
             if (fs.Features.Count > 0)
             {
                 //Salva
-                num = Directory.GetFiles(_dirDados, "*FLAGS.shp", SearchOption.TopDirectoryOnly).Length + 1;
+                num = Directory.GetFiles(_dirDados, "FLAGS_*.shp", SearchOption.TopDirectoryOnly).Length + 1;
 
                 string num2;
 

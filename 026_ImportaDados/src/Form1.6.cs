@@ -120,7 +120,7 @@ namespace ImportaDados
                         // The next file number is one more than the FLAGS shapefiles already in
                         // the folder, padded to three digits: 0 files gives FLAGS_001, 11 files
                         // gives FLAGS_012, and from 99 files on there is no padding.
-                        num = Directory.GetFiles(_dirDados, "*FLAGS.shp", SearchOption.TopDirectoryOnly).Length + 1;
+                        num = Directory.GetFiles(_dirDados, "FLAGS_*.shp", SearchOption.TopDirectoryOnly).Length + 1;
                         string numero;
                         if (num < 10)
                             numero = "00" + num.ToString();

@@ -446,7 +446,7 @@ namespace DotSpatial.Data
         /// <summary>
         /// Writes .shp/.shx/.dbf (and .prj when the projection is known). Z sets are written as *Z shapes;
         /// field names are cut to the 10 characters a DBF holds and kept unique; a table without columns
-        /// gets an FID field.
+        /// gets an FID field. A feature whose geometry the set's shape type can't hold is written as a null shape.
         /// </summary>
         public void SaveAs(string fileName, bool overwrite)
         {
@@ -492,15 +492,39 @@ namespace DotSpatial.Data
                 for (int i = 0; i < _features.Count; i++)
                 {
                     IFeature f = _features[i];
-                    Nts.Geometry g = ((Geometry)f.BasicGeometry).ToNts(factory, z);
+                    Nts.Geometry g = f.BasicGeometry == null ? null : ((Geometry)f.BasicGeometry).ToNts(factory, z);
                     if (g is Nts.Polygon || g is Nts.MultiPolygon) g = ShellsClockwise(g, factory);
-                    writer.Geometry = g;
+                    writer.Geometry = Fits(g, type) ? g : NullShape(type, factory);
                     for (int k = 0; k < fields.Count; k++)
                         fields[k].Value = _table.Columns.Count == 0 ? (object)i : Value(f.DataRow?.Table == _table ? f.DataRow[k] : null, fields[k]);
                     writer.Write();
                 }
             }
             Filename = fileName;
+        }
+
+        /// <summary>Whether a shape of the file's type can hold the geometry (a point added to a polygon set can't).</summary>
+        static bool Fits(Nts.Geometry g, FeatureType type)
+        {
+            switch (type)
+            {
+                case FeatureType.Line: return g is Nts.LineString || g is Nts.MultiLineString;
+                case FeatureType.Polygon: return g is Nts.Polygon || g is Nts.MultiPolygon;
+                case FeatureType.MultiPoint: return g is Nts.Point || g is Nts.MultiPoint;
+                default: return g is Nts.Point;
+            }
+        }
+
+        /// <summary>An empty shape of the file's type: written as a null shape, so the feature keeps its record and row.</summary>
+        static Nts.Geometry NullShape(FeatureType type, Nts.GeometryFactory f)
+        {
+            switch (type)
+            {
+                case FeatureType.Line: return f.CreateLineString();
+                case FeatureType.Polygon: return f.CreatePolygon();
+                case FeatureType.MultiPoint: return f.CreateMultiPoint();
+                default: return f.CreatePoint();
+            }
         }
 
         static DbfField Field(string name, DataColumn c)

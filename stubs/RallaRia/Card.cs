@@ -31,16 +31,18 @@ namespace RallaRia.VALVIDEX.Models.RCD
             FieldImportExportStreams = CardFiles.Load<FieldImportExportStream, IFieldImportExportStream>(dataFolder, CardFiles.Field);
             FieldABCurveStreams = CardFiles.Load<FieldABCurveStream, IFieldABCurveStream>(dataFolder, CardFiles.ABCurve);
             FieldFlagStreams = CardFiles.Load<FieldFlagStream, IFieldFlagStream>(dataFolder, CardFiles.Flag);
+            LogStreams = CardFiles.Load<LogStream, ILogStream>(dataFolder, CardFiles.Log, setup.Setup);
+            SurfaceWaterManagementStreams = CardFiles.Load<SurveyStream, ISurfaceWaterManagementStream>(dataFolder, CardFiles.SurfaceWater, setup.Setup);
         }
 
         public ISetupStream SetupStream { get; }
         public IList<IFieldImportExportStream> FieldImportExportStreams { get; }
         public IList<IFieldABCurveStream> FieldABCurveStreams { get; }
         public IList<IFieldFlagStream> FieldFlagStreams { get; }
-        /// <summary>Logs are written by the display; the stand-in's layout holds none.</summary>
-        public IList<ILogStream> LogStreams { get; } = new List<ILogStream>();
-        /// <summary>Surveys are written by the display; the stand-in's layout holds none.</summary>
-        public IList<ISurfaceWaterManagementStream> SurfaceWaterManagementStreams { get; } = new List<ISurfaceWaterManagementStream>();
+        /// <summary>Logged operations (Log.cs).</summary>
+        public IList<ILogStream> LogStreams { get; }
+        /// <summary>Water-management surveys (Log.cs).</summary>
+        public IList<ISurfaceWaterManagementStream> SurfaceWaterManagementStreams { get; }
 
         public IList<IRcdStream> GetStreams(TargetStreamType type)
         {
@@ -193,10 +195,10 @@ namespace RallaRia.VALVIDEX.ModelsImpl.Factories
 
 namespace RallaRia.VALVIDEX.ModelsImpl.Card
 {
-    /// <summary>The stand-in's file layout: Setup.json and one JSON file a stream in Field\, ABCurve\, Flag\.</summary>
+    /// <summary>The stand-in's file layout: Setup.json and one JSON file a stream in Field\, ABCurve\, Flag\, Log\, SurfaceWater\.</summary>
     static class CardFiles
     {
-        internal const string Setup = "Setup.json", Field = "Field", ABCurve = "ABCurve", Flag = "Flag";
+        internal const string Setup = "Setup.json", Field = "Field", ABCurve = "ABCurve", Flag = "Flag", Log = "Log", SurfaceWater = "SurfaceWater";
 
         internal static readonly JsonSerializerSettings Settings = new JsonSerializerSettings
         {
@@ -206,14 +208,14 @@ namespace RallaRia.VALVIDEX.ModelsImpl.Card
             Formatting = Formatting.Indented,
         };
 
-        internal static IList<I> Load<T, I>(string dataFolder, string kind) where T : StreamBase, I, new()
+        internal static IList<I> Load<T, I>(string dataFolder, string kind, ISetup setup = null) where T : StreamBase, I, new()
         {
             List<I> list = new List<I>();
             string folder = Path.Combine(dataFolder, kind);
             if (!Directory.Exists(folder)) return list;
             foreach (string file in Directory.GetFiles(folder, "*.json").OrderBy(f => f, StringComparer.Ordinal))
             {
-                T stream = new T { File = file };
+                T stream = new T { File = file, CardSetup = setup };
                 stream.Import();
                 list.Add(stream);
             }
@@ -231,9 +233,11 @@ namespace RallaRia.VALVIDEX.ModelsImpl.Card
     public abstract class StreamBase : IRcdStream, IImport, IExport
     {
         [JsonIgnore] internal string File { get; set; }
+        /// <summary>The setup of the card the stream was found on.</summary>
+        [JsonIgnore] internal ISetup CardSetup { get; set; }
         public string Alias { get; set; }
 
-        public void Import() => JsonConvert.PopulateObject(System.IO.File.ReadAllText(File), this, CardFiles.Settings);
+        public virtual void Import() => JsonConvert.PopulateObject(System.IO.File.ReadAllText(File), this, CardFiles.Settings);
 
         public virtual void Export()
         {
@@ -372,7 +376,9 @@ namespace RallaRia.VALVIDEX.ModelsImpl.Card
     {
         readonly DefShapeLayerBase _layer;
         public BoundaryColumns(DefShapeLayerBase layer) { _layer = layer; }
-        public IBoundaryColumn this[BoundaryColumnType column] => new BoundaryColumn(_layer.Column(column.ToString()));
+        /// <summary>ShapeType and Attribute (as a survey's boundary is read) are the Type and AttributeRefEId columns.</summary>
+        public IBoundaryColumn this[BoundaryColumnType column] => new BoundaryColumn(_layer.Column(
+            column == BoundaryColumnType.ShapeType ? "Type" : column == BoundaryColumnType.Attribute ? "AttributeRefEId" : column.ToString()));
     }
 
     class BoundaryColumn : IBoundaryColumn

@@ -1,5 +1,6 @@
 // Stand-in for the RallaRia display SDK: representation system (what a value stands for, numbers shown with a representation, defined-type values).
 using System.Globalization;
+using Newtonsoft.Json;
 using RallaRia.UnitSystem;
 
 namespace RallaRia.RepresentationSystem
@@ -65,7 +66,7 @@ namespace RallaRia.RepresentationSystem
     }
 
     /// <summary>A value out of a defined enumeration (domain, member).</summary>
-    public class DefinedTypeValue
+    public class DefinedTypeValue : IValueType
     {
         public DefinedTypeValue(int domain, int member, string name = null)
         {
@@ -74,6 +75,8 @@ namespace RallaRia.RepresentationSystem
         public int Domain { get; }
         public int Member { get; }
         public string Name { get; }
+        /// <summary>A defined-type value is always one of its members.</summary>
+        [JsonIgnore] public bool IsNull => false;
         public override string ToString() => Name ?? Member.ToString(CultureInfo.InvariantCulture);
     }
 }
