@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Runtime.CompilerServices;
 using DotSpatial.Data;
 using Xunit;
 
@@ -23,12 +24,14 @@ namespace ALNENEX.Tests
             Directory.CreateDirectory(config);
             Directory.CreateDirectory(Dados);
             Directory.CreateDirectory(Path.Combine(work, "C:", "Teltano", "AgroCAD", "Interface", "Languages"));
-            File.WriteAllText(Path.Combine(config, "LANGUAGE.txt"), "pt-BR");
-            File.WriteAllLines(Path.Combine(work, "C:", "Teltano", "AgroCAD", "Interface", "Languages", "pt-BR.txt"),
-                new[] { "@ALNENEX_Browse_filter=Texto (*.txt;*.csv)|*.txt;*.csv" });
-            File.WriteAllLines(Path.Combine(config, "COORDS-pt-BR.AGROCAD"),
-                new[] { "(setq COORDS (list", "  (list \"WGS 84\" \"4326\")", "  (list \"SIRGAS 2000 / UTM 23S\" \"31983\")", "))" });
+            // The language and coordinate files as 046 and 029 ship them.
+            File.Copy(Shipped("046_AGKTranslationLoader/data/AgroCAD/Config/LANGUAGE.txt"), Path.Combine(config, "LANGUAGE.txt"));
+            File.Copy(Shipped("046_AGKTranslationLoader/data/AgroCAD/Interface/Languages/pt-BR.txt"),
+                Path.Combine(work, "C:", "Teltano", "AgroCAD", "Interface", "Languages", "pt-BR.txt"));
+            File.Copy(Shipped("029_ALNENEX/data/AgroCAD/Config/COORDS-pt-BR.AGROCAD"), Path.Combine(config, "COORDS-pt-BR.AGROCAD"));
         }
+
+        static string Shipped(string file, [CallerFilePath] string src = "") => Path.Combine(Path.GetDirectoryName(src), "..", "..", file);
 
         public void Dispose() => Directory.Delete(work, true);
 
@@ -60,12 +63,12 @@ namespace ALNENEX.Tests
             File.WriteAllText(Path.Combine(Dados, "CSV.old"), "earlier output");
 
             string output = Run("Ponto;Latitude;Longitude;Elevacao;Cultura\nP1;-23.25;-46.5;700.5;soja\n\nP2;-23.35;-46.6;710;milho\n",
-                new Dictionary<string, string> { ["AL_COORD"] = "1" });
+                new Dictionary<string, string> { ["AL_COORD"] = "23" });
 
             Assert.Contains("COLUMNS Ponto,Latitude,Longitude,Elevacao,Cultura", output);
             Assert.Contains("PICKED 1 2 3", output);
             Assert.Contains("ROWS 2", output);
-            Assert.Contains("COORDS WGS 84,SIRGAS 2000 / UTM 23S", output);
+            Assert.Contains("COORDS WGS 84,SIRGAS 2000,WGS 84 / Pseudo-Mercator,SIRGAS 2000 / UTM zone 11N,", output);
             Assert.False(File.Exists(Path.Combine(Dados, "CSV.old")));
             IFeatureSet fs = FeatureSet.Open(Path.Combine(Dados, "CSV.shp"));
             Assert.Equal(CoordinateType.Z, fs.CoordinateType);
