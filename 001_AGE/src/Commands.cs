@@ -75,7 +75,7 @@ namespace AGE
         public static void CopyClip()
         {
             // a passing notice ("MensagemTemp"): nothing on the form closes it, so it is shown for a moment and closed
-            using (var notice = new COPYCLIP()) { notice.Show(); notice.Refresh(); System.Threading.Thread.Sleep(1500); }
+            using (var notice = new COPYCLIP()) { notice.Show(); System.Windows.Forms.Application.DoEvents(); System.Threading.Thread.Sleep(1500); }
         }
     }
 }

@@ -443,7 +443,7 @@ namespace ImportaDados
 
                 // Merged line or point output with Z values. Its columns must carry the same I18n
                 // names the helpers wrote, because rows are copied by column name.
-                FeatureSet arq = new FeatureSet(FeatureType.Line);
+                FeatureSet arq = new FeatureSet(rdbPonto.Checked ? FeatureType.Point : FeatureType.Line);
 
                 arq.CoordinateType = CoordinateType.Z;
 
@@ -853,9 +853,9 @@ namespace ImportaDados
 
                 string[] files = Directory.GetFiles(_dirDados);
                 {
-                    // Merged survey lines with Z, carrying elevation and the three owner columns
+                    // Merged survey points with Z, carrying elevation and the three owner columns
                     // written by PercorreSurvey and PercorreBoundary_SWM.
-                    FeatureSet limites = new FeatureSet(FeatureType.Line);
+                    FeatureSet limites = new FeatureSet(FeatureType.Point);
 
                     limites.CoordinateType = CoordinateType.Z;
 

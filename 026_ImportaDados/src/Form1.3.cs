@@ -350,7 +350,7 @@ namespace ImportaDados
                 }
                 if (tipo == 3)
                 {
-                    CriaShapeCoverage(l, coords, _signal, width, completo, worker, e);
+                    CriaShapeCoverage(l, coords.FindAll(v => v.X != 0 || v.Y != 0), _signal, width, completo, worker, e);
                     return true;
                 }
                 // An unknown tipo writes nothing but still reports success.

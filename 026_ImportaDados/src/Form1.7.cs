@@ -334,7 +334,7 @@ namespace ImportaDados
                 // throws and shows the message below.
                 foreach (var item in Directory.GetDirectories(txtCaminho.Text))
                 {
-                    cbxPerfil.Items.Add(item.ToString().Replace(txtCaminho.Text + @"\", ""));
+                    cbxPerfil.Items.Add(item.ToString().Replace((txtCaminho.Text + @"\").Replace('\\', Path.DirectorySeparatorChar), ""));
                 }
             }
             catch (Exception)

@@ -2162,8 +2162,6 @@ namespace MELROVAN
             salva = salva + txtVSpacing.Text;
             try
             {
-                // Windows file names are case-insensitive, so this is the same file Form2_Load
-                // reads as default.otm.
                 using (StreamWriter sw = new StreamWriter(@"c:\teltano\agrocad\config\otm\default.otm"))
                 {
                     sw.Write(salva);

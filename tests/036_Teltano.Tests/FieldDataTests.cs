@@ -186,6 +186,8 @@ namespace Teltano.FieldData.Tests
             Assert.Equal("453.592", TeltanoMath.ConvertUnit("1000", "lb/hr", "kg/hr"));
             Assert.Equal("10000", TeltanoMath.ConvertUnit("1", "l/m2", "l/ha"));
             Assert.Equal("10", TeltanoMath.ConvertUnit("1", "cm3/m2", "l/ha"));
+            Assert.Equal("74131.5", TeltanoMath.ConvertUnit("30000", "seeds/ac", "seeds/ha"));
+            Assert.Equal("1", TeltanoMath.ConvertUnit("1000000", "mm3", "l"));
         }
     }
 }

@@ -84,15 +84,15 @@ namespace Teltano.Utils
                 va *= 100000;
             else if (uCur == "cm" && uDest == "km")
                 va /= 100000;
-            else if (uCur == "mg" && uDest == "kg" || (uCur == "mg/ha" && uDest == "kg/ha") || (uCur == "mg/s" || uCur == "mg/sec") && uDest == "kg/s" || (uCur == "mg/h" || uCur == "mg/hr") && (uDest == "kg/h" || uDest == "kg/hr"))
+            else if (uCur == "mg" && uDest == "kg" || (uCur == "mg/ha" && uDest == "kg/ha") || (uCur == "mg/s" || uCur == "mg/sec") && uDest == "kg/s" || (uCur == "mg/h" || uCur == "mg/hr") && (uDest == "kg/h" || uDest == "kg/hr") || uCur == "mm3" && uDest == "l")
                 va /= 1000000;
-            else if (uCur == "kg" && uDest == "mg" || (uCur == "kg/ha" && uDest == "mg/ha" || (uCur == "mm3" && uDest == "l")))
+            else if (uCur == "kg" && uDest == "mg" || (uCur == "kg/ha" && uDest == "mg/ha"))
                 va *= 1000000;
-            else if (uCur == "ac" && uDest == "ha" || (uCur == "seeds/ac" && uDest == "seeds/ha" || (uCur == "ac/hr" || uCur == "ac/h") && (uDest == "ha/hr" || uDest == "ha/h")))
+            else if (uCur == "ac" && uDest == "ha" || (uCur == "seeds/ha" && uDest == "seeds/ac" || (uCur == "ac/hr" || uCur == "ac/h") && (uDest == "ha/hr" || uDest == "ha/h")))
                 va /= 2.47105;
             else if (uCur == "ac" && uDest == "m2" || (uCur == "seeds/ac" && uDest == "seeds/m2"))
                 va = (va / 2.47105) * 10000;
-            else if (uCur == "ha" && uDest == "ac" || (uCur == "seeds/ha" && uDest == "seeds/ac" || (uCur == "ha/hr" || uCur == "ha/h") && (uDest == "ac/hr" || uDest == "ac/h")))
+            else if (uCur == "ha" && uDest == "ac" || (uCur == "seeds/ac" && uDest == "seeds/ha" || (uCur == "ha/hr" || uCur == "ha/h") && (uDest == "ac/hr" || uDest == "ac/h")))
                 va *= 2.47105;
             else if (uCur == "ha" && uDest == "m2" || (uCur == "seeds/ha" && uDest == "seeds/m2" || (uCur == "kg/ha" && uDest == "kg/m2") || (uCur == "l/m2" || uCur == "l/sq m") && uDest == "l/ha"))
                 va *= 10000;
