@@ -136,6 +136,7 @@ namespace AGE {
                         break;
                 }
                 string ssize = size.ToString("0.0000");
+                int primeiraLinha = lvLegenda.Items.Count;
                 // Only the first row of a class shows counts and size; later rows carry just a
                 // description line.
                 foreach (string str in sListdescricao)
@@ -145,11 +146,10 @@ namespace AGE {
                     vertices = "";
                     ssize = "";
                 }
-                // i * d + 1 is the class's first row only while every earlier class produced the
-                // same d rows (d = 3 puts class 0 at row 1 and class 1 at row 4). Item style must
-                // be off, or the subitem BackColor is ignored.
-                lvLegenda.Items[i * d + 1].UseItemStyleForSubItems = false;
-                lvLegenda.Items[i * d + 1].SubItems[0].BackColor = AGENGINE.FAIXAS_TEMATICAS.THEMEDATA[i].COR;
+                // primeiraLinha is the class's first row, taken before its rows were added. Item
+                // style must be off, or the subitem BackColor is ignored.
+                lvLegenda.Items[primeiraLinha].UseItemStyleForSubItems = false;
+                lvLegenda.Items[primeiraLinha].SubItems[0].BackColor = AGENGINE.FAIXAS_TEMATICAS.THEMEDATA[i].COR;
             }
 
             ///////imagem////////////
@@ -158,12 +158,10 @@ namespace AGE {
             // With no classes, no image is written and any earlier legend.png stays as it was.
             if (quantLinhas > 0)
             {
-                string[] linhastmp = AGENGINE.FAIXAS_TEMATICAS.THEMEDATA[0].Label.Split('|');
-                int linhastamanho = linhastmp.Length;
-                // Height reserves (segments + 1) rows per class, counting segments in the first
-                // class's raw label, plus eight fixed rows. Example: 3 classes with one segment
-                // give 30 * 3 * 2 + 240 = 420 px.
-                Bitmap _legend = new Bitmap(1500, altLinha * quantLinhas * (linhastamanho + 1) + (altLinha * 8), PixelFormat.Format32bppPArgb);
+                // Height reserves (segments + 1) rows per class, counting segments in each class's
+                // description as listed above (all list rows except the blank first one), plus
+                // eight fixed rows. Example: 3 classes with one segment give 30 * 3 * 2 + 240 = 420 px.
+                Bitmap _legend = new Bitmap(1500, altLinha * (lvLegenda.Items.Count - 1) + (altLinha * 8), PixelFormat.Format32bppPArgb);
                 Graphics _legendGraphics = Graphics.FromImage(_legend);
                 _legendGraphics.Clear(Color.White);
                 StringFormat format = new StringFormat();
