@@ -1271,6 +1271,7 @@ namespace GarraTix
 							Field newPriverexField = new Field { Boundaries = LBoundaryPriverex, ClientName = field.ClientName, FarmName = field.FarmName, FieldName = field.FieldName };
 							field.Boundaries.Clear();
 							exportOK = priverex.ExportPRIVEREX(field, ckbSplitGroups.Checked);
+							field.Boundaries.AddRange(LBoundaryPriverex);
 
 							GarraTix.Models.SHP_EXPORT priverex_shp = new GarraTix.Models.SHP_EXPORT(_mappedFolder, EPSG_WGS84, EPSG_DEST, _selectedBrand, ckbSplitFolder.Checked,
 													   ckbSplitGroups.Checked, true, ckbSubtract.Checked, ckbAddInternals.Checked, RatePRIVEREX);
@@ -1372,6 +1373,7 @@ namespace GarraTix
 		{
 			List<Field> LField = new List<Field>();
 			Field newField = new Field();
+			TreeNode currentRoot = null;
 			foreach (TreeNode node in LNodes)
 			{
 				int level = node.Level;
@@ -1388,8 +1390,10 @@ namespace GarraTix
 						}
 						List<string> tag_nodo = (List<string>)node.Tag;
 						newField = new Field { ClientName = tag_nodo[0], FarmName = tag_nodo[1], FieldName = tag_nodo[2] };
+						currentRoot = node;
 						break;
 					case 1:
+						newField = NextFieldForRoot(node.Parent, ref currentRoot, newField, LField);
 						if (node.Tag != null)
 						{
 							string txt = node.Text;
@@ -1431,9 +1435,10 @@ namespace GarraTix
 						}
 						break;
 					case 2:
+						newField = NextFieldForRoot(node.Parent.Parent, ref currentRoot, newField, LField);
 						// Level-2 nodes only exist under the adaptives node, and each Tag holds a
 						// List<AdaptiveCurve>. Casting any other tag here would throw.
-						newField.Adaptives.AddRange((List<AdaptiveCurve>)node.Tag);
+						newField.Adaptives.AddRange(((List<AdaptiveCurve>)node.Tag).Except(newField.Adaptives).ToList());
 						if (newField.ClientName == "" | newField.ClientName == "NoName") //Verificação necessária porque se a seleção for feita de cima para baixo considera os filhos corretamente
 						{
 							List<string> tag_nodoPai = (List<string>)node.Parent.Parent.Tag;
@@ -1451,6 +1456,21 @@ namespace GarraTix
 				LField.Add(newField);
 			}
 			return LField;
+		}
+
+		private Field NextFieldForRoot(TreeNode root, ref TreeNode currentRoot, Field newField, List<Field> LField)
+		{
+			if (root == currentRoot)
+			{
+				return newField;
+			}
+			currentRoot = root;
+			if (newField.ClientName != "" & newField.ClientName != "NoName")
+			{
+				LField.Add(newField);
+			}
+			List<string> tag = (List<string>)root.Tag;
+			return new Field { ClientName = tag[0], FarmName = tag[1], FieldName = tag[2] };
 		}
 
 		private void EXPORT_FormClosing(object sender, FormClosingEventArgs e)
@@ -1489,6 +1509,7 @@ namespace GarraTix
 			}
 			btnFolder.Enabled = true;
 			this._selectedFolder = dlg.ResultPath;
+			_mergeISO = true;
 			// The folder is stored without its display-specific tail. _lastFolder is static, so it
 			// carries over to later dialogs in the same process.
 			_lastFolder = this.txtFolder.Text = TreatDisplayFolders(_selectedFolder);
@@ -1612,7 +1633,7 @@ namespace GarraTix
 
 		private void MergeOrCleanISOFolder(string mappedFolder)
 		{
-			if (!_mergeISO)
+			if (!_mergeISO && Directory.Exists(Path.Combine(mappedFolder, "TASKDATA")))
 			{
 				// Only files directly inside TASKDATA are deleted. Subfolders are left in place.
 				var files = Directory.GetFiles(Path.Combine(mappedFolder, "TASKDATA"));
