@@ -41,9 +41,9 @@ namespace GarraTix
             if (tree.HitTest(e.X, e.Y).Location == TreeViewHitTestLocations.Label)
             {
                 // A click on the label toggles the check box, so the whole label works as the hit
-                // area. The AfterCheck that follows reports the ByMouse action, so the cascade
-                // below applies.
+                // area. The cascade is then run as for a ByMouse action, so it applies as well.
                 e.Node.Checked = !(e.Node.Checked);
+                tree_AfterCheck(tree, new TreeViewEventArgs(e.Node, TreeViewAction.ByMouse));
             }
         }
 
