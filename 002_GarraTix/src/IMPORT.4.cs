@@ -24,7 +24,7 @@ namespace GarraTix {
             int i = -1;
             System.Windows.Forms.TreeNode nodeClient = null, nodeFazenda = null, nodeTALHAO = null;
             System.Windows.Forms.TreeNode[] _nodeTal = null;
-            var _LFields = new List<Field>();
+            var _LFields = _catalog.Fields.Where(x => x.Farm == null).OrderBy(x => x.Name).ToList();
             var _LClients = _catalog.Clients.OrderBy(x => x.Name).ToList();
             for (int p = 0; p < _LClients.Count; p++) {
                 i++;
@@ -48,7 +48,7 @@ namespace GarraTix {
                         nodeFazenda = _nodeTal[0];
                     }
                     // This holds the fields with no farm and is refilled on every farm pass. It is
-                    // filled only when some client has at least one farm, and it is listed once,
+                    // also filled before the client loop, and it is listed once,
                     // after all clients.
                     _LFields = _catalog.Fields.Where(x => x.Farm == null).OrderBy(x => x.Name).ToList();
                     var _LTALHOES = _catalog.Fields.Where(x => x.Farm != null && x.Farm.Key == farm.Key).OrderBy(x => x.Name).ToList();
@@ -158,6 +158,7 @@ namespace GarraTix {
                         if (lmk.Type == LandmarkType.AreaObstacle | lmk.Type == LandmarkType.RectangleObstacle | lmk.Type == LandmarkType.CircleObstacle) {
                             var _pt1 = ((Polygon)lmk.Geometry)[0][0];
                             var _sameAsBoundary = false;
+                            if (field.Boundary != null)
                             foreach (Polygon f1 in field.Boundary) {
                                 var _line = f1[0];
                                 var _pt2 = _line[0];
@@ -225,6 +226,9 @@ namespace GarraTix {
                     }
                     if (_session.Products != null && _session.Products.Count > 0) {
                         _newName += " - ";
+                        if (_task.PRODUTO != null && _session.Products.Any(pu => pu.Product != null)) {
+                            _task.PRODUTO += " - ";
+                        }
                         foreach (var pu in _session.Products) {
                             if (pu.Product != null) {
                                 _newName += pu.Product.Name + " + ";
