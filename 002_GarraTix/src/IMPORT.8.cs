@@ -53,12 +53,18 @@ namespace GarraTix
                     if (arrFound.Length == 0)
                         nodeTalhao = nodeFazenda.Nodes.Add(nodeName, nodeName);
                     else
-                        nodeTalhao = arrFound[0];
+                    {
+                        var nodeNameAux = nodeName;
+                        int i = 1;
+                        while (nodeFazenda.Nodes.ContainsKey(nodeNameAux))
+                            nodeNameAux = $"{nodeName} {i++}";
+                        nodeTalhao = nodeFazenda.Nodes.Add(nodeNameAux, nodeNameAux);
+                    }
 
                     nodeFazenda.Expand();
                     // The field node's Tag carries its IDS for FieldNodeExpandAdapt. When two
-                    // fields in a farm share a name, they reuse one node and the later IDS
-                    // overwrites the earlier Tag.
+                    // fields in a farm share a name, the later one gets its own node with a
+                    // numbered name.
                     nodeTalhao.Tag = itemTalhao;
                 }
             }
@@ -367,7 +373,14 @@ namespace GarraTix
                                         }
                                         catch (Exception e)
                                         {
-                                            e.ToString();
+                                            this.tree.Invoke((Action)delegate
+                                            {
+                                                nodeItem.ForeColor = Color.Red;
+                                                tree.Update();
+                                            });
+                                            this.lbStatus.Text = e.Message;
+                                            statusStrip.Update();
+                                            MessageBox.Show(e.Message);
                                         }
                                     }
                                 }
