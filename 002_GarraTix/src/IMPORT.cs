@@ -39,6 +39,7 @@ namespace GarraTix {
         private Models.BRIMETO_AG _brimetoAg;
         private Boolean _haveReadContents;
         private int _currentOrgSelected = -2;
+        private Boolean _showTapDialog = false;
 
         private IContainer components;
         private StatusStrip statusStrip;
@@ -421,8 +422,11 @@ namespace GarraTix {
                         msg = "";
                         // Choosing Selvatro TAP opens its own modal dialog right away, so this
                         // method blocks until that dialog closes.
-                        Teltano.Selvatro.TAP.IMPORT_EXPORT a = new Teltano.Selvatro.TAP.IMPORT_EXPORT();
-                        a.ShowDialog();
+                        if (_showTapDialog) {
+                            _showTapDialog = false;
+                            Teltano.Selvatro.TAP.IMPORT_EXPORT a = new Teltano.Selvatro.TAP.IMPORT_EXPORT();
+                            a.ShowDialog();
+                        }
                         break;
                     case Brands.Name.BRIMETO:
                         ckbSubfolders.Enabled = true;
@@ -589,12 +593,11 @@ namespace GarraTix {
                                     // profile.
                                     if (this.cbPerfil.SelectedIndex != -1){
                                         cbPerfil.Update();
-                                        // The combo index doubles as the profile index. This holds
-                                        // only because the combo was filled from lPerfis in the
-                                        // same order.
-                                        lbStatus.Text = I18n.TXT("@Adapt_lbStatus_Analisar") + ": " + imp.lPerfis[cbPerfil.SelectedIndex] + "...";
+                                        // The profile index is looked up by the chosen name in the
+                                        // current lPerfis list.
+                                        lbStatus.Text = I18n.TXT("@Adapt_lbStatus_Analisar") + ": " + imp.lPerfis[imp.lPerfis.IndexOf(cbPerfil.Text)] + "...";
                                         statusStrip.Update();
-                                        imp.ImportStream(cbPerfil.SelectedIndex);
+                                        imp.ImportStream(imp.lPerfis.IndexOf(cbPerfil.Text));
                                 }
                                     
                                     
@@ -724,7 +727,9 @@ namespace GarraTix {
             // -2 marks that no organisation is selected yet, so the org list is read again for the
             // new brand.
             _currentOrgSelected = -2;
+            _showTapDialog = true;
             LiberaControles();
+            _showTapDialog = false;
             PopulateContents(_mappedFolder);
             // If nothing was loaded, the controls are reset a second time. PopulateContents may
             // have enabled options for a format that turned out to be empty.
