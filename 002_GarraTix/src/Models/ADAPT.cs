@@ -204,6 +204,8 @@ namespace GarraTix.Models
 
                     foreach (var spatialRecord in item.GetSpatialRecords())
                     {
+                        try
+                        {
                         double? distance = 0;
                         double traveled = 0, speed = 0;
                         qtSpatialRecords++;
@@ -580,7 +582,11 @@ namespace GarraTix.Models
                                 spatialValues.Add(spatialValue);
                             }
                         }
-
+                        }
+                        catch (Exception)
+                        {
+                            _qtPtsInvalidos++;       //Standart AgRoutines
+                        }
                     }
                 }
                 catch (Exception)
