@@ -32,11 +32,17 @@ namespace BinaryTools
             // no error back.
             if (OpenWriter(fileName, fieldErid, taskErid, session))
             {
-                DefineColumns(binarySet);
-                // Columns must be defined and locked before any row is written, because values are
-                // set by column position and those positions come from the definition order.
-                WriteColumns(binarySet);
-                CloseWriter();
+                try
+                {
+                    DefineColumns(binarySet);
+                    // Columns must be defined and locked before any row is written, because values are
+                    // set by column position and those positions come from the definition order.
+                    WriteColumns(binarySet);
+                }
+                finally
+                {
+                    CloseWriter();
+                }
             }
         }
 
@@ -320,9 +326,8 @@ namespace BinaryTools
 
             if (zone == -1)
             {
-                // Longitudes within 6 degrees of Greenwich are handled apart from the rest,
-                // because the general formula below divides by the truncated quotient, which is
-                // zero there.
+                // Longitudes within 6 degrees of Greenwich are handled apart from the rest; the
+                // general formula below gives the same meridians there.
                 if (lon > -6.0 && lon < 0)
                 {
                     dlon = -3.0;
@@ -333,9 +338,9 @@ namespace BinaryTools
                 }
                 else
                 {
-                    // The result is a multiple of 6 plus or minus 3 by sign. For example, lon = 20
-                    // gives (int)(20/6) = 3, so 18 + 3 = 21; lon = -20 gives -18 - 3 = -21.
-                    dlon = (double)((int)(lon / 6)) * 6 + 3 * ((int)(lon / 6)) / System.Math.Abs((int)(lon / 6));
+                    // The result is the zone's lower multiple of 6 plus 3. For example, lon = 20
+                    // gives Floor(20/6) = 3, so 18 + 3 = 21; lon = -20 gives -24 + 3 = -21.
+                    dlon = System.Math.Floor(lon / 6) * 6 + 3;
                 }
             }
             else
