@@ -192,7 +192,7 @@ namespace BinaryTools
 			foreach (DefinitionsRow row in base.Rows)
 			{
 				// A null id never matches, because ToString never returns null here.
-				if (row["ID"].ToString() == id)
+				if (row.RowState != DataRowState.Deleted && row["ID"].ToString() == id)
 				{
 					return true;
 				}
