@@ -91,6 +91,7 @@ namespace BinaryTools
 			// tables, not at the original's.
 			EvenByteDeltaSet cln = ((EvenByteDeltaSet)(base.Clone()));
 			cln.InitVars();
+			cln.HookDefinitionsTable();
 			return cln;
 		}
 
@@ -129,6 +130,16 @@ namespace BinaryTools
 			this.EnforceConstraints = ds.EnforceConstraints;
 			this.Merge(ds, false, System.Data.MissingSchemaAction.Add);
 			this.InitVars();
+			this.HookDefinitionsTable();
+		}
+
+		private void HookDefinitionsTable()
+		{
+			if ((_definitionsTable != null))
+			{
+				_definitionsTable.DefinitionsRowChanged += new ColumnDefinitionsTable.DefinitionsRowChangeEventHandler(DefinitionsTable_DefinitionsRowChanged);
+				_definitionsTable.DefinitionsRowDeleting += new ColumnDefinitionsTable.DefinitionsRowChangeEventHandler(DefinitionsTable_DefinitionsRowChanged);
+			}
 		}
 
 		protected override XmlSchema GetSchemaSerializable() 
