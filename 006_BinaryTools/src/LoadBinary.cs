@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Windows.Forms;
@@ -297,14 +298,14 @@ namespace BinaryTools
                     }
 
                     // Fill values.
-                    newRow[BinaryColumns.LatitudeColumn.ToString()] = double.Parse(newRow[_binaryInfo.LatitudeColumnName].ToString());
-                    newRow[BinaryColumns.LongitudeColumn.ToString()] = double.Parse(newRow[_binaryInfo.LongitudeColumnName].ToString());
-                    newRow[BinaryColumns.DeltaDistanceColumn.ToString()] = double.Parse(newRow[_binaryInfo.DeltaDistanceColumnName].ToString());
-                    newRow[BinaryColumns.HeadingColumn.ToString()] = double.Parse(newRow[_binaryInfo.HeadingColumnName].ToString());
-                    newRow[BinaryColumns.MeterColumn.ToString()] = double.Parse(newRow[_binaryInfo.MeterColumnName].ToString());
+                    newRow[BinaryColumns.LatitudeColumn.ToString()] = newRow.IsNull(_binaryInfo.LatitudeColumnName) ? (object)DBNull.Value : double.Parse(newRow[_binaryInfo.LatitudeColumnName].ToString());
+                    newRow[BinaryColumns.LongitudeColumn.ToString()] = newRow.IsNull(_binaryInfo.LongitudeColumnName) ? (object)DBNull.Value : double.Parse(newRow[_binaryInfo.LongitudeColumnName].ToString());
+                    newRow[BinaryColumns.DeltaDistanceColumn.ToString()] = newRow.IsNull(_binaryInfo.DeltaDistanceColumnName) ? (object)DBNull.Value : double.Parse(newRow[_binaryInfo.DeltaDistanceColumnName].ToString());
+                    newRow[BinaryColumns.HeadingColumn.ToString()] = newRow.IsNull(_binaryInfo.HeadingColumnName) ? (object)DBNull.Value : double.Parse(newRow[_binaryInfo.HeadingColumnName].ToString());
+                    newRow[BinaryColumns.MeterColumn.ToString()] = newRow.IsNull(_binaryInfo.MeterColumnName) ? (object)DBNull.Value : double.Parse(newRow[_binaryInfo.MeterColumnName].ToString());
                     // Elapsed time is parsed as an int, so a stored fractional value throws a
                     // FormatException.
-                    newRow[BinaryColumns.ElapsedTimeColumn.ToString()] = int.Parse(newRow[_binaryInfo.ElapsedTimeColumnName].ToString());
+                    newRow[BinaryColumns.ElapsedTimeColumn.ToString()] = newRow.IsNull(_binaryInfo.ElapsedTimeColumnName) ? (object)DBNull.Value : int.Parse(newRow[_binaryInfo.ElapsedTimeColumnName].ToString());
 
                     // Add section columns.
                     DataRow sectionRow = binarySet.Tables["SectionData"].NewRow();
