@@ -111,12 +111,12 @@ namespace Teltano.WELVEDEX
                 var LHdExt = new List<Headland>();
                 var LHdInt = new List<Headland>();
                 // Inner boundaries and headlands are only looked at when an outer boundary exists.
-                LBndExt = cField.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.External).ToList();
+                LBndExt = cField.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.External).ToList() ?? new List<Boundary>();
                 if (LBndExt.Count > 0)
                 {
                     bndExtExists = true;
 
-                    LHdExt = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.External).ToList();
+                    LHdExt = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.External).ToList() ?? new List<Headland>();
                     _ = LHdExt.Count;
 
                     LBndInt = cField.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.Internal).ToList();
@@ -124,7 +124,7 @@ namespace Teltano.WELVEDEX
                     {
                         bndIntExists = true;
 
-                        LHdInt = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.Internal).ToList();
+                        LHdInt = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.Internal).ToList() ?? new List<Headland>();
                         _ = LHdInt.Count;
                     }
                 }
