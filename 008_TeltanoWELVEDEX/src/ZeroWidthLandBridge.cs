@@ -31,7 +31,7 @@ namespace Teltano.WELVEDEX
             {
                 if (fsAuxBound.Features.Count > 0)
                 {
-                    IFeatureList polygons = fsAuxBound.Features;
+                    List<IFeature> polygons = fsAuxBound.Features.ToList();
                     while (polygons.Count > 0)
                     {
                         List<ZWLB> lzwlb = new List<ZWLB>();
@@ -163,6 +163,7 @@ namespace Teltano.WELVEDEX
             }
             catch(Exception ex)
             {
+                throw;
             }
             return finalPolygon;
         }
