@@ -35,6 +35,8 @@ namespace NEX
                     break;
                 }
             }
+            if (strTempAssmbPath.Length == 0)
+                return null;
             //Load the assembly from the specified path. 					
             MyAssembly = Assembly.LoadFrom(strTempAssmbPath);
 
