@@ -15,7 +15,7 @@ namespace ExportaDados
 
         /// <summary>
         /// Row flags, one row per listed file: column 0 holds the new curve name check and column 1
-        /// holds the new gleba check. Every flag starts false and is set only when the grid formats
+        /// holds the new gleba check. Every flag starts true and is updated when the grid formats
         /// that cell.
         /// </summary>
         bool[,] _libera;
@@ -60,7 +60,7 @@ namespace ExportaDados
                 {
                     // A code that cannot be read stops the whole listing, so no lines after it are
                     // read.
-                    return;
+                    break;
                 }
                 _files = Directory.GetFiles(_pathExport, arquivo + "#*ADA.shp", SearchOption.TopDirectoryOnly);
                 if (_files.Length > 0)
@@ -89,6 +89,11 @@ namespace ExportaDados
                 // The array has one row per grid row, in the same order, because CellFormatting
                 // indexes it by RowIndex.
                 _libera = new bool[count, 2];
+                for (var i = 0; i < count; i++)
+                {
+                    _libera[i, 0] = true;
+                    _libera[i, 1] = true;
+                }
 
             }
         }
