@@ -170,7 +170,7 @@ namespace ExportaDados
 					List<Headland> HeadlandOut = new List<Headland>();
 					List<Headland> HeadlandOut2 = new List<Headland>();
 
-					fieldBoundaryOut = f.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.EXTERNAL).ToList();
+					fieldBoundaryOut = f.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.EXTERNAL).ToList() ?? new List<Boundary>();
 
 					// Headlands and internal boundaries are considered only when at least one
 					// external boundary exists.
@@ -178,19 +178,19 @@ namespace ExportaDados
 					{
 						WithHeadland = true;
 
-						HeadlandOut = f.Headlands?.Where(x => x.Type == Boundary.BoundaryType.EXTERNAL).ToList();
+						HeadlandOut = f.Headlands?.Where(x => x.Type == Boundary.BoundaryType.EXTERNAL).ToList() ?? new List<Headland>();
 
 						if (HeadlandOut.Count > 0)
 						{
 							novoHeadland = true;
 						}
 
-						fieldBoundaryOut2 = f.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.INTERNAL).ToList();
+						fieldBoundaryOut2 = f.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.INTERNAL).ToList() ?? new List<Boundary>();
 						
 						if (fieldBoundaryOut2.Count > 0)
 						{
 							novoBoundary = true;
-							HeadlandOut2 = f.Headlands?.Where(x => x.Type == Boundary.BoundaryType.INTERNAL).ToList();
+							HeadlandOut2 = f.Headlands?.Where(x => x.Type == Boundary.BoundaryType.INTERNAL).ToList() ?? new List<Headland>();
 							
 							if (HeadlandOut2.Count > 0)
 							{
