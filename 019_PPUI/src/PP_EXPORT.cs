@@ -112,12 +112,12 @@ namespace PP_UI
                 if (LExtBnd.Count > 0)
                 {
                     hasBoundary = true;
-                    LExtHead = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.EXTERNAL).ToList();
+                    LExtHead = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.EXTERNAL).ToList() ?? new List<Headland>();
                     int ExtHeadCount = LExtHead.Count;
                     LIntBnd = cField.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.INTERNAL).ToList();
                     if (LIntBnd.Count > 0)
                     {
-                        LIntHead = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.INTERNAL).ToList();
+                        LIntHead = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.INTERNAL).ToList() ?? new List<Headland>();
                         int IntHeadCount = LIntHead.Count;
                     }
                 }
