@@ -31,7 +31,7 @@ namespace PP_UI
             {
                 jsonFile = args[2];
                 if (args.Length >= 4) produto = args[3].ToUpperInvariant();
-                if (args.Length == 5) outputFormat = args[4].ToUpperInvariant();
+                if (args.Length >= 5) outputFormat = args[4].ToUpperInvariant();
                 if (args.Length == 6) outputDest = args[5];
 
                 // The product code is checked before the mode, so an unknown product opens the
