@@ -309,6 +309,7 @@ namespace ShapeCleaner
                 {
                     var attsVals = new List<double>();
                     var TiraFiltrados = new List<int>();
+                    var attsInd = new List<int>();
                     for (int i = 0; i < indexFIs.Count; i++)
                     {
                         if (worker.CancellationPending)
@@ -340,12 +341,14 @@ namespace ShapeCleaner
                             // when ckbFiltra is checked, at the branch below.
                             if (testaFiltros)
                             {
-                                var val = Convert.ToDouble(_fs_ori.DataTable.Rows[indexFIs[i]][campo]);
+                                object oVal = _fs_ori.DataTable.Rows[indexFIs[i]][campo];
+                                var val = oVal != DBNull.Value ? Convert.ToDouble(oVal) : 0.0;
                                 // Both bounds are inclusive. With min 10 and max 20, the values 10
                                 // and 20 are kept and 20.5 is filtered.
                                 if (val >= _minimo && val <= _maximo)
                                 {
                                     attsVals.Add(val);
+                                    attsInd.Add(indexFIs[i]);
                                 }
                                 else
                                 {
@@ -368,10 +371,10 @@ namespace ShapeCleaner
                             {
                                 // IndexOf returns the first position of the highest value, so ties
                                 // keep the earliest in-range candidate. For values [3, 7, 7] the
-                                // result is 1. The position is read from indexFIs only after the
-                                // out-of-range indices were removed from it.
+                                // result is 1. The position is read from attsInd, which holds the
+                                // feature index of each value in attsVals.
                                 indFs = attsVals.IndexOf(attsVals.Max());
-                                fI = _fs_ori.GetFeature(indexFIs[indFs]);
+                                fI = _fs_ori.GetFeature(attsInd[indFs]);
                             }
                             else //nenhum dos valores está dentro do filtro
                             {
@@ -406,7 +409,8 @@ namespace ShapeCleaner
                         // A lone feature outside the range goes to the "outside" file (fsf) and
                         // counts in contFiltros. Out-of-range duplicates are counted in
                         // contFiltrosApagar instead.
-                        var val = Convert.ToDouble(_fs_ori.DataTable.Rows[recno][campo]);
+                        object oVal = _fs_ori.DataTable.Rows[recno][campo];
+                        var val = oVal != DBNull.Value ? Convert.ToDouble(oVal) : 0.0;
                         if (val < _minimo || val > _maximo)
                         {
                             fo = fI;
@@ -681,17 +685,13 @@ namespace ShapeCleaner
             }
             catch
             {
-                // If any save throws, only this message comes back. The summary box is not shown,
-                // and _fs_ori is not released.
+                // If any save throws, only this message comes back. The summary box is not shown.
                 return I18n.TXT("@SHP_CLEAN_status_ErroShape");
             }
             MessageBox.Show("Total de objetos: " + string.Format("{0,0:N0}", contTotal) +
                             "\nDuplicados apagados: " + string.Format("{0,0:N0}", contFiltrosApagar) +
                             "\nFora do intervalo: " + string.Format("{0,0:N0}", contFiltros) +
                             "\n\n\n" + I18n.TXT("@SHP_CLEAN_status_FinalizadoShape"), I18n.TXT("@SHP_CLEAN_status_FinalizadoTitulo"), MessageBoxButtons.OK, MessageBoxIcon.Information);
-            // After a successful run the source set is released, so the file must be opened again
-            // through btnSHP before another run.
-            _fs_ori = null;
             GC.Collect();
             return I18n.TXT("@SHP_CLEAN_status_Finalizado") + ": " + string.Format("{0,0:N0}", contFiltrosApagar) + " " + I18n.TXT("@SHP_CLEAN_status_De") + " " + string.Format("{0,0:N0}", contTotal);
         }
@@ -878,6 +878,7 @@ namespace ShapeCleaner
 
             // Checked field names are collected in _LCampos. ProcessaSHP keeps only the columns
             // whose names appear there.
+            _LCampos.Clear();
             for (int i = 0; i < tree.Nodes.Count; i++)
             {
                 if (tree.Nodes[i].Checked)
