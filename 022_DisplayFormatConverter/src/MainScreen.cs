@@ -374,12 +374,12 @@ namespace Display_Format_Converter
                             DirectoryInfo dir = new DirectoryInfo(result);
                             MainScreen.upFolder = dir.Parent.FullName;
 
-                            // When checked, the folder names replace all three typed values for
-                            // this file.
+                            // When checked, the folder names replace the typed values for this
+                            // file wherever such a folder exists.
                             if (this.ckbCFFromDirectory.Checked)
                             {
-                                Utils.CLIENTE = dir.Parent.Parent.Parent.Name; //"CLIENTE" alterado
-                                Utils.FAZENDA = dir.Parent.Parent.Name; //"FAZENDA" alterado
+                                Utils.CLIENTE = dir.Parent.Parent?.Parent?.Name ?? this.txtClient.Text; //"CLIENTE" alterado
+                                Utils.FAZENDA = dir.Parent.Parent?.Name ?? this.txtFarm.Text; //"FAZENDA" alterado
                                 Utils.TALHAO = dir.Parent.Name; //"TALHAO" alterado
                             }
 
