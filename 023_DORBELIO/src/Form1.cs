@@ -464,6 +464,7 @@ namespace DORBELIO
                                         case "21S": F = r21.AddFeature(linePoint); break;
                                         case "22S": F = r22.AddFeature(linePoint); break;
                                         case "23S": F = r23.AddFeature(linePoint); break;
+                                        default: linepts.RemoveRange(0, distToNext > 10 ? 4 : 2); continue;
                                     }
                                     F.DataRow.BeginEdit();
                                     F.DataRow["CLIENTE"] = strCliente;
@@ -516,6 +517,10 @@ namespace DORBELIO
                                     {
                                         linepts.Clear();
                                     }
+                                }
+                                else if (distToNext > 10)
+                                {
+                                    linepts.Clear();
                                 }
                             }
                             //Salvando shapes
