@@ -1258,6 +1258,7 @@ namespace ICN1
             }
             catch (Exception ex)
             {
+                StatusControles(true);
                 MessageBox.Show(ex.Message, this.Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
         }
@@ -1478,7 +1479,7 @@ namespace ICN1
             // The card is opened from the folder of the chosen .vy1 file, not from the file
             // itself.
             String dir = Path.GetDirectoryName(oDlgVY1.FileName);
-            m_Card.OpenCard(dir);
+            m_Card?.OpenCard(dir);
 
 
             if (m_Card == null)
