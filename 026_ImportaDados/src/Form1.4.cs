@@ -655,11 +655,10 @@ namespace ImportaDados
 							var f = new Feature(new LineString(lPontos[m]));
 							FeatureSet fs = new FeatureSet(f.FeatureType);
 							fs.Features.Add(f);
-							// Each line gets its own file, named from the clock down to
-							// ten-thousandths of a second. Two lines saved within the same tick
-							// would produce the same name.
+							// Each line gets its own file, named from the 24-hour clock down to
+							// ten-thousandths of a second, followed by the line's index.
 							string sFilename = _dirDados + "\\Transfer " +
-											DateTime.Now.ToString("yyy-MM-dd-hh-mm-ss-ffff") + ".shp";
+											DateTime.Now.ToString("yyy-MM-dd-HH-mm-ss-ffff") + "-" + m + ".shp";
 							fs.Projection = DotSpatial.Projections.KnownCoordinateSystems.Geographic.World.WGS1984;
 							fs.SaveAs(sFilename, false);
 						}
@@ -678,7 +677,7 @@ namespace ImportaDados
 					Feature f = new Feature(new LineString(vertices));
 					FeatureSet fs = new FeatureSet(f.FeatureType);
 					fs.Features.Add(f);
-					string sFilename = _dirDados + "\\Transfer " + DateTime.Now.ToString("yyy-MM-dd-hh-mm-ss-ffff") +
+					string sFilename = _dirDados + "\\Transfer " + DateTime.Now.ToString("yyy-MM-dd-HH-mm-ss-ffff") +
 									".shp";
 					fs.Projection = DotSpatial.Projections.KnownCoordinateSystems.Geographic.World.WGS1984;
 					fs.SaveAs(sFilename, false);
