@@ -42,11 +42,13 @@ namespace ImportaDados
 
             try
             {
-                lblStatus.ForeColor = Color.Red;
+                lblStatus.Invoke(new Action(() => lblStatus.ForeColor = Color.Red));
                 var perfil = "";
 
                 if (rdbGuidance.Checked == true)
                 {
+                    rdbPonto.Invoke(new Action(() =>
+                    {
                     rdbPonto.Enabled = true;
                     rdbLinha.Enabled = true;
                     rdbPoligono.Enabled = true;
@@ -57,6 +59,7 @@ namespace ImportaDados
                     rdbZ.Enabled = true;
                     btnImport.Enabled = true;
                     ckbElev.Enabled = true;
+                    }));
 
                     var caminho = txtCaminho.Text;
 
