@@ -8,7 +8,7 @@ namespace LanteLin
         internal static string _basePath = @"C:\Fieldware\AgroCAD\DLLs\";
         /// <summary>
         /// Maps a requested assembly to a DLL under _basePath by its simple name, the text before
-        /// the first comma. If no referenced assembly matches, LoadFrom gets an empty path.
+        /// the first comma. If no referenced assembly matches, null is returned.
         /// </summary>
         internal static Assembly MyResolveEventHandler(object sender, ResolveEventArgs args)
         {
@@ -24,6 +24,9 @@ namespace LanteLin
                     break;
                 }
             }
+
+            if (sName == "")
+                return null;
 
             return Assembly.LoadFrom(sName);
         }
