@@ -67,9 +67,9 @@ internal static class Fix_Corrupted_XML
             }
             else
             {
-                // One character is dropped: with LinePosition 10, index 8, the ninth character, is
+                // One character is dropped: with LinePosition 10, index 9, the tenth character, is
                 // removed.
-                newLine = line.Substring(0, linePosition - 1) + line.Substring(linePosition);
+                newLine = line.Substring(0, linePosition) + line.Substring(linePosition + 1);
             }
            
             inputStream[lineNumber] = newLine;
@@ -117,6 +117,7 @@ internal static class Fix_Corrupted_XML
                     // At most one retry runs, while errorCounter is 1 or less. Its return value is
                     // ignored, but it resets hasError, which decides the result below.
                     IsXmlOk(inputFile);
+                    errorCounter = 0;
                 }
             }
         }
