@@ -117,6 +117,10 @@ namespace ALNENEX
         private void bgw_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
             this.btnStop.Enabled = false;
+            if (e.Error != null)
+            {
+                MessageBox.Show(e.Error.Message, I18n.TXT("@ALNENEX_APPNAME"), MessageBoxButtons.OK, MessageBoxIcon.Warning);
+            }
         }
 
         private void btnStop_Click(object sender, EventArgs e)
@@ -238,7 +242,15 @@ namespace ALNENEX
                 encode = DetectEncoding(file);
                 linhas = System.IO.File.ReadAllLines(file, encode);
             }
-            catch (Exception) { }
+            catch (Exception ex)
+            {
+                if (!String.IsNullOrWhiteSpace(file))
+                {
+                    MessageBox.Show(ex.Message, I18n.TXT("@ALNENEX_APPNAME"), MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                }
+                file = txtFile.Text;
+                return;
+            }
             if (!String.IsNullOrWhiteSpace(file))
             {
                 CancelaBackgroundSafe();
@@ -364,7 +376,7 @@ namespace ALNENEX
                                     {
                                         LTipos[pos] = false;
                                     }
-                                    foreach (string atributo in teste)
+                                    foreach (string atributo in teste.Take(qtAtts))
                                     {
                                         atributosTXT.Add(atributo);
                                     }
@@ -397,7 +409,7 @@ namespace ALNENEX
                         {
                             sTemp = l.Substring(ini, tam);
                         }
-                        else { sTemp = l.Substring(ini); }
+                        else { sTemp = ini < l.Length ? l.Substring(ini) : ""; }
                         teste[j] = sTemp;
                         ini = ini + tam;
                         if (i == 0)
@@ -536,7 +548,7 @@ namespace ALNENEX
             if (!dmsCoord.Contains(' '))
             {
                 int posdec = dmsCoord.IndexOf('"');
-                dmsCoord = dmsCoord.Substring(0, posdec + 2) + " " + dmsCoord.Substring(posdec + 2);
+                if (posdec >= 0) dmsCoord = dmsCoord.Substring(0, posdec + 2) + " " + dmsCoord.Substring(posdec + 2);
                 int posdec1 = dmsCoord.IndexOf('\'');
                 dmsCoord = dmsCoord.Substring(0, posdec1 + 1) + " " + dmsCoord.Substring(posdec1 + 1);
                 int posdec2 = dmsCoord.IndexOf('d');
@@ -553,7 +565,7 @@ namespace ALNENEX
             double s = Convert.ToDouble(coordsArray[2].Trim('"'), CultureInfo.InvariantCulture);
             // A negative degree part carries its sign onto the minutes and seconds. For example,
             // -12d 34' 56" gives -12.58222.
-            if (d > 0) dResultado = d + (m / 60 + s / 3600);
+            if (!coordsArray[0].StartsWith("-")) dResultado = d + (m / 60 + s / 3600);
             else dResultado = d - (m / 60 + s / 3600);
             if (coordsArray.Length == 4)
             {
@@ -594,6 +606,7 @@ namespace ALNENEX
                 }
             }
             List<Coordinate> ptos = new List<Coordinate>(qtPtos);
+            List<int> falhas = new List<int>();
             for (int j = 0; j < qtPtos; j++)
             {
                 if (worker.CancellationPending == true)
@@ -628,8 +641,14 @@ namespace ALNENEX
                     coord = new Coordinate(x, y, z);
                     ptos.Add(coord);
                 }
-                catch (Exception) { }
+                catch (Exception) { falhas.Add(j); }
                 progressBar.Invoke(new Action(() => { progressBar.Increment(1); }));
+            }
+            // Rows whose point could not be built are taken out, so feature i keeps the
+            // attributes of its own row.
+            for (int k = falhas.Count - 1; k >= 0; k--)
+            {
+                atributosTXT.RemoveRange(falhas[k] * qtAtts, qtAtts);
             }
 
             //Salvando em Shapefile
