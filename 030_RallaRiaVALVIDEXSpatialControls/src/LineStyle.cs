@@ -64,9 +64,9 @@ namespace RallaRia.VALVIDEX.SpatialControls
         }
         public void Render(Graphics g, MapTransform mapTransform, IPart part)
         {
-            // A part with no points draws nothing. The array is sized from part.Count, so the
+            // A part with fewer than two points draws nothing. The array is sized from part.Count, so the
             // cursor must yield exactly that many points.
-            if (part.Count > 0)
+            if (part.Count > 1)
             {
                 Point[] points = new Point[part.Count];
                 int count = 0;
