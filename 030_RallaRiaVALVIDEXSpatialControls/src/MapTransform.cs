@@ -31,11 +31,10 @@ namespace RallaRia.VALVIDEX.SpatialControls
             }
             set
             {
-                // When the projection has no unit yet, the unit is taken from the current extent
-                // before it is replaced, not from the new value.
-                if ((null == _projectionView.UomProjection) && (!_targetWorldExtent.IsNull()))
+                // When the projection has no unit yet, the unit is taken from the new extent.
+                if ((null == _projectionView.UomProjection) && (!value.IsNull()))
                 {
-                    _projectionView.UomProjection = _targetWorldExtent.North.TargetUnitOfMeasure;
+                    _projectionView.UomProjection = value.North.TargetUnitOfMeasure;
                 }                
                 _targetWorldExtent = value;
             }
@@ -173,9 +172,9 @@ namespace RallaRia.VALVIDEX.SpatialControls
         }
         public void ZoomInBy(double factor)
         {
-            // The factor is inverted before the same formula is applied. Example: factor 2 gives
-            // half-size size*1.5/2, so width 100 becomes 75. A factor of 0 divides by zero.
-            factor = 1.0 / factor;
+            // The factor is converted so the same formula divides the size by (1+factor). Example:
+            // factor 1 gives half-size size*0.5/2, so width 100 becomes 50. A factor of -1 divides by zero.
+            factor = 1.0 / (1.0 + factor) - 1.0;
             if (!_targetWorldExtent.IsNull())
             {
                 INumber deltaX = _targetWorldExtent.Width * (1.0 + factor) / 2.0;
@@ -260,13 +259,13 @@ namespace RallaRia.VALVIDEX.SpatialControls
                 (int)(-((Y.TargetValue - _yCenterWorld) * _scale)) + _centerScreen.Y);
         }
         /// <summary>
-        /// The rectangle's top edge is computed from South, so for a positive scale its Y is the
-        /// bottom edge and the height runs further down the screen.
+        /// The rectangle's top edge is computed from North, so for a positive scale its Y is the
+        /// top edge and the height runs down the screen.
         /// </summary>
         public Rectangle WorldToScreen(ISpatialExtent extentWorld)
         {
             INumber Height = extentWorld.Height;
-            INumber YDown = extentWorld.South;
+            INumber YDown = extentWorld.North;
             INumber Width=extentWorld.Width;
             INumber XRight = extentWorld.West;
             Height.TargetUnitOfMeasure = _projectionView.UomProjection;

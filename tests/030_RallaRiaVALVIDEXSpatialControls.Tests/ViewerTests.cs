@@ -61,15 +61,15 @@ public class ViewerTests
         Assert.Equal(110, t.TargetWorldExtent.Width.SourceValue, 6);
         Assert.Equal(50, (t.TargetWorldExtent.East.SourceValue + t.TargetWorldExtent.West.SourceValue) / 2, 6);
         t.ZoomInBy(2);
-        Assert.Equal(110 * 1.5, t.TargetWorldExtent.Width.SourceValue, 6); // ZoomInBy(2) uses half-size 0.75 x width
+        Assert.Equal(110 / 3.0, t.TargetWorldExtent.Width.SourceValue, 6); // ZoomInBy(2) divides the width by 3
         t.PanUpBy(0.5);
-        Assert.Equal(50 + 165 / 2.0, (t.TargetWorldExtent.North.SourceValue + t.TargetWorldExtent.South.SourceValue) / 2, 6);
+        Assert.Equal(50 + 110 / 3.0 / 2, (t.TargetWorldExtent.North.SourceValue + t.TargetWorldExtent.South.SourceValue) / 2, 6);
         double east = t.ViewableWorldExtent.East.SourceValue;
         t.PanRightBy(0.25);
-        Assert.Equal(east + 165 * 0.25, t.ViewableWorldExtent.East.SourceValue, 6);
+        Assert.Equal(east + 110 / 3.0 * 0.25, t.ViewableWorldExtent.East.SourceValue, 6);
         MapTransform c = t.Clone();
         c.PanRightBy(1);
-        Assert.Equal(east + 165 * 0.25, t.ViewableWorldExtent.East.SourceValue, 6);
+        Assert.Equal(east + 110 / 3.0 * 0.25, t.ViewableWorldExtent.East.SourceValue, 6);
     }
 
     [Fact]
