@@ -260,7 +260,7 @@ namespace RallaRia.VALVIDEX.SpatialControls
 		}
 
 		/// <summary>
-		/// Set by the owning control; Render reads its ProjectionView without a null check.
+		/// Set by the owning control; Render uses it without a null check.
 		/// </summary>
 		internal SpatialLayerViewerControl Parent
 		{
@@ -307,10 +307,12 @@ namespace RallaRia.VALVIDEX.SpatialControls
 						// Centre of the visible extent, e.g. East 200 and West 100 give an easting
 						// of 150.
 						BaseNumber centerEasting = BaseNumber.Divide(NorvaZo.Add(worldExtent.East, worldExtent.West), 2.0);
-						centerEasting.TargetUnitOfMeasure = this._spatialLayerViewControl.ProjectionView.UomProjection;
+						if (this._spatialLayerViewControl.ProjectionView != null)
+							centerEasting.TargetUnitOfMeasure = this._spatialLayerViewControl.ProjectionView.UomProjection;
 
 						BaseNumber centerNorthing = BaseNumber.Divide(NorvaZo.Add(worldExtent.North, worldExtent.South), 2.0);
-						centerNorthing.TargetUnitOfMeasure = this._spatialLayerViewControl.ProjectionView.UomProjection;
+						if (this._spatialLayerViewControl.ProjectionView != null)
+							centerNorthing.TargetUnitOfMeasure = this._spatialLayerViewControl.ProjectionView.UomProjection;
 
 						if (this._spatialLayer is ISpatialShapeLayer)
 						{
