@@ -184,6 +184,8 @@ namespace RallaRia.VALVIDEX.SpatialControls
             // A resize replaces both bitmaps and forces a full redraw of the cached view.
             if ((_bitmapCachedView.Width != clientRectangle.Width) || (_bitmapCachedView.Height != clientRectangle.Height))
             {
+                _bitmapCachedView.Dispose();
+                _bitmapDoubleBuffer.Dispose();
                 _bitmapCachedView = new Bitmap(clientRectangle.Width, clientRectangle.Height, ScreenBufferPixelFormat);
                 _bitmapDoubleBuffer = new Bitmap(clientRectangle.Width, clientRectangle.Height, ScreenBufferPixelFormat);
                 _viewDirty = true;
