@@ -587,7 +587,7 @@ namespace JD_UI
             // 
             this.AutoScaleDimensions = new System.Drawing.SizeF(8F, 17F);
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
-            this.CancelButton = this.btnImport;
+            this.CancelButton = this.btnStop;
             this.ClientSize = new System.Drawing.Size(823, 753);
             this.Controls.Add(this.gb0);
             this.Controls.Add(this.ckbTotal);
