@@ -210,11 +210,11 @@ public class CNH_EXPORT {
 
                 // Field-type boundaries and headlands go to the field boundary. Obstacle-type ones
                 // are handled separately further down.
-                BField = f.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.Field)?.ToList();                
+                BField = f.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.Field)?.ToList() ?? new List<Boundary>();                
                 if (BField.Count > 0) //exportando campo
                 {
                     exportBfield = true;
-                    HField = f.Headlands?.Where(x => x.Type == Boundary.BoundaryType.Field)?.ToList();
+                    HField = f.Headlands?.Where(x => x.Type == Boundary.BoundaryType.Field)?.ToList() ?? new List<Headland>();
                     if (HField.Count > 0) {
                         exportHfield = true;
                     }
@@ -226,11 +226,11 @@ public class CNH_EXPORT {
                     }
                 }
 
-                ObsBField = f.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.Obstacle)?.ToList();
+                ObsBField = f.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.Obstacle)?.ToList() ?? new List<Boundary>();
                 
                 if (ObsBField.Count > 0 ) { //exportando bOcstaculo
                     exportBObstacle = true;
-                    ObsHField = f.Headlands?.Where(x=>x.Type == Boundary.BoundaryType.Obstacle)?.ToList();
+                    ObsHField = f.Headlands?.Where(x=>x.Type == Boundary.BoundaryType.Obstacle)?.ToList() ?? new List<Headland>();
                     if (ObsHField.Count > 0) {
                         exportHObstacle = true;
                     }
@@ -1010,7 +1010,7 @@ public class CNH_EXPORT {
                 }
 
                 //field-boundary
-                if (matchField == null || (matchField.Boundaries.Count == 0 && matchField.Headlands.Count == 0)) {
+                if (matchField == null || ((matchField.Boundaries?.Count ?? 0) == 0 && (matchField.Headlands?.Count ?? 0) == 0)) {
                     for (int blCount = 0; blCount < (field.Boundary?.BoundaryPolygonCollection.Count ?? 0); blCount++) {
                         var B = field.Boundary.BoundaryPolygonCollection.Entry(blCount);
 
@@ -1028,7 +1028,7 @@ public class CNH_EXPORT {
                     }
                 }
                 //field-guidance
-                if (matchField == null || (matchField.ABCurves.Count == 0 && matchField.ABLines.Count == 0 && matchField.Adaptives.Count == 0)) {
+                if (matchField == null || ((matchField.ABCurves?.Count ?? 0) == 0 && (matchField.ABLines?.Count ?? 0) == 0 && (matchField.Adaptives?.Count ?? 0) == 0)) {
                     for (int gCount = 0; gCount < field.GuidanceCollection.Count; gCount++)
                     {
                         var gui = field.GuidanceCollection.Entry(gCount);
