@@ -59,39 +59,39 @@ namespace Teltano.FieldData
                     {
                         Field objField = group.ElementAt(i);
 
-                        // Each pass clears the list before adding, so after the loop each list
-                        // holds only the last entry's items, not a union of all entries.
-                        if (objNewField.ABCurves.Count > 0)
+                        // Lists are cleared only on the first pass, so after the loop each list
+                        // holds a union of all entries' items.
+                        if (i == 0 && objNewField.ABCurves.Count > 0)
                         {
                             objNewField.ABCurves.Clear();
                         }
                         objNewField.ABCurves.AddRange(objField.ABCurves);
 
-                        if (objNewField.ABLines.Count > 0)
+                        if (i == 0 && objNewField.ABLines.Count > 0)
                         {
                             objNewField.ABLines.Clear();
                         }
                         objNewField.ABLines.AddRange(objField.ABLines);
 
-                        if (objNewField.Adaptives.Count > 0)
+                        if (i == 0 && objNewField.Adaptives.Count > 0)
                         {
                             objNewField.Adaptives.Clear();
                         }
                         objNewField.Adaptives.AddRange(objField.Adaptives);
 
-                        if (objNewField.Flags.Count > 0)
+                        if (i == 0 && objNewField.Flags.Count > 0)
                         {
                             objNewField.Flags.Clear();
                         }
                         objNewField.Flags.AddRange(objField.Flags);
 
-                        if (objNewField.Boundaries.Count > 0)
+                        if (i == 0 && objNewField.Boundaries.Count > 0)
                         {
                             objNewField.Boundaries.Clear();
                         }
                         objNewField.Boundaries.AddRange(objField.Boundaries);
 
-                        if (objNewField.Headlands.Count > 0)
+                        if (i == 0 && objNewField.Headlands.Count > 0)
                         {
                             objNewField.Headlands.Clear();
                         }
