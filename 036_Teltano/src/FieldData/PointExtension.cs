@@ -461,7 +461,7 @@ namespace Teltano.FieldData
                 }
                 else
                 {
-                    P2 = COORDS[i].ToUtm();
+                    P2 = COORDS[i].ToUtm(DoubleZones);
                     if (!LastPoint)
                         vLL = COORDS[i + 1].ToUtm(DoubleZones);
                     else
@@ -904,6 +904,7 @@ namespace Teltano.FieldData
                 List<List<double>> vPointDistGroup = new List<List<double>>();
 
                 double cobertAcc = 0;
+                int rendered = 0;
 
                 for (int i = 0; i < LPoints.Count; i++)
                 {
@@ -1037,6 +1038,8 @@ namespace Teltano.FieldData
                             else
                                 angNext = TeltanoMath.deg2rad(TempS);
 
+                            width = LWidth[rendered + q];
+
                             if (pEsq1 == null)
                                 pEsq1 = CalculateCoordinate(refAngF + System.Math.PI, QTempDist / 2, QTempPt);
                             else
@@ -1065,6 +1068,7 @@ namespace Teltano.FieldData
                                 coverage.Add(new List<Point>() { pDir1, pDir2, p1, p2 });
 
                         }
+                        rendered += vTempPts.Count;
                         if (aberturaDist)
                         {
                             pDir2 = null;
