@@ -29,7 +29,7 @@ namespace Teltano.Utils
                     // When a prefix is stripped, matching below also counts other columns carrying
                     // either prefix. For example, "vrYield" and "dtYield" both become "Yield" and
                     // then collide.
-                    if (str.StartsWith("vr", comparison) | str.StartsWith("dt", comparison))
+                    if (str.Length > 2 && (str.StartsWith("vr", comparison) | str.StartsWith("dt", comparison)))
                     {
                         str = (str.Substring(2));
                         flag2 = true;
@@ -91,7 +91,7 @@ namespace Teltano.Utils
                 if (str.Replace(" ", "").Length > 0)
                 {
                     bool flag2 = false;
-                    if (str.StartsWith("vr", comparison) | str.StartsWith("dt", comparison))
+                    if (str.Length > 2 && (str.StartsWith("vr", comparison) | str.StartsWith("dt", comparison)))
                     {
                         str = (str.Substring(2));
                         flag2 = true;
