@@ -189,9 +189,8 @@ namespace Teltano.GeoAPI
         return result;
       }
 
-      // Proj4Str is not passed on here, so this overload always builds the source system from
-      // CSIn.
-      List<List<double>> resList = Reproject ( new List<List<double>> { Coord }, CSIn, CSOut );
+      // Proj4Str is passed on, so when given it replaces CSIn as the source system.
+      List<List<double>> resList = Reproject ( new List<List<double>> { Coord }, CSIn, CSOut, Proj4Str );
 
       result = resList [ 0 ];
 
