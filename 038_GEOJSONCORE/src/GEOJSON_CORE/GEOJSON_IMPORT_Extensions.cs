@@ -271,16 +271,15 @@ namespace GEOJSON_CORE
         }
 
         /// <summary>
-        /// Groups features by their GeoJSON geometry type, so a mixed collection gives one set per
+        /// Groups features by their mapped geometry type, so a mixed collection gives one set per
         /// type in order of first appearance.
         /// </summary>
         public static List<Featureset> ToFeatureset(this GeoJSON.Net.Feature.FeatureCollection ft_col)
         {
             List<Featureset> lstFeatures = new List<Featureset>();
 
-            // Polygon and MultiPolygon become separate groups even though both map to
-            // MultiPolygon.
-            var group_of_features = ft_col.Features.GroupBy(x => x.Geometry.Type).ToList();
+            // Polygon and MultiPolygon share one group because both map to MultiPolygon.
+            var group_of_features = ft_col.Features.GroupBy(x => x.Geometry.Type.GetGeoType()).ToList();
 
             foreach (var featureGroup in group_of_features)
             {
