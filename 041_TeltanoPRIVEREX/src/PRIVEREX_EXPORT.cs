@@ -97,26 +97,25 @@ namespace Teltano.PRIVEREX
 
                 var LbndExternal = new List<Boundary>();
 
-                // If Boundaries is null, this gives null and the Count on the next line throws,
-                // which the outer catch turns into a false result.
-                LbndExternal = cField.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.External)?.ToList();
+                // If Boundaries is null, an empty list is used instead.
+                LbndExternal = cField.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.External)?.ToList() ?? new List<Boundary>();
 
                 if (LbndExternal.Count > 0)
                 {
                     isExternalBoundaryValid = true;
                     var LHLExternal = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.External)?.ToList();
-                    var c = LHLExternal.Count;
+                    var c = LHLExternal?.Count;
                 }
 
                 var LbndInterno = new List<Boundary>();
 
-                LbndInterno = cField.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.Internal)?.ToList();
+                LbndInterno = cField.Boundaries?.Where(x => x.Type == Boundary.BoundaryType.Internal)?.ToList() ?? new List<Boundary>();
 
                 if (LbndInterno.Count > 0)
                 {
                     isInternalBoundaryValid = true;
                     var LHLInterno = cField.Headlands?.Where(x => x.Type == Boundary.BoundaryType.Internal)?.ToList();
-                    var c = LHLInterno.Count;
+                    var c = LHLInterno?.Count;
                 }
 
                 // AB lines and AB curves share one method so their name list can be reset
