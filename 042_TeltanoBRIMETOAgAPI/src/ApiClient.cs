@@ -154,7 +154,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.Organization>> GetAllOrganizations()
         {
-            // Every call except GetLandmark checks the token before the request is built.
+            // Every call checks the token before the request is built.
             ApiCredentials.CheckToken();
 
             // The value "0" is only a first-page marker. While the bookmark equals it, the request
@@ -194,6 +194,10 @@ namespace Teltano.BRIMETO.AgAPI
                         // A null or empty token from the server ends the loop. Pages are added in
                         // the order they arrive, so the list keeps the server's page order.
                         bookmark = data?.Bookmark?.Token;
+                    }
+                    else
+                    {
+                        bookmark = null;
                     }
                 }
             }
@@ -255,6 +259,10 @@ namespace Teltano.BRIMETO.AgAPI
 
                         bookmark = data?.Bookmark?.Token;
                     }
+                    else
+                    {
+                        bookmark = null;
+                    }
                 }
             }
             catch (Exception err)
@@ -315,6 +323,10 @@ namespace Teltano.BRIMETO.AgAPI
 
                         bookmark = data?.Bookmark?.Token;
                     }
+                    else
+                    {
+                        bookmark = null;
+                    }
                 }
             }
             catch (Exception err)
@@ -374,6 +386,10 @@ namespace Teltano.BRIMETO.AgAPI
                         }
 
                         bookmark = data?.Bookmark?.Token;
+                    }
+                    else
+                    {
+                        bookmark = null;
                     }
                 }
             }
@@ -438,6 +454,10 @@ namespace Teltano.BRIMETO.AgAPI
                         }
 
                         bookmark = data?.Bookmark?.Token;
+                    }
+                    else
+                    {
+                        bookmark = null;
                     }
                 }
             }
@@ -547,6 +567,10 @@ namespace Teltano.BRIMETO.AgAPI
 
                         bookmark = data?.Bookmark?.Token;
                     }
+                    else
+                    {
+                        bookmark = null;
+                    }
                 }
             }
             catch (Exception err)
@@ -652,6 +676,10 @@ namespace Teltano.BRIMETO.AgAPI
 
                         bookmark = data?.Bookmark?.Token;
                     }
+                    else
+                    {
+                        bookmark = null;
+                    }
                 }
             }
             catch (Exception err)
@@ -676,6 +704,8 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Landmark> GetLandmark(string orgId, string objId)
         {
+            ApiCredentials.CheckToken();
+
             // An empty response returns a new, empty Landmark rather than null.
             Models.Landmark ret = new Models.Landmark();
 
@@ -743,6 +773,10 @@ namespace Teltano.BRIMETO.AgAPI
 
                         bookmark = data?.Bookmark?.Token;
                     }
+                    else
+                    {
+                        bookmark = null;
+                    }
                 }
             }
             catch (Exception err)
@@ -804,6 +838,10 @@ namespace Teltano.BRIMETO.AgAPI
                         }
 
                         bookmark = data?.Bookmark?.Token;
+                    }
+                    else
+                    {
+                        bookmark = null;
                     }
                 }
             }
@@ -1008,6 +1046,10 @@ namespace Teltano.BRIMETO.AgAPI
 
                         bookmark = data?.Bookmark?.Token;
                     }
+                    else
+                    {
+                        bookmark = null;
+                    }
                 }
             }
             catch (Exception err)
@@ -1067,6 +1109,10 @@ namespace Teltano.BRIMETO.AgAPI
                         }
 
                         bookmark = data?.Bookmark?.Token;
+                    }
+                    else
+                    {
+                        bookmark = null;
                     }
                 }
             }
@@ -1235,10 +1281,12 @@ namespace Teltano.BRIMETO.AgAPI
                     try
                     {
                         var response = client.SendAsync(request).Result;
+                        response.EnsureSuccessStatusCode();
                     }
                     catch (HttpRequestException ex)
                     {
                         ex.ToString();
+                        throw;
                     }
                 }
             }
@@ -1723,6 +1771,9 @@ namespace Teltano.BRIMETO.AgAPI
                 request.AddJsonBody(gtd);
 
                 var response = client.ExecutePutAsync(request).Result;
+
+                if (!response.IsSuccessful)
+                    throw new HttpRequestException("Guidance line update failed with status " + response.StatusCode + ".");
             }
             catch (Exception err)
             {
