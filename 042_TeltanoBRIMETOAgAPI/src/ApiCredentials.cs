@@ -107,6 +107,7 @@ namespace Teltano.BRIMETO.AgAPI
                     {
                         token = await apiClientAuth.TokenGenerate(codigo);
                         update = true;
+                        if (apiClient?.client != null) apiClient.client.Authenticator = null;
                     }
 
                 }
@@ -180,7 +181,7 @@ namespace Teltano.BRIMETO.AgAPI
 
                 // An existing authenticator is kept. AutenticaAsync clears it after a refresh so
                 // the new token is picked up here.
-                if (apiClient.client.Authenticator == null)
+                if (apiClient.client.Authenticator == null && !string.IsNullOrEmpty(_apiCredentials?.AccessToken))
                 {
                     apiClient.client.Authenticator = new JwtAuthenticator(_apiCredentials.AccessToken);
                 }
