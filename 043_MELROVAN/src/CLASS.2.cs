@@ -111,11 +111,11 @@ namespace MELROVAN
                                         {
                                             // Repeated vertices are dropped, so each point appears
                                             // once in the polygon given to the crossing selection.
-                                            // Each vertex goes through the current UCS matrix
-                                            // before being compared and added.
-                                            if (!Cs_Points.Contains(acEntPoly.GetPoint3dAt(j).TransformBy(ed.CurrentUserCoordinateSystem)))
+                                            // Each vertex is converted from world to current UCS
+                                            // coordinates before being compared and added.
+                                            if (!Cs_Points.Contains(acEntPoly.GetPoint3dAt(j).TransformBy(ed.CurrentUserCoordinateSystem.Inverse())))
                                             {
-                                                Cs_Points.Add(acEntPoly.GetPoint3dAt(j).TransformBy(ed.CurrentUserCoordinateSystem));
+                                                Cs_Points.Add(acEntPoly.GetPoint3dAt(j).TransformBy(ed.CurrentUserCoordinateSystem.Inverse()));
                                             }
                                         }
 
