@@ -108,7 +108,7 @@ namespace MELROVAN
                                             var gleb = cbGLE.Text.Trim();
                                             var tipo = "";
 
-                                            rbg = p.GetXDataForApplication("AGKEXPORT");
+                                            rbg = p.GetXDataForApplication("AGKEXPORT") ?? new ResultBuffer();
                                             var rbx = rbg.GetEnumerator();
                                             while (rbx.MoveNext())
                                             {
@@ -194,8 +194,9 @@ namespace MELROVAN
                                 
                                 tr.Commit();
                             }
-                            catch
+                            catch (System.Exception ex)
                             {
+                                MessageBox.Show(ex.Message);
                                 // Any failure rolls back every polyline in the selection. The list
                                 // view columns were already updated before the transaction, so the
                                 // list can show values the drawing does not hold.
