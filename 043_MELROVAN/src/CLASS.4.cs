@@ -71,7 +71,7 @@ namespace MELROVAN
 													// whole run.
 													dados = (tv.Value.ToString()).Split('#');
 													string label2 = dados[0] + " | " + dados[1] + " | " + dados[2];
-													string layername = dados[0] + " | " + dados[1] + " | " + dados[2];
+													string layername = dados[0] + " - " + dados[1] + " - " + dados[2];
 													if (createlayer)
 													{
 														// Layers are made white, but each entity gets its
