@@ -395,6 +395,10 @@ namespace MELROVAN
                                 }
 
                                 int coll_count = 0;
+                                if (collections.Count > grupos.Count)
+                                {
+                                    throw new Autodesk.AutoCAD.Runtime.Exception(Autodesk.AutoCAD.Runtime.ErrorStatus.OutOfRange);
+                                }
                                 // The n-th collection takes the n-th free row's index and colour,
                                 // so there must be at least as many free rows as collections.
                                 foreach (ObjectIdCollection idColl in collections)
