@@ -244,6 +244,7 @@ namespace MELROVAN
                                                         vLAYER = NOME; break;
 
                                                 }
+                                                if (vLAYER == "") { continue; }
                                                 // Values are upper-cased first, so "soja" and "SOJA"
                                                 // end up on the same layer.
                                                 PARALELISMO.Cria_Layer(vLAYER, System.Drawing.Color.LightGray);
@@ -421,7 +422,7 @@ namespace MELROVAN
                                 string LAY = acPoly.Layer;
                                 //LISTA TODOS OS VERTICES
                                 for (int j = 0; j < acPoly.NumberOfVertices; j++) { LISTPTSE.Add(new Point2d(acPoly.GetPoint2dAt(j).X, acPoly.GetPoint2dAt(j).Y)); }
-                                // LISTPTSE is only used below to pad a one-point piece.
+                                // LISTPTSE holds the points to divide, repeating the first at the end when closed.
                                 if (acPoly.Closed) { LISTPTSE.Add(LISTPTSE[0]); }
 
                                 //BUSCA INFORMAÇÕES EXPORTAÇÃO
@@ -455,13 +456,13 @@ namespace MELROVAN
                                 // follows. A MAXPT of 0 or less never matches, leaving one piece
                                 // with all the vertices.
                                 int MPT = 0;
-                                for (int j = 0; j < acPoly.NumberOfVertices; j++) {
+                                for (int j = 0; j < LISTPTSE.Count; j++) {
                                     if (MPT == MAXPT) {
                                         MPT = 1;
                                         LISTPTS.Add(POINTS);
                                         POINTS = new List<Point2d> { POINTS.Last() };
                                     }
-                                    POINTS.Add(acPoly.GetPoint2dAt(j));
+                                    POINTS.Add(LISTPTSE[j]);
                                     MPT += 1;
                                 }
 
