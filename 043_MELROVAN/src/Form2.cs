@@ -422,6 +422,7 @@ namespace MELROVAN
                 }
                 catch
                 {
+                    rr = 0;
                 }
             }
             return rr;
@@ -574,7 +575,7 @@ namespace MELROVAN
                                             }
                                         }
                                     }
-                                    if (pts2.Count > 1)
+                                    if (pts2.Count > 0)
                                     {
                                         // The loop adds only the earlier point of each pair, so
                                         // the final point is appended here.
@@ -1122,11 +1123,11 @@ namespace MELROVAN
                                                 {
                                                     contam[ina] = contam[ina] + area;
                                                 }
+                                            }
 
-                                                if (ina == faixa.Count() - 1 && porcSl > Convert.ToDouble(faixa[ina]))
-                                                {
-                                                    contam[ina + 1] = contam[ina + 1] + area;
-                                                }
+                                            if (ina == faixa.Count() - 1 && porcSl > Convert.ToDouble(faixa[ina]))
+                                            {
+                                                contam[ina + 1] = contam[ina + 1] + area;
                                             }
                                         }
                                     }
@@ -1369,7 +1370,7 @@ namespace MELROVAN
                 // between the two runs.
                 RESd.AddRange(RES_SLO[i]);
                 if (RES_OTI[i][1] > maxheT) { maxheT = RES_OTI[i][1]; vMAXLEN = maxheT; msmoToS = i; }
-                if (RES_OTI[i][1] < mheT) { mheT = RES_OTI[i][1]; vMINLEN = mheT; msmoToS = i; }
+                if (RES_OTI[i][1] < mheT) { mheT = RES_OTI[i][1]; vMINLEN = mheT; }
                 // This tracks the longest mean line length.
                 if (RES_OTI[i][2] > msmoT) { msmoT = RES_OTI[i][2]; wmheT = i; }
                 // This tracks the fewest lines.

@@ -117,7 +117,7 @@ namespace MELROVAN.Tests
             Acad.Run(dir, d, "k116", "phNSJC\n" + string.Join(" ", hs) + "\n1.5\n2D\n");
             var pls = Acad.All<Polyline>(Acad.Load(dir));
             Assert.Equal(2, pls.Length);
-            // a run is drawn once a gap ends it or, for the last run, when it has three points or more
+            // a run is drawn once a gap ends it, and the last run at the end
             Assert.Equal(new[] { 3, 3 }, pls.Select(p => p.NumberOfVertices).OrderBy(n => n).ToArray());
             Acad.Run(dir, d, "k116", "phNSJC\n" + string.Join(" ", hs) + "\n1.5\n3D\n");
             Assert.Equal(2, Acad.All<Polyline3d>(Acad.Load(dir)).Length);

@@ -76,7 +76,8 @@ namespace MELROVAN.Tests
             Tin(db);
             var outline = Acad.Add(db, Acad.Poly(true, "0", 10, 10, 90, 10, 90, 90, 10, 90)).Handle.ToString();
             var d = Acad.Save(db, dir);
-            var output = Acad.Run(dir, d, "k0771", "phNSJC\n" + outline + "\n", "form2");
+            // the PARTIAL surface takes the TERRENO style, which AGKALTDV makes
+            var output = Acad.Run(dir, d, "AGKALTDV k0771", "1\nphNSJC\n" + outline + "\n", "form2");
             Assert.Contains("DIALOG Form2 (modal)", output);
             Assert.Contains("ROWS 4", output);
             var back = Acad.Load(dir);
