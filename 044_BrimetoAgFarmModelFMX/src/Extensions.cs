@@ -207,7 +207,7 @@ namespace Brimeto.Ag.FarmModel.FMX
         /// </summary>
         public static string ToFmxFormat(this DateTime date)
         {
-            return $"{(date.Hour % 12)}:{date.ToString("mm:sstt", CultureInfo.InvariantCulture)}";
+            return date.ToString("h:mm:sstt", CultureInfo.InvariantCulture);
         }
     }
 }
