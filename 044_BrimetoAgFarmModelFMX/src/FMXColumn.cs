@@ -50,6 +50,7 @@ namespace Brimeto.Ag.FarmModel.FMX
 
             this.units = units;
             this.ConversionFactor = conversionFactor;
+            this.BlankValues = (ISet<double>) new HashSet<double>();
            
             this.CoverageSHPs = (ISet<int>) new HashSet<int>();
         }
