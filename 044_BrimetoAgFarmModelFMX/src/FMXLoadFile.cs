@@ -75,6 +75,7 @@ namespace Brimeto.Ag.FarmModel.FMX
                     calfile.RecordedAverageYield     = GetChildValueAsDouble(root, "recorded_average_yield");
                     calfile.RecordedGrainDensity     = GetChildValueAsDouble(root, "recorded_grain_density");
                     calfile.RecordedHarvestingTime   = GetChildValueAsDouble(root, "recorded_harvesting_time");
+                    calfile.RecordedFlow             = GetChildValueAsDouble(root, "recorded_flow");
                     calfile.RecordedFlowDeviation    = GetChildValueAsDouble(root, "recorded_flow_deviation");
                     calfile.RecordedVolume           = GetChildValueAsDouble(root, "recorded_volume");
                     calfile.RecordedRawMoisture      = GetChildValueAsDouble(root, "recorded_raw_moisture");
