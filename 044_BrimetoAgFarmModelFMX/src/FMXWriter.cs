@@ -189,7 +189,7 @@ namespace Brimeto.Ag.FarmModel.FMX
 					{
 						var name = group.First().Name;
 						var taskType = group.First().Type;
-						var taskFolder = Path.Combine(folderPath, name);
+						var taskFolder = Path.Combine(folderPath, RemoveIllegalCharacters(name));
 						
 						if (!Directory.Exists(taskFolder))
 						{
@@ -716,8 +716,8 @@ namespace Brimeto.Ag.FarmModel.FMX
 
 			using (var builder = new ShapeFileBuilder(Path.Combine(path, "AreaFeature.shp"), CreateAfeatureCols(), ShapeType.Polygon))
 			{
-				// Multi-polygons pass this filter, but ExportAreaFeature casts the geometry to
-				// Polygon.
+				// Multi-polygons pass this filter; ExportAreaFeature writes 0 area and perimeter
+				// for them.
 				foreach (var areaFeature in landmarks.Where( landmark => landmark.Geometry is Polygon || landmark.Geometry is MultiPolygon ) )
                 {
 					ExportAreaFeature( areaFeature, builder );
@@ -726,7 +726,7 @@ namespace Brimeto.Ag.FarmModel.FMX
 
 			using (var builder = new ShapeFileBuilder(Path.Combine(path, "LineFeature.shp"), CreateLfeatureCols(), ShapeType.PolyLine))
 			{
-				// Multi-lines pass this filter, but ExportLineFeature casts the geometry to Line.
+				// Multi-lines pass this filter; ExportLineFeature writes 0 length for them.
 				foreach (var lineFeature in landmarks.Where( landmark => landmark.Geometry is Line || landmark.Geometry is MultiLine ) )
                 {
 					ExportLineFeature( lineFeature, builder );
@@ -744,12 +744,12 @@ namespace Brimeto.Ag.FarmModel.FMX
 
 		private void ExportLineFeature(Landmark lineFeature, ShapeFileBuilder shpbuilder)
 		{
-			var geometry = (Line)lineFeature.Geometry;
+			var geometry = lineFeature.Geometry as Line;
 			
-			var firstpoint = geometry.FirstOrDefault();
-			var lastpoint = geometry.LastOrDefault();
+			var firstpoint = geometry?.FirstOrDefault();
+			var lastpoint = geometry?.LastOrDefault();
 			// Length is the straight distance between the first and last points, not the sum along
-			// the line; an empty line keeps 0.
+			// the line; an empty line or a multi-line keeps 0.
 			double distanceInMeters = 0;
 			if (firstpoint != null && lastpoint != null)
 			{
@@ -826,8 +826,8 @@ namespace Brimeto.Ag.FarmModel.FMX
 					{ "Time", (areaFeature.UpdatedUTC ?? DateTime.UtcNow).TimeOfDay },
 					{ "Name", areaFeature.Name },
 					{ "Id", GetAreaFeatureId(areaFeature.Type) },
-					{ "Area", ((Polygon)areaFeature.Geometry).GetArea() },
-					{ "Perimeter", ((Polygon)areaFeature.Geometry).GetPerimeter() },
+					{ "Area", (areaFeature.Geometry as Polygon)?.GetArea() ?? 0.0 },
+					{ "Perimeter", (areaFeature.Geometry as Polygon)?.GetPerimeter() ?? 0.0 },
 					{ "SwathsIn", 0 },
 					{ "Dist1", 0.0 },
 					{ "Dist2", 0.0 }
