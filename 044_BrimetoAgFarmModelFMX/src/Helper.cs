@@ -101,7 +101,7 @@ namespace Brimeto.Ag.FarmModel.FMX
             if (!File.Exists (filepath))
                 return;
 
-            using (FileStream fs = File.Open (filepath, FileMode.Open))
+            using (FileStream fs = File.Open (filepath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             {
                 byte[] value = new byte[fs.Length];
                 fs.Read (value, 0, value.Length);
