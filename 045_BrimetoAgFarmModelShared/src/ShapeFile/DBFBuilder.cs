@@ -38,7 +38,7 @@ namespace Brimeto.Ag.FarmModel.Shared.ShapeFile
                 switch (col.Type)
                 {
                     case DBaseType.Numeric:
-                        length += 15;
+                        length += col.Length;
                         break;
                     case DBaseType.Logical:
                         length += 1;
