@@ -45,7 +45,7 @@ namespace Brimeto.Ag.FarmModel.Shared.ShapeFile
         /// </summary>
         public void Close()
         {
-            if(_ownsStream)
+            if(_ownsStream && _stream != null)
                 _stream.Close();
 
             _stream = null;
