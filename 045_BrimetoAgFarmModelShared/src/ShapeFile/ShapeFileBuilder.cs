@@ -186,8 +186,15 @@ namespace Brimeto.Ag.FarmModel.Shared.ShapeFile
             _shapeFile.Write(point.Longitude);
             _shapeFile.Write(point.Latitude);
 
+            _hdrMinX = Math.Min(point.Longitude, _hdrMinX);
+            _hdrMinY = Math.Min(point.Latitude, _hdrMinY);
+            _hdrMaxX = Math.Max(point.Longitude, _hdrMaxX);
+            _hdrMaxY = Math.Max(point.Latitude, _hdrMaxY);
+
             if (IsShapeZ)
             {
+                _hdrMinZ = Math.Min(_hdrMinZ, point.Altitude.GetValueOrDefault());
+                _hdrMaxZ = Math.Max(_hdrMaxZ, point.Altitude.GetValueOrDefault());
                 _shapeFile.Write(point.Altitude.GetValueOrDefault());
             }
 
