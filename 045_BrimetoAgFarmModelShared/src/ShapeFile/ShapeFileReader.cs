@@ -16,7 +16,7 @@ namespace Brimeto.Ag.FarmModel.Shared.ShapeFile
 
             try
             {
-                shpStream = new FileStream(shpPath, FileMode.Open);
+                shpStream = new FileStream(shpPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
 
                 var dbfPath = Path.ChangeExtension(shpPath, ".dbf");
                 dbfReader = new DBaseReader(dbfPath);
@@ -42,9 +42,10 @@ namespace Brimeto.Ag.FarmModel.Shared.ShapeFile
         /// </summary>
         public IGeometry Read()
         {
-            // The 8-byte record header of number and length is skipped; records are read one after
-            // another, not through the shx.
-            if (ReadBytes(8) == null)
+            // The record number in the 8-byte header is skipped and the length is used only to pass
+            // over types not handled; records are read one after another, not through the shx.
+            var recordHeader = ReadBytes(8);
+            if (recordHeader == null)
                 return null;
 
             if (!dbfReader.Read())
@@ -67,6 +68,10 @@ namespace Brimeto.Ag.FarmModel.Shared.ShapeFile
                 case ShapeType.MultiPointZ: return ReadMultiPoint(CoordinateType.XYZM);
             }
 
+            // pass over the rest of the record content, the length being in 16-bit words
+            var remaining = ToBigInt32(recordHeader, 4) * 2 - 4;
+            CheckCount(remaining, 1);
+            ReadBytes(remaining);
             return null;
         }
 
