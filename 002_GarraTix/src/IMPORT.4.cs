@@ -307,12 +307,20 @@ namespace GarraTix {
                                         try {
                                             if (!Directory.Exists(_outDir)) { Directory.CreateDirectory(_outDir); }
                                             // 4326 is the EPSG code for WGS 84 longitude and
-                                            // latitude. Save errors are swallowed, and
-                                            // _convertSucess records only that at least one file
-                                            // was written.
+                                            // latitude. A save error marks the item red and is
+                                            // shown, and _convertSucess records only that at least
+                                            // one file was written.
                                             Writer.SaveAsSHP(result, _outName, 4326);
                                             if (!_convertSucess) { _convertSucess = true; }
-                                        } catch (Exception e) { e.ToString(); }
+                                        } catch (Exception e) {
+                                            tree.Invoke(new Action(() => {
+                                                nodeItem.ForeColor = System.Drawing.Color.Red;
+                                                tree.Update();
+                                            }));
+                                            lbStatus.Text = e.Message;
+                                            statusStrip.Update();
+                                            System.Windows.Forms.MessageBox.Show(e.Message);
+                                        }
                                     }
                                 } else {
                                     _anyEmpty = true;
