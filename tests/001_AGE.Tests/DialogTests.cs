@@ -117,6 +117,41 @@ namespace AGE.Tests
         }
 
         [Fact]
+        public void Legend_ClassesOfDifferentLineCounts_ColourAndImageFitEach()
+        {
+            var dir = Dir();
+            var db = new Database();
+            using (var tr = db.TransactionManager.StartTransaction())
+            {
+                var rat = (RegAppTable)tr.GetObject(db.RegAppTableId, OpenMode.ForWrite);
+                rat.Add(new RegAppTableRecord { Name = "AGKEXPORT" });
+                var ms = (BlockTableRecord)tr.GetObject(((BlockTable)tr.GetObject(db.BlockTableId, OpenMode.ForRead))[BlockTableRecord.ModelSpace], OpenMode.ForWrite);
+                // Class "A" takes one description line, the next class six.
+                foreach (var (type, x) in new[] { ("A", 0), ("B|C|D|E|F|G", 20) })
+                {
+                    var p = new Polyline();
+                    p.AddVertexAt(0, new Point2d(x, 0), 0, 0, 0); p.AddVertexAt(1, new Point2d(x + 10, 0), 0, 0, 0); p.AddVertexAt(2, new Point2d(x + 10, 10), 0, 0, 0);
+                    p.ColorIndex = 5;
+                    ms.AppendEntity(p);
+                    p.XData = new ResultBuffer(new TypedValue(1001, "AGKEXPORT"), new TypedValue(1000, "C#F#T#G#" + type));
+                }
+                tr.Commit();
+            }
+            db.SaveAs(Path.Combine(dir, "d.dwj"), DwgVersion.Current);
+            var output = Run(dir, "d.dwj", "AGELEGENDA", "legenda");
+            Assert.Contains("LEGENDA RETURN=1 classes=2", output);
+            var rows = output.Split('\n').Where(l => l.StartsWith("ROW ")).ToList();
+            // The colour sits on each class's first row only.
+            Assert.Equal(new[] { "A", "B" }, rows.Where(l => l.Contains(" COLOR ")).Select(l => l.Split('|')[1]));
+            // The last line of the second class (drawn at y 390 to 420) is inside the saved image.
+            using (var png = new System.Drawing.Bitmap(Path.Combine(dir, "c:/teltano/agengine/data/legend.png")))
+            {
+                Assert.True(png.Height >= 420, "height " + png.Height);
+                Assert.Contains(Enumerable.Range(200, 100).SelectMany(px => Enumerable.Range(390, 30).Select(py => png.GetPixel(px, py))), c => c.R < 128);
+            }
+        }
+
+        [Fact]
         public void LinkNotice_AGECOPYCLIP_Shows()
         {
             var dir = Dir();

@@ -75,7 +75,8 @@ namespace AGE.Tests
                 case "legenda":
                     var lv = f.Controls.OfType<ListView>().FirstOrDefault() ?? Field<ListView>(f, "lvLegenda");
                     foreach (ListViewItem it in lv.Items)
-                        Console.WriteLine("ROW " + string.Join("|", it.SubItems.Cast<ListViewItem.ListViewSubItem>().Select(s => s.Text)));
+                        Console.WriteLine("ROW " + string.Join("|", it.SubItems.Cast<ListViewItem.ListViewSubItem>().Select(s => s.Text))
+                            + (it.UseItemStyleForSubItems ? "" : " COLOR " + it.SubItems[0].BackColor.ToArgb().ToString("X8")));
                     Click(f, "btnInserir_Click");
                     break;
                 default:
