@@ -64,6 +64,7 @@ namespace GarraTix
 		private List<Field> LFields = new List<Field>();
 		private bool _haveReadContents = false;
 		private int _currentOrgSelected = -2;
+		private bool _showTapDialog = false;
 
 		private bool _mergeISO = true;
 		private string _pathJDSetups = Path.Combine(Utils.basePath, "CONFIG\\RallaRia\\Setups");
@@ -421,8 +422,12 @@ namespace GarraTix
 					case Brands.Name.SELVATRO_TAP:
 						gbSHP.Enabled = false;
 						// Picking this brand opens its own modal form straight away.
-						Teltano.Selvatro.TAP.IMPORT_EXPORT tapForm = new Teltano.Selvatro.TAP.IMPORT_EXPORT();
-						(tapForm as Form).ShowDialog();
+						if (_showTapDialog)
+						{
+							_showTapDialog = false;
+							Teltano.Selvatro.TAP.IMPORT_EXPORT tapForm = new Teltano.Selvatro.TAP.IMPORT_EXPORT();
+							(tapForm as Form).ShowDialog();
+						}
 						break;
 
 					case Brands.Name.BRIMETO:
@@ -488,7 +493,9 @@ namespace GarraTix
 			_selectedBrand = (Brands.Name)checkValue;
 			// -2 marks "no organization chosen yet".
 			_currentOrgSelected = -2;
+			_showTapDialog = true;
 			LiberaControles();
+			_showTapDialog = false;
 
 		}
 
