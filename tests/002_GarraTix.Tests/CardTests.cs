@@ -220,5 +220,31 @@ namespace GarraTix.Tests
             Assert.Equal("Cliente de Operador 2", Att(Assert.Single(ret.Featuresets).Features[0], "CLIENT"));
         }
 
+        [Fact]
+        public void DisplayCardProfileKeepsItsNameOnAnotherCard()
+        {
+            var factory = new PluginFactory(Path.Combine(work, "DLLs", "Plugins"));
+            void Card(string usb, string op)
+            {
+                var model = factory.GetPlugin("ISOv4Plugin").Import(WriteTaskData(Path.Combine(work, "iso-" + usb + op.Last(), "TASKDATA"))).First();
+                model.Catalog.Description = op;
+                model.Catalog.Growers[0].Name = "Cliente de " + op;
+                factory.GetPlugin("GS3_2630").Export(model, Path.Combine(work, usb));
+            }
+            Card("usb", "Operador 1");
+            Card("usb", "Operador 2");
+            var f = Open();
+            ((CheckBox)Get(f, "ckbPerfil")).Checked = true;
+            Choose(f, "RALLARIA", Path.Combine(work, "usb", "GS3_2630"));
+            var perfil = (ComboBox)Get(f, "cbPerfil");
+            perfil.SelectedIndex = 1;
+            Application.DoEvents();
+            string chosen = perfil.Text;
+            // The other card holds only the chosen profile, which the list keeps.
+            Card("usb2", chosen);
+            Choose(f, "RALLARIA", Path.Combine(work, "usb2", "GS3_2630"));
+            Assert.Equal("Cliente de " + chosen, Assert.Single(Tree(f).Nodes.Cast<TreeNode>()).Text);
+        }
+
     }
 }

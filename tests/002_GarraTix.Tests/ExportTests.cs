@@ -447,6 +447,32 @@ namespace GarraTix.Tests
         }
 
         [Fact]
+        public void ItemsOfTwoFieldsTickedWithoutTheirFieldsStayApart()
+        {
+            var f = Open(TwoFields());
+            Check(f, "ckbSelectAll", false);
+            foreach (TreeNode root in C<TreeView>(f, "tree").Nodes)
+                root.Nodes.Cast<TreeNode>().Single(n => n.Tag is List<ABLine>).Checked = true;
+            Choose(f, "SHP", outDir);
+            Ok(f);
+            Assert.Single(Shp(outDir, "Client A#Farm 1#Field 1#LAB.shp"));
+            Assert.Single(Shp(outDir, "Client A#Farm 2#Field 2#LAB.shp"));
+        }
+
+        [Fact]
+        public void AdaptiveGroupOfTwoNamesIsExportedOnce()
+        {
+            var field = MakeField("Client A", "Farm 1", "Field 1");
+            field.Adaptives[1].Name = "Adp2";
+            var f = Open(new List<Field> { field });
+            Choose(f, "BRIMETO", outDir);
+            Ok(f);
+            var patterns = ReadBrimeto(outDir).Fields.Single().GuidanceGroups.SelectMany(g => g.Patterns).ToList();
+            Assert.Single(patterns, p => p.Name == "Adp");
+            Assert.Single(patterns, p => p.Name == "Adp2");
+        }
+
+        [Fact]
         public void WithoutLicenceTheGatedExportsWriteNothing()
         {
             var f = Open(TwoFields());
