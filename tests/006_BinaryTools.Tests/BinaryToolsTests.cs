@@ -97,6 +97,33 @@ public class BinaryFileTests : IDisposable
         Assert.Equal("On", section.RecordingStatus);
         Assert.Equal(6.0, section.SectionWidth);
     }
+
+    [Fact]
+    public void LoadWithBinaryInfo_LeavesAnEmptyMappedCellEmpty()
+    {
+        var set = new EvenByteDeltaSet();
+        foreach (string id in new[] { "lat", "lon", "dist", "head", "mass", "time" })
+            set.ColumnDefinitions.AddDefinitionsRow(id, false, "Delta", 0, 0, string.Empty);
+        set.ColumnDefinitions.AddDefinitionsRow("sec1", false, "Choice", 0, 0, "On,Off");
+        // No mass reading on the first record.
+        foreach (object[] values in new[] { new object[] { -23.55, -46.63, 1.2, 90.0, DBNull.Value, 2.0, "On" }, new object[] { -23.56, -46.63, 1.2, 90.0, 3.3, 4.0, "On" } })
+        {
+            DataRow row = set.BinaryData.NewBinaryRecordRow();
+            row.ItemArray = values;
+            set.BinaryData.AddBinaryRecordRow(row);
+        }
+        string file = Path.Combine(dir, "nomass.ebd");
+        SaveBinary.Save(file, "f", "t", "1", set);
+
+        var info = new BinaryInfo("lat", "lon", "head", "mass", "kg", "dist", "time", 1, 12.0, null,
+            new List<SectionInfo> { new SectionInfo(1, null, "sec1", 6.0, -3.0) });
+        var loaded = new EvenByteDeltaSet();
+        new LoadBinary(file, 0, loaded, info);
+        Assert.Equal(2, loaded.BinaryData.RowCount);
+        Assert.True(loaded.BinaryData[0].IsNull(BinaryColumns.MeterColumn.ToString()));
+        Assert.Equal(-23.55, (double)loaded.BinaryData[0][BinaryColumns.LatitudeColumn.ToString()]);
+        Assert.Equal(3.3, (double)loaded.BinaryData[1][BinaryColumns.MeterColumn.ToString()]);
+    }
 }
 
 // Reference values from PROJ (cs2cs, WGS84 UTM): one point per path (general zone north, near Greenwich, south).
@@ -118,6 +145,22 @@ public class ProjectionTests
         Coord ll = Projection.UTMtoLL(new Coord(easting, northing), zone);
         Assert.InRange(ll.X - lon, -1e-7, 1e-7);
         Assert.InRange(ll.Y - lat, -1e-7, 1e-7);
+    }
+
+    [Fact]
+    public void LLToUTM_OnAZonesWesternEdge_UsesThatZonesMeridian()
+    {
+        // -12 degrees starts zone 29 (central meridian -9): the edge lies next to a point a hair east of it.
+        int zone, zoneEast;
+        Coord edge = Projection.LLToUTM(40, -12, out zone);
+        Coord east = Projection.LLToUTM(40, -11.99999, out zoneEast);
+        Assert.Equal(29, zone);
+        Assert.Equal(29, zoneEast);
+        Assert.InRange(east.X - edge.X, 0.0, 1.0);
+        Assert.InRange(east.Y - edge.Y, -0.1, 0.1);
+
+        Coord ll = Projection.UTMtoLL(edge, zone);
+        Assert.InRange(ll.X + 12, -1e-6, 1e-6);
     }
 
     [Fact]
