@@ -225,16 +225,22 @@ namespace BinaryTools
         }
 
         /// <summary>
-        /// The definition row's position in ColumnDefinitions serves as the binary column index,
-        /// matched by ID; -1 when no row has that ID.
+        /// The definition row's position in ColumnDefinitions, not counting deleted rows whose
+        /// columns are already gone, serves as the binary column index, matched by ID; -1 when no
+        /// row has that ID.
         /// </summary>
         private int GetBinaryColumnIndex(DefinitionsRow row)
         {
+            int deleted = 0;
             for(int x = 0; x < _definitionsTable.RowCount; x++)
             {
-                if (_definitionsTable[x].ID == row.ID)
+                if (_definitionsTable[x].RowState == DataRowState.Deleted)
                 {
-                    return x;
+                    deleted++;
+                }
+                else if (_definitionsTable[x].ID == row.ID)
+                {
+                    return x - deleted;
                 }
             }
 
