@@ -110,5 +110,26 @@ namespace WelvedexTests
             Assert.Equal("Pedra", obstacle.Attributes["designator"]);
             Licensed(false);
         }
+
+        [Fact]
+        public void FieldWithoutBoundaryOrHeadlandListsStillExportsItsLines()
+        {
+            var exp = new VELBEVO_EXPORT("LICENSE_SECRET", dir);
+            Licensed(true);
+            var field = new Field
+            {
+                ClientName = "C", FarmName = "F", FieldName = "T", Boundaries = null, Headlands = null,
+                ABLines = new List<ABLine> { new ABLine { Name = "AB", A = new FPoint(-47.0, -22.0), B = new FPoint(-46.99, -22.0) } },
+            };
+            Assert.True(exp.ExportVELBEVO(field), exp._exception?.ToString());
+            field = new Field
+            {
+                ClientName = "C", FarmName = "F", FieldName = "U", Headlands = null,
+                Boundaries = new List<Boundary> { new Boundary { Type = Boundary.BoundaryType.External, Points = Square(-47.0, -22.0, 0.01) } },
+            };
+            Assert.True(exp.ExportVELBEVO(field), exp._exception?.ToString());
+            Licensed(false);
+            Assert.Equal(2, Directory.GetFiles(dir, "*.zip").Length);
+        }
     }
 }
