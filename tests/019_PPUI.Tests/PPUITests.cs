@@ -97,6 +97,32 @@ namespace PP_UI.Tests
         }
 
         [Fact]
+        public void FieldWithoutAHeadlandListIsExported()
+        {
+            Field noHeadlands = TestField();
+            noHeadlands.Headlands = null;
+            string json = Path.Combine(dir, "fields.json");
+            File.WriteAllText(json, JsonConvert.SerializeObject(new List<Field> { noHeadlands }));
+            string outDir = Path.Combine(dir, "out");
+            Directory.CreateDirectory(outDir);
+            Set("jsonFile", json);
+            Set("produto", "/AGROCAD");
+            Set("outputDest", outDir);
+            typeof(Field).Assembly.GetType("Teltano.FieldData.Licensing").GetProperty("authorized", Any).SetValue(null, true);
+            using (var form = new EXPORT())
+            {
+                object pp = typeof(EXPORT).GetField("_pp", Any).GetValue(form);
+                pp.GetType().GetProperty("authorized").SetValue(pp, true);
+                Assert.True((bool)typeof(EXPORT).GetMethod("Exporta", Any).Invoke(form, new object[] { null }));
+            }
+
+            var plugin = new PrecisionPlanting.ADAPT._2020.Plugin();
+            plugin.Initialize(null);
+            var c = plugin.Import(outDir).Single().Catalog;
+            Assert.Single(c.FieldBoundaries.Single().SpatialData.Polygons);
+        }
+
+        [Fact]
         public void WithoutALicenceNothingIsWritten()
         {
             string json = Path.Combine(dir, "fields.json");
