@@ -89,6 +89,21 @@ namespace PriverexTests
         }
 
         [Fact]
+        public void FieldWithoutBoundaryOrHeadlandListsStillExports()
+        {
+            var exp = Licensed(new PRIVEREX_EXPORT("LICENSE_SECRET", dir));
+            var lines = MakeField();
+            lines.Boundaries = null;
+            Assert.True(exp.ExportPRIVEREX(lines), exp._exception?.ToString());
+            var bounds = MakeField();
+            bounds.FieldName = "Talhao 3";
+            bounds.Headlands = null;
+            Assert.True(exp.ExportPRIVEREX(bounds), exp._exception?.ToString());
+            Assert.True(File.Exists(Path.Combine(dir, "Dados", "Talhoes", "Fazenda Boa-Talhao 2", "AB.shp")));
+            Assert.True(File.Exists(Path.Combine(dir, "Dados", "Talhoes", "Fazenda Boa-Talhao 3", "Borda.shp")));
+        }
+
+        [Fact]
         public void FixCopiesPolygonsUnderAFreeName()
         {
             var fs = new FeatureSet(FeatureType.Polygon);
