@@ -51,6 +51,10 @@ public class ViewerTests
         ISpatialExtent ext = t.ScreenToWorld(new Rectangle(0, 0, 400, 300));
         Assert.Equal(62.5, ext.North.SourceValue, 6);
         Assert.Equal(-12.5, ext.South.SourceValue, 6);
+        // A world extent's rectangle starts at its north-west corner.
+        DefSpatialExtent area = new DefSpatialExtent();
+        area.Set(new BaseNumber(50, M), new BaseNumber(25, M), new BaseNumber(75, M), new BaseNumber(25, M));
+        Assert.Equal(new Rectangle(100, 50, 200, 100), t.WorldToScreen(area));
     }
 
     [Fact]
@@ -84,6 +88,10 @@ public class ViewerTests
         track.NewPoint().SetXY(5, 5);
         track.NewPoint().SetXY(30, 5);
         viewer.AddSpatialLayerViewItem(new SpatialLayerViewItem(line) { Visible = true });
+        // A line part of one point draws nothing and keeps the other layers drawing.
+        DefShapeLayerBase dot = new DefLineShapeLayer(M, M);
+        dot.NewShape().NewPart().NewPoint().SetXY(10, 5);
+        viewer.AddSpatialLayerViewItem(new SpatialLayerViewItem(dot) { Visible = true });
         viewer.ZoomToExtents();
         Assert.Equal(30, viewer.MapTransform.TargetWorldExtent.East.SourceValue, 6);
         Assert.Equal(0, viewer.MapTransform.TargetWorldExtent.West.SourceValue, 6);
