@@ -132,6 +132,39 @@ namespace Teltano.FieldData.Tests
         }
 
         [Fact]
+        public void CoverageStripsTakeTheirOwnPointsWidth()
+        {
+            Licensed(true);
+            // Widths alternate 2 m / 6 m along a straight pass; each point's strip ends as wide as that point's width.
+            var pass = Enumerable.Range(0, 21).Select(i => new Point(500000, 7000000 + 5 * i)).ToList();
+            var widths = pass.Select((p, i) => i % 2 == 0 ? 2.0 : 6.0).ToList();
+            var strips = pass.ToCoverage(widths);
+            Assert.Equal(pass.Count, strips.Count);
+            for (int k = 0; k < strips.Count; k++)
+                Close(widths[k], strips[k][2].Distance(strips[k][3]), 0.001);
+        }
+
+        [Fact]
+        public void MergedRepeatedFieldsKeepTheGeometriesOfEveryEntry()
+        {
+            var f1 = new Field { ClientName = "C", FarmName = "F", FieldName = "T" };
+            f1.Boundaries.Add(new Boundary { Type = Boundary.BoundaryType.Field, Points = new List<Point> { new Point(1, 2) } });
+            var f2 = new Field { ClientName = "C", FarmName = "F", FieldName = "T" };
+            f2.Boundaries.Add(new Boundary { Type = Boundary.BoundaryType.Field, Points = new List<Point> { new Point(3, 4) } });
+            var merged = new List<Field> { f1, f2 }.MergeRepeatedFields().Single();
+            Assert.Equal(new[] { 1.0, 3.0 }, merged.Boundaries.Select(b => b.Points[0].X));
+        }
+
+        [Fact]
+        public void ColumnNamedOnlyByItsPrefixIsKept()
+        {
+            Assert.True(Database.TreatColumns(new[] { "vr", "vrYield" }, out var cols));
+            Assert.Equal(new[] { "v1", "Yield" }, cols);
+            Assert.True(Database.TreatColumnsNoCharLimit(new[] { "dt", "dtTime" }, out cols));
+            Assert.Equal(new[] { "d1", "Time" }, cols);
+        }
+
+        [Fact]
         public void FieldsMergeAndAdaptivesGroup()
         {
             var f1 = new Field { ClientName = "C", FarmName = "F", FieldName = "T" };
