@@ -93,6 +93,20 @@ namespace MELROVAN.Tests
         }
 
         [Fact]
+        public void SplitByVertexCount_dvpdnt_ClosedKeepsClosingSegment()
+        {
+            var dir = Acad.Dir();
+            var db = new Database();
+            Acad.Add(db, Acad.Poly(true, "0", 0, 0, 10, 0, 10, 10, 0, 10));
+            new Autodesk.AutoCAD.ApplicationServices.Document(db).SetLispSymbol("NRVERT", 3);
+            var d = Acad.Save(db, dir);
+            Acad.Run(dir, d, "dvpdnt", "ALL\n");
+            var pieces = Acad.All<Polyline>(Acad.Load(dir));
+            // the four sides of the square, the closing side (0,10)-(0,0) included
+            Assert.Equal(40.0, pieces.Sum(p => p.Length), 6);
+        }
+
+        [Fact]
         public void CoordinateSystemList_csysl_WritesBothFiles()
         {
             var dir = Acad.Dir();
@@ -121,6 +135,18 @@ namespace MELROVAN.Tests
             Assert.Equal(new[] { 3, 3 }, pls.Select(p => p.NumberOfVertices).OrderBy(n => n).ToArray());
             Acad.Run(dir, d, "k116", "phNSJC\n" + string.Join(" ", hs) + "\n1.5\n3D\n");
             Assert.Equal(2, Acad.All<Polyline3d>(Acad.Load(dir)).Length);
+        }
+
+        [Fact]
+        public void JoinPoints_k116_DrawsLastRunOfTwoPoints()
+        {
+            var dir = Acad.Dir();
+            var db = new Database();
+            var hs = new[] { 0.0, 1, 2, 10, 11 }.Select(x => Acad.Add(db, new DBPoint(new Point3d(x, 0, 0))).Handle.ToString()).ToArray();
+            var d = Acad.Save(db, dir);
+            Acad.Run(dir, d, "k116", "phNSJC\n" + string.Join(" ", hs) + "\n1.5\n2D\n");
+            var pls = Acad.All<Polyline>(Acad.Load(dir));
+            Assert.Equal(new[] { 2, 3 }, pls.Select(p => p.NumberOfVertices).OrderBy(n => n).ToArray());
         }
 
         [Fact]

@@ -69,6 +69,30 @@ namespace MELROVAN.Tests
         }
 
         [Fact]
+        public void DirectionOptimiser_CancelledPick_OpensNoDialog()
+        {
+            var dir = Acad.Dir();
+            var db = new Database();
+            Tin(db);
+            var d = Acad.Save(db, dir);
+            var output = Acad.Run(dir, d, "k0771", "phNSJC\n\n", "form2");
+            Assert.DoesNotContain("DIALOG", output);
+        }
+
+        [Fact]
+        public void DirectionOptimiser_OneSlopeThreshold_CountsAreaAbove()
+        {
+            var dir = Acad.Dir();
+            var db = new Database();
+            var h = Tin(db).Handle.ToString();
+            var d = Acad.Save(db, dir);
+            var output = Acad.Run(dir, d, "k0771", "phNSJC\n" + h + "\n", "form2-one-range");
+            // direction, total, mean, count, up to 3 %, above 3 %, ...: eastwards the surface rises 5 %
+            var east = output.Split('\n').First(l => l.StartsWith("ROW 000.0")).Substring(4).Split('|');
+            Assert.Equal("100.00", east[5]);
+        }
+
+        [Fact]
         public void DirectionOptimiser_PickedOutline_MakesPartialSurface()
         {
             var dir = Acad.Dir();

@@ -79,6 +79,16 @@ namespace MELROVAN.Tests
                         Click(form, "button2_Click");
                         break;
                     }
+                case "form2-one-range":
+                    {
+                        // one slope threshold: two range columns, up to 3 % and above it
+                        Field<TextBox>(form, "textSlopeR").Text = "3";
+                        Field<TextBox>(form, "txtStep").Text = "90";
+                        Click(form, "button1_Click");
+                        foreach (DataGridViewRow r in Field<DataGridView>(form, "dataGridLines").Rows)
+                            Console.WriteLine("ROW " + string.Join("|", r.Cells.Cast<DataGridViewCell>().Select(c => Convert.ToString(c.Value))));
+                        break;
+                    }
                 case "form2-outputs":
                     {
                         // sweep, keep the parameters as the default, then the table and the polar graph
