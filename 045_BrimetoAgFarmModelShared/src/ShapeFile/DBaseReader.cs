@@ -20,7 +20,7 @@ namespace Brimeto.Ag.FarmModel.Shared.ShapeFile
 
         private List<DBaseColumn> _columns;
 
-        public DBaseReader(string path) : this(new FileStream(path, FileMode.Open))
+        public DBaseReader(string path) : this(new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
         {}
 
         public DBaseReader(Stream stream, bool ownsStream = true)
