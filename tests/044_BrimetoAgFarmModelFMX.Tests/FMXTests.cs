@@ -225,6 +225,29 @@ public class FMXTests : IDisposable
     }
 
     [Fact]
+    public void MultiPartLandmarksAreWritten()
+    {
+        var field = new Field("Acme\\Home\\West") { Name = "West", Farm = new Farm("Acme\\Home") { Name = "Home", Client = new Client("Acme") { Name = "Acme" } } };
+        field.Landmarks.Add(new Landmark("ponds") { Name = "Ponds", Type = LandmarkType.Pond, Geometry = new MultiPolygon { new Polygon { Ring(-96.502, 41.242, 0.001) } } });
+        field.Landmarks.Add(new Landmark("ditch") { Name = "Ditch", Type = LandmarkType.Ditch, Geometry = new MultiLine { new Line { P(-96.5, 41.24), P(-96.49, 41.24) } } });
+        var summary = new Summary();
+        summary.Fields.Add(field);
+
+        new FMXWriter().WriteFiles(summary, _dir);
+
+        var f = Read(_dir).Fields.Single();
+        Assert.Equal(new[] { "Ditch", "Ponds" }, f.Landmarks.Select(l => l.Name).OrderBy(n => n));
+    }
+
+    [Fact]
+    public void NoonHourIsWrittenAsTwelve()
+    {
+        Assert.Equal("12:05:09PM", new DateTime(2024, 5, 2, 12, 5, 9).ToFmxFormat());
+        Assert.Equal("12:30:00AM", new DateTime(2024, 5, 2, 0, 30, 0).ToFmxFormat());
+        Assert.Equal("2:05:09PM", new DateTime(2024, 5, 2, 14, 5, 9).ToFmxFormat());
+    }
+
+    [Fact]
     public void CardPathIsFoundInAnyCase()
     {
         Directory.CreateDirectory(Path.Combine(_dir, "AGGPS"));
