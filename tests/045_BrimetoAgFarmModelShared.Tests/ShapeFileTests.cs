@@ -143,6 +143,88 @@ public class ShapeFileTests : IDisposable
     }
 
     [Fact]
+    public void NumericColumnsOfAnyLengthKeepRecordsAligned()
+    {
+        var path = Path.Combine(_dir, "short.dbf");
+        var cols = new List<DBaseColumn>
+        {
+            new DBaseColumn("Rate", DBaseType.Numeric, 8, 2, 0),
+            new DBaseColumn("Name", DBaseType.Character, 10, 0, 0),
+        };
+        using (var b = new DBFBuilder(path, cols))
+        {
+            b.Write(new Dictionary<string, object> { { "Rate", 1.5 }, { "Name", "first" } });
+            b.Write(new Dictionary<string, object> { { "Rate", 2.25 }, { "Name", "second" } });
+        }
+        // the header's record length is the deletion flag and the column widths, 1 + 8 + 10
+        var bytes = File.ReadAllBytes(path);
+        var start = BitConverter.ToInt16(bytes, 8);
+        Assert.Equal(19, BitConverter.ToInt16(bytes, 10));
+        Assert.Equal(start + 2 * 19, bytes.Length);
+        using (var r = new DBaseReader(path))
+        {
+            Assert.True(r.Read(1));
+            Assert.Equal(2.25, (double)r.GetValues()["Rate"], 6);
+            Assert.Equal("second", r.GetValues()["Name"]);
+        }
+    }
+
+    [Fact]
+    public void PointShapefileHeaderHoldsTheBox()
+    {
+        var path = Path.Combine(_dir, "box.shp");
+        var cols = new List<DBaseColumn> { new DBaseColumn("Id", DBaseType.Numeric, 15, 0, 0) };
+        using (var b = new ShapeFileBuilder(path, cols, ShapeType.PointZ))
+        {
+            b.Write(new Point { Longitude = 10.5, Latitude = 45.25, Altitude = 120 }, new Dictionary<string, object> { { "Id", 1 } });
+            b.Write(new Point { Longitude = 11, Latitude = 44, Altitude = 80 }, new Dictionary<string, object> { { "Id", 2 } });
+        }
+        var header = File.ReadAllBytes(path);
+        Assert.Equal(new[] { 10.5, 44, 11, 45.25, 80, 120 }, Enumerable.Range(0, 6).Select(i => BitConverter.ToDouble(header, 36 + 8 * i)));
+    }
+
+    [Fact]
+    public void RecordOfAnUnhandledTypeIsPassedOver()
+    {
+        var path = Path.Combine(_dir, "patch.shp");
+        var cols = new List<DBaseColumn> { new DBaseColumn("Name", DBaseType.Character, 20, 0, 0) };
+        using (var b = new ShapeFileBuilder(path, cols, ShapeType.Polygon))
+        {
+            b.Write(Square(-47.5, -15.8, 0.01), new Dictionary<string, object> { { "Name", "North" } });
+            b.Write(Square(-47.4, -15.7, 0.02), new Dictionary<string, object> { { "Name", "South" } });
+        }
+        // the first record becomes a multipatch (type 31), which the reader does not handle
+        var bytes = File.ReadAllBytes(path);
+        BitConverter.GetBytes(31).CopyTo(bytes, 108);
+        File.WriteAllBytes(path, bytes);
+
+        using (var r = new ShapeFileReader(path))
+        {
+            Assert.Null(r.Read());
+            var mp = Assert.IsType<MultiPolygon>(r.Read());
+            Assert.Equal(-47.4, mp.Single().Single()[0].Longitude);
+            Assert.Equal("South", r.GetValues()["Name"]);
+        }
+    }
+
+    [Fact]
+    public void ShapefileOpenForWritingElsewhereIsRead()
+    {
+        var path = Path.Combine(_dir, "open.shp");
+        var cols = new List<DBaseColumn> { new DBaseColumn("Name", DBaseType.Character, 20, 0, 0) };
+        using (var b = new ShapeFileBuilder(path, cols, ShapeType.Polygon))
+            b.Write(Square(-47.5, -15.8, 0.01), new Dictionary<string, object> { { "Name", "North" } });
+
+        using (new FileStream(path, FileMode.Open, FileAccess.ReadWrite, FileShare.Read))
+        using (new FileStream(Path.ChangeExtension(path, ".dbf"), FileMode.Open, FileAccess.ReadWrite, FileShare.Read))
+        using (var r = new ShapeFileReader(path))
+        {
+            Assert.IsType<MultiPolygon>(r.Read());
+            Assert.Equal("North", r.GetValues()["Name"]);
+        }
+    }
+
+    [Fact]
     public void ExtensionsMergeAndRound()
     {
         var crops = new List<Crop>();
