@@ -121,13 +121,19 @@ namespace GarraTix
                                         if (!Directory.Exists(dataFolder))
                                             Directory.CreateDirectory(dataFolder);
 
-                                        // Saved with EPSG 4326. A failed save is swallowed:
-                                        // extraction goes on, and _convertSucess is set only after
-                                        // at least one file is written.
+                                        // Saved with EPSG 4326. A failed save marks the item red and
+                                        // is shown; extraction goes on, and _convertSucess is set only
+                                        // after at least one file is written.
                                         Writer.SaveAsSHP(GS, shpPath, 4326);
                                         if (!_convertSucess) _convertSucess = true;
                                     }
-                                    catch (Exception ex) { ex.ToString(); }
+                                    catch (Exception ex)
+                                    {
+                                        tree.Invoke(new Action(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
+                                        lbStatus.Text = ex.Message;
+                                        statusStrip.Update();
+                                        MessageBox.Show(ex.Message);
+                                    }
                                 }
                             }
                             else
@@ -241,7 +247,13 @@ namespace GarraTix
                                         Writer.SaveAsSHP(GS, shpPath, 4326);
                                         if (!_convertSucess) _convertSucess = true;
                                     }
-                                    catch (Exception ex) { ex.ToString(); }
+                                    catch (Exception ex)
+                                    {
+                                        tree.Invoke(new Action(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
+                                        lbStatus.Text = ex.Message;
+                                        statusStrip.Update();
+                                        MessageBox.Show(ex.Message);
+                                    }
                                 }
                             }
                             else
@@ -417,7 +429,13 @@ namespace GarraTix
                                         Writer.SaveAsSHP(GS, shpPath, 4326);
                                         if (!_convertSucess) _convertSucess = true;
                                     }
-                                    catch (Exception ex) { ex.ToString(); }
+                                    catch (Exception ex)
+                                    {
+                                        tree.Invoke(new Action(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
+                                        lbStatus.Text = ex.Message;
+                                        statusStrip.Update();
+                                        MessageBox.Show(ex.Message);
+                                    }
                                 }
                             }
                             else
