@@ -166,8 +166,8 @@ namespace GarraTix
 
                                             lbStatus.Text = I18n.TXT("@Adapt_GRAVANDO") + ":\n" + new FileInfo(shapefile).Name;
                                             statusStrip.Update();
-                                            // A failed write is caught, so the imported featureset
-                                            // stays in LFS and the loop goes on.
+                                            // A failed write marks the item red and is shown; the
+                                            // imported featureset stays in LFS and the loop goes on.
                                             try
                                             {
                                                 if (!Directory.Exists(dirName))
@@ -185,7 +185,10 @@ namespace GarraTix
                                             }
                                             catch (Exception e)
                                             {
-                                                string s = e.ToString();
+                                                tree.Invoke((Action)(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
+                                                lbStatus.Text = e.Message;
+                                                statusStrip.Update();
+                                                MessageBox.Show(e.Message);
                                             }
                                         }
                                     }
