@@ -73,12 +73,12 @@ namespace RallaRia.VALVIDEX.SpatialControls
             }
         }
         /// <summary>
-        /// Only parts with points are drawn. The cursor is reset first, and the array length relies
+        /// Only parts with two or more points are drawn. The cursor is reset first, and the array length relies
         /// on part.Count matching the number of points iterated.
         /// </summary>
         public void Render(Graphics g, MapTransform mapTransform, IPart part)
         {
-            if (part.Count > 0)
+            if (part.Count > 1)
             {
                 Point[] points = new Point[part.Count];
                 int count = 0;
