@@ -136,7 +136,7 @@ namespace Brimeto.Ag.FarmModel.FMX
 
             try
             {
-                using (var reader = new Shared.ShapeFile.DBaseReader(File.Open(eventHist, FileMode.Open), true))
+                using (var reader = new Shared.ShapeFile.DBaseReader(File.Open(eventHist, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), true))
                 {
 
                     int rowIndex = 0;
@@ -325,7 +325,7 @@ namespace Brimeto.Ag.FarmModel.FMX
         /// </summary>
         private TimeSpan? ReadTrack3d(string track3dFile)
         {
-            using (var track3dReader = new Shared.ShapeFile.DBaseReader(File.Open(track3dFile, FileMode.Open), true))
+            using (var track3dReader = new Shared.ShapeFile.DBaseReader(File.Open(track3dFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), true))
             {
                 // Read a single row.
                 if (!track3dReader.Read())
