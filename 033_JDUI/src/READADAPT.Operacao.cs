@@ -180,6 +180,8 @@ namespace JD_UI
                     DateTime t1 = new DateTime();
                     foreach (SpatialRecord pt in op.GetSpatialRecords.Invoke())
                     {
+                        try
+                        {
                         if (_worker.CancellationPending)
                         {
                             _e.Cancel = true;
@@ -632,6 +634,11 @@ namespace JD_UI
                             {
                                 _L.Add(spatialValue);
                             }
+                        }
+                        }
+                        catch (Exception)
+                        {
+                            qtPtsInvalidos += 1;
                         }
                     }
                 }
