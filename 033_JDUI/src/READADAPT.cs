@@ -2203,7 +2203,7 @@ namespace JD_UI
                 string NOMECOLUNA = Regex.Replace(colunas[idCol], "[^A-Za-z0-9_-]", "");
                 if (NOMECOLUNA.Replace(" ", "").Length > 0)
                 {
-                    if (NOMECOLUNA.StartsWith("vr"))
+                    if (NOMECOLUNA.Length > 2 && NOMECOLUNA.StartsWith("vr"))
                     {
                         _fieldType = "double";
                         NOMECOLUNA = NOMECOLUNA.Substring(2);
@@ -2216,7 +2216,7 @@ namespace JD_UI
                             NOMECOLUNA = I18n.TXT("@Adapt_ATT_TAXA_ALVO");
                         }
                     }
-                    else if (NOMECOLUNA.StartsWith("dt"))
+                    else if (NOMECOLUNA.Length > 2 && NOMECOLUNA.StartsWith("dt"))
                     {
                         _fieldType = "string";
                         NOMECOLUNA = NOMECOLUNA.Substring(2);
