@@ -1820,6 +1820,8 @@ namespace AGK_ISOXML
                     DateTime t1 = new DateTime();
                     foreach (SpatialRecord pt in op.GetSpatialRecords.Invoke())
                     {
+                        try
+                        {
                         if (_worker.CancellationPending)
                         {
                             _e.Cancel = true;
@@ -2273,6 +2275,11 @@ namespace AGK_ISOXML
                                 _L.Add(spatialValue);
                             }
                         }
+                        }
+                        catch (Exception)
+                        {
+                            _qtPtsInvalidos += 1;
+                        }
                     }
                 }
                 catch (Exception)
@@ -2474,7 +2481,7 @@ namespace AGK_ISOXML
                 string NOMECOLUNA = Regex.Replace(colunas[j], "[^A-Za-z0-9_-]", "");
                 if (NOMECOLUNA.Replace(" ", "").Length > 0)
                 {
-                    if (NOMECOLUNA.StartsWith("vr"))
+                    if (NOMECOLUNA.Length > 2 && NOMECOLUNA.StartsWith("vr"))
                     {
                         NOMECOLUNA = NOMECOLUNA.Substring(2);
                     }
