@@ -113,5 +113,27 @@ namespace ALNENEX.Tests
             Assert.Equal(1.5, fs.Features[0].DataRow["Valor"]);
             Assert.Equal(new[] { "4326", "1" }, Note());
         }
+
+        [Fact]
+        public void EachPointKeepsTheAttributesOfItsOwnRow()
+        {
+            // P2 has no longitude and gives no point; P3 has a cell past the header's.
+            Run("Ponto;Lat;Long\nP1;-23.25;-46.5\nP2;-23.3;\nP3;-23.35;-46.6;extra\nP4;-23.4;-46.7\n",
+                new Dictionary<string, string> { ["AL_COORD"] = "0" });
+
+            IFeatureSet fs = FeatureSet.Open(Path.Combine(Dados, "CSV.shp"));
+            Assert.Equal(new[] { "P1", "P3", "P4" }, fs.Features.Select(f => (string)f.DataRow["Ponto"]));
+            Assert.Equal(-46.7, fs.Features[2].Coordinates[0].X);
+        }
+
+        [Fact]
+        public void DmsWithZeroDegreesKeepsItsHemisphere()
+        {
+            Run("LAT,LONG\n0d 30' 00\" S,46d 30' 00\" W\n",
+                new Dictionary<string, string> { ["AL_DELIM"] = "rbVirgula", ["AL_COORD"] = "0" });
+
+            IFeatureSet fs = FeatureSet.Open(Path.Combine(Dados, "CSV.shp"));
+            Assert.Equal(-0.5, fs.Features.Single().Coordinates[0].Y, 9);
+        }
     }
 }
