@@ -99,6 +99,29 @@ namespace ShapeCleaner.Tests
         }
 
         [Fact]
+        public void EmptyValuesCountAsZeroWhileFiltering()
+        {
+            var fs = new FeatureSet(FeatureType.Point);
+            fs.DataTable.Columns.Add("V", typeof(double));
+            fs.DataTable.Columns.Add("NOME", typeof(string));
+            // "a" has a copy with no value; "b" stands alone with no value.
+            foreach (var (x, v, n) in new[] { (0.0, (object)5.0, "a"), (0.0, DBNull.Value, "a2"), (1.0, DBNull.Value, "b"), (2.0, 50.0, "c") })
+            {
+                IFeature f = fs.AddFeature(new Point(x, x));
+                f.DataRow["V"] = v;
+                f.DataRow["NOME"] = n;
+            }
+            string shp = Path.Combine(work, "vazios.shp");
+            fs.SaveAs(shp, true);
+
+            string output = Run(new Dictionary<string, string> { ["SC_SHP"] = shp, ["SC_FIELD"] = "V", ["SC_READ"] = "1", ["SC_MIN"] = "0", ["SC_MAX"] = "10" });
+
+            Assert.DoesNotContain("ERROR", output);
+            Assert.Equal(new[] { "a", "b" }, Names(FeatureSet.Open(Path.Combine(work, "vazios_dentro[0-10].shp"))));
+            Assert.Equal(new[] { "c" }, Names(FeatureSet.Open(Path.Combine(work, "vazios_fora[0-10].shp"))));
+        }
+
+        [Fact]
         public void CleanIn2DWithoutProjectionKeepsTheFirstOfEachDuplicateAndIsSavedAsWgs84()
         {
             string shp = Points("semprj", false);
@@ -155,6 +178,29 @@ namespace ShapeCleaner.Tests
             Assert.Equal(5, kept.Holes[0].Coordinates.Count);
             Assert.Equal(4.0, kept.Holes[0].Coordinates.Min(c => c.X));
             Assert.Equal(6.0, kept.Holes[0].Coordinates.Max(c => c.Y));
+        }
+
+        [Fact]
+        public void TheHighestCopyIsKeptWhenALargerShapeSharesTheFirstVertex()
+        {
+            var fs = new FeatureSet(FeatureType.Polygon);
+            fs.DataTable.Columns.Add("V", typeof(double));
+            fs.DataTable.Columns.Add("NOME", typeof(string));
+            Coordinate[] Square(double s) => new[] { new Coordinate(0, 0), new Coordinate(0, s), new Coordinate(s, s), new Coordinate(s, 0), new Coordinate(0, 0) };
+            foreach (var (size, v, n) in new[] { (10.0, 5.0, "a"), (20.0, 9.0, "larger"), (10.0, 7.0, "copy") })
+            {
+                IFeature f = fs.AddFeature(new Polygon(Square(size)));
+                f.DataRow["V"] = v;
+                f.DataRow["NOME"] = n;
+            }
+            string shp = Path.Combine(work, "copias.shp");
+            fs.SaveAs(shp, true);
+
+            Run(new Dictionary<string, string> { ["SC_SHP"] = shp, ["SC_FIELD"] = "V" });
+
+            IFeatureSet clean = FeatureSet.Open(Path.Combine(work, "copias_limpo.shp"));
+            Assert.Equal(new[] { "copy", "larger" }, Names(clean));
+            Assert.Equal(10.0, clean.Features[0].Coordinates.Max(c => c.X));
         }
     }
 }
