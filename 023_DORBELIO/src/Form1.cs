@@ -59,7 +59,7 @@ namespace DORBELIO
                     bool added = false;
                     // A "vr" or "dt" prefix, in any case, is removed. The collision check then
                     // also counts originals that carry "VR" or "DT" before the stripped name.
-                    if (NOMECOLUNA.ToLowerInvariant().StartsWith("vr") | NOMECOLUNA.ToLowerInvariant().StartsWith("dt"))
+                    if (NOMECOLUNA.Length > 2 && (NOMECOLUNA.ToLowerInvariant().StartsWith("vr") | NOMECOLUNA.ToLowerInvariant().StartsWith("dt")))
                     {
                         NOMECOLUNA = NOMECOLUNA.Substring(2);
                         added = true;
