@@ -819,7 +819,7 @@ namespace MELROVAN
                                     }
                                     catch { break; }
                                     int ontem = 0;
-                                    int qTftd = 0;
+                                    int ultimo = 0;
                                     if (ElevVert.Count > 1)
                                     {
                                         for (int j = 0; j < ElevVert.Count; j += 1)
@@ -833,24 +833,24 @@ namespace MELROVAN
                                                                             (ElevVert[j - 1].Y + ElevVert[j].Y) / 2
                                                                              );
                                                     double elev = oTinSurface.FindElevationAtXY(mPT.X, mPT.Y);
-                                                    qTftd = j;
+                                                    ultimo = j;
                                                 }
                                                 catch
                                                 {
                                                     // The midpoint of segment j is off the surface, so
-                                                    // the run ends at the last good sample (qTftd) and
+                                                    // the run ends at the last good sample (ultimo) and
                                                     // the next run starts at sample j. For samples 0–5
                                                     // with only the 2–3 midpoint off the surface, the
                                                     // runs are 0→2 and 3→5, giving two lines.
-                                                    tLON = tLON + ElevVert[ontem].DistanceTo(ElevVert[qTftd]);
+                                                    tLON = tLON + ElevVert[ontem].DistanceTo(ElevVert[ultimo]);
                                                     qTft = qTft + 1;
-                                                    ontem = qTftd + 1;
+                                                    ontem = ultimo + 1;
                                                 }
                                             }
                                         }
                                         // This closes the last open run (from ontem to the last
                                         // good sample) and counts it as one more line.
-                                        tLON = tLON + ElevVert[ontem].DistanceTo(ElevVert[qTftd]);
+                                        tLON = tLON + ElevVert[ontem].DistanceTo(ElevVert[ultimo]);
                                         qTft = qTft + 1;
                                     }
                                 }
@@ -871,7 +871,7 @@ namespace MELROVAN
                                     }
                                     catch { break; }
                                     int ontem = 0;
-                                    int qTftd = 0;
+                                    int ultimo = 0;
                                     if (ElevVert.Count > 1)
                                     {
                                         for (int j = 0; j < ElevVert.Count; j += 1)
@@ -885,20 +885,20 @@ namespace MELROVAN
                                                                             (ElevVert[j - 1].Y + ElevVert[j].Y) / 2
                                                                              );
                                                     double elev = oTinSurface.FindElevationAtXY(mPT.X, mPT.Y);
-                                                    qTftd = j;
+                                                    ultimo = j;
                                                 }
                                                 catch
                                                 {
                                                     // The run splitting here matches the +90° side
                                                     // above, so both sides count gaps the same way.
-                                                    tLON = tLON + ElevVert[ontem].DistanceTo(ElevVert[qTftd]);
+                                                    tLON = tLON + ElevVert[ontem].DistanceTo(ElevVert[ultimo]);
                                                     qTft = qTft + 1;
-                                                    ontem = qTftd + 1;
+                                                    ontem = ultimo + 1;
                                                 }
                                             }
                                         }
                                         // This closes the last open run on this side.
-                                        tLON = tLON + ElevVert[ontem].DistanceTo(ElevVert[qTftd]);
+                                        tLON = tLON + ElevVert[ontem].DistanceTo(ElevVert[ultimo]);
                                         qTft = qTft + 1;
                                     }
                                 }
@@ -1595,7 +1595,7 @@ namespace MELROVAN
                                            new Point3d(rotPointA.X, rotPointA.Y, 0),
                                            new Point3d(rotPointB.X, rotPointB.Y, 0));
                     int ontem = 0;
-                    int qTftd = 0;
+                    int ultimo = 0;
                     if (ElevVert.Count > 1)
                     {
                         for (int j = 1; j < ElevVert.Count; j++)
@@ -1609,7 +1609,7 @@ namespace MELROVAN
                                                             (ElevVert[j - 1].Y + ElevVert[j].Y) / 2
                                                              );
                                     double elev = oTinSurface.FindElevationAtXY(mPT.X, mPT.Y);
-                                    qTftd = j;
+                                    ultimo = j;
                                     if (AnaliSlope(
                                         new Point2d(ElevVert[j - 1].X, ElevVert[j - 1].Y),
                                         new Point2d(ElevVert[j].X, ElevVert[j].Y),
@@ -1629,13 +1629,13 @@ namespace MELROVAN
                                     // The run is drawn with the same split rule Oti uses, so the
                                     // drawn lines match the counted ones. A gap at the 2–3
                                     // midpoint among samples 0–5 draws 0→2 and 3→5.
-                                    faz_polilinha(ElevVert[ontem], ElevVert[qTftd], acCurDb, ESPVER);
-                                    ontem = qTftd + 1;
+                                    faz_polilinha(ElevVert[ontem], ElevVert[ultimo], acCurDb, ESPVER);
+                                    ontem = ultimo + 1;
                                 }
                             }
                         }
                         // This draws the last open run of the centre line.
-                        faz_polilinha(ElevVert[ontem], ElevVert[qTftd], acCurDb, ESPVER);
+                        faz_polilinha(ElevVert[ontem], ElevVert[ultimo], acCurDb, ESPVER);
                     }
 
                     double ANGL = AngPontos(rotPointA, rotPointB);
@@ -1654,7 +1654,7 @@ namespace MELROVAN
                         }
                         catch { break; }
                         ontem = 0;
-                        qTftd = 0;
+                        ultimo = 0;
                         if (ElevVert.Count > 1)
                         {
                             for (int j = 1; j < ElevVert.Count; j++)
@@ -1668,7 +1668,7 @@ namespace MELROVAN
                                                                 (ElevVert[j - 1].Y + ElevVert[j].Y) / 2
                                                                  );
                                         double elev = oTinSurface.FindElevationAtXY(mPT.X, mPT.Y);
-                                        qTftd = j;
+                                        ultimo = j;
                                         if (AnaliSlope(
                                             new Point2d(ElevVert[j - 1].X, ElevVert[j - 1].Y),
                                             new Point2d(ElevVert[j].X, ElevVert[j].Y),
@@ -1685,13 +1685,13 @@ namespace MELROVAN
                                     }
                                     catch
                                     {
-                                        faz_polilinha(ElevVert[ontem], ElevVert[qTftd], acCurDb, ESPVER);
-                                        ontem = qTftd + 1;
+                                        faz_polilinha(ElevVert[ontem], ElevVert[ultimo], acCurDb, ESPVER);
+                                        ontem = ultimo + 1;
                                     }
                                 }
                             }
                             // This draws the last open run of this offset line.
-                            faz_polilinha(ElevVert[ontem], ElevVert[qTftd], acCurDb, ESPVER);
+                            faz_polilinha(ElevVert[ontem], ElevVert[ultimo], acCurDb, ESPVER);
                         }
 
                     }
@@ -1710,7 +1710,7 @@ namespace MELROVAN
                         }
                         catch { break; }
                         ontem = 0;
-                        qTftd = 0;
+                        ultimo = 0;
                         if (ElevVert.Count > 1)
                         {
                             for (int j = 1; j < ElevVert.Count; j++)
@@ -1724,7 +1724,7 @@ namespace MELROVAN
                                                                 (ElevVert[j - 1].Y + ElevVert[j].Y) / 2
                                                                  );
                                         double elev = oTinSurface.FindElevationAtXY(mPT.X, mPT.Y);
-                                        qTftd = j;
+                                        ultimo = j;
                                         if (AnaliSlope(
                                             new Point2d(ElevVert[j - 1].X, ElevVert[j - 1].Y),
                                             new Point2d(ElevVert[j].X, ElevVert[j].Y),
@@ -1741,13 +1741,13 @@ namespace MELROVAN
                                     }
                                     catch
                                     {
-                                        faz_polilinha(ElevVert[ontem], ElevVert[qTftd], acCurDb, ESPVER);
-                                        ontem = qTftd + 1;
+                                        faz_polilinha(ElevVert[ontem], ElevVert[ultimo], acCurDb, ESPVER);
+                                        ontem = ultimo + 1;
                                     }
                                 }
                             }
                             // This draws the last open run of this offset line.
-                            faz_polilinha(ElevVert[ontem], ElevVert[qTftd], acCurDb, ESPVER);
+                            faz_polilinha(ElevVert[ontem], ElevVert[ultimo], acCurDb, ESPVER);
                         }
 
                     }

@@ -524,14 +524,14 @@ namespace MELROVAN
                                             // throws.
                                             if (!FLAGS.Contains(etix_t.Substring(0, etix_t.Length - 7)) && etix_t.Substring(0, etix_t.Length - 7) != e_uni)
                                             {
-                                                int dsdxc = cores_possiveis.IndexOf(pl_atual.ColorIndex);
-                                                if (dsdxc < 0)
+                                                int idxcor_atual = cores_possiveis.IndexOf(pl_atual.ColorIndex);
+                                                if (idxcor_atual < 0)
                                                 {
-                                                    dsdxc = 0;
+                                                    idxcor_atual = 0;
                                                 }
-                                                if (dsdxc > idxcor)
+                                                if (idxcor_atual > idxcor)
                                                 {
-                                                    idxcor = dsdxc;
+                                                    idxcor = idxcor_atual;
                                                 }
                                             }
                                         }
@@ -545,15 +545,15 @@ namespace MELROVAN
                                             string etix_t = ((string)(acResBuf1.AsArray())[1].Value).ToString();
                                             if (!FLAGS.Contains(etix_t.Substring(0, etix_t.Length - 7)) && etix_t.Substring(0, etix_t.Length - 7) != e_uni)
                                             {
-                                                int dsdxc = cores_possiveis.IndexOf(pl_atual.ColorIndex);
-                                                if (dsdxc < 0)
+                                                int idxcor_atual = cores_possiveis.IndexOf(pl_atual.ColorIndex);
+                                                if (idxcor_atual < 0)
                                                 {
-                                                    dsdxc = 0;
+                                                    idxcor_atual = 0;
                                                 }
 
-                                                if (dsdxc > idxcor)
+                                                if (idxcor_atual > idxcor)
                                                 {
-                                                    idxcor = dsdxc;
+                                                    idxcor = idxcor_atual;
                                                 }
                                             }
                                         }
@@ -584,12 +584,12 @@ namespace MELROVAN
                         {
                             // Any other FLAG is a colour number. ULTIMO gets that colour if it is
                             // in the palette, else the first palette colour.
-                            int dsdxc = cores_possiveis.IndexOf(Convert.ToInt32(e_top));
-                            if (dsdxc < 0)
+                            int idxcor_atual = cores_possiveis.IndexOf(Convert.ToInt32(e_top));
+                            if (idxcor_atual < 0)
                             {
-                                dsdxc = 0;
+                                idxcor_atual = 0;
                             }
-                            idxcor = dsdxc;
+                            idxcor = idxcor_atual;
                             if (!FLAGS.Contains(e_uni))
                             {
                                 FLAGS.Add(e_uni);
