@@ -268,7 +268,7 @@ namespace ImportaDados
 			var gm = GS3ModelFactory.Create(txtCaminho.Text, _hostID, false);
 
 			string perfil = "";
-			// The combo box is read on the UI thread because this runs on the worker thread.
+			// The combo box is read through Invoke, though this runs on the UI thread.
 			cbxPerfil.Invoke(new Action(() => perfil = cbxPerfil.SelectedItem.ToString()));
 
 			gm.SelectProfile(perfil);
