@@ -1,4 +1,4 @@
-// The string table ShapeClean.TXT reads (missing from the first commit; 029 has the same class). Its texts
+// The string table ShapeClean.TXT reads (029 has the same class). Its texts
 // come through I18n; this table holds none, so TXT gives null.
 namespace ShapeCleaner
 {

@@ -1,4 +1,4 @@
-// Start of ShapeCleaner (missing from the first commit), in the form of 026_ImportaDados/src/Program.cs.
+// Start of ShapeCleaner, in the form of 026_ImportaDados/src/Program.cs.
 using System;
 using System.Globalization;
 using System.Windows.Forms;

@@ -146,8 +146,8 @@ namespace RallaRia.VALVIDEX.SpatialControls
         }
         /// <summary>
         /// Keeps the center and sets each half-size to size*(1+factor)/2. Example: width 100 with
-        /// factor 0.1 becomes 110. A factor of 0 halves the extent, and a negative factor shrinks
-        /// it further.
+        /// factor 0.1 becomes 110. A factor of 0 keeps the extent, and a negative factor shrinks
+        /// it.
         /// </summary>
         public void ZoomOutBy(double factor)
         {

@@ -1,4 +1,4 @@
-' Start of the program (missing from the first commit): Form1 is the main form.
+' Start of the program: Form1 is the main form.
 Namespace My
     Partial Friend Class MyApplication
         Protected Overrides Sub OnCreateMainForm()
