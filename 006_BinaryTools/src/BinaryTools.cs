@@ -312,7 +312,7 @@ namespace BinaryTools
             double eccentricitySquared = 0.00669438;
             double k0 = 0.9996;
             double F, dlon = 0;
-            double Ko2, anu, cosOfLat;
+            double Ko2, anu, A;
             double Tan2oflat, eta2;
             double Sf1, Sf2;
 
@@ -364,9 +364,9 @@ namespace BinaryTools
             anu = equatorialRadius / System.Math.Sqrt(1 - eccentricitySquared * System.Math.Sin(LatInRadians) * System.Math.Sin(LatInRadians));
             Tan2oflat = System.Math.Tan(LatInRadians) * System.Math.Tan(LatInRadians);
             eta2 = Ko2 * System.Math.Cos(LatInRadians) * System.Math.Cos(LatInRadians);
-            // The name says cos, but the value is the longitude offset from the central meridian
-            // scaled by cos(lat), which is the A term of the series.
-            cosOfLat = System.Math.Cos(LatInRadians) * (LonInRadians - CentrMerInRadians);
+            // A is the term of the series: the longitude offset from the central meridian scaled
+            // by cos(lat).
+            A = System.Math.Cos(LatInRadians) * (LonInRadians - CentrMerInRadians);
 
             // F is the meridional arc length from the equator to the latitude, in meters.
             F = equatorialRadius *
@@ -378,15 +378,15 @@ namespace BinaryTools
 
             // The easting series is offset by a false easting of 500000 m, so points on the
             // central meridian map to 500000.
-            Sf1 = k0 * anu * (cosOfLat + (1 - Tan2oflat + eta2) * cosOfLat *
-                 cosOfLat * cosOfLat / 6 +
-                 (5 - 18 * Tan2oflat + Tan2oflat * Tan2oflat + 72 * eta2 - 58 * Ko2) * cosOfLat * cosOfLat * cosOfLat * cosOfLat *
-                 cosOfLat /
+            Sf1 = k0 * anu * (A + (1 - Tan2oflat + eta2) * A *
+                 A * A / 6 +
+                 (5 - 18 * Tan2oflat + Tan2oflat * Tan2oflat + 72 * eta2 - 58 * Ko2) * A * A * A * A *
+                 A /
                  120) + 500000;
 
-            Sf2 = k0 * (F + anu * System.Math.Tan(LatInRadians) * (cosOfLat * cosOfLat / 2 +
-                      (5 - Tan2oflat + 9 * eta2 + 4 * eta2 * eta2) * cosOfLat * cosOfLat * cosOfLat * cosOfLat / 24 +
-                      (61 - 58 * Tan2oflat + Tan2oflat * Tan2oflat + 600 * eta2 - 330 * Ko2) * cosOfLat * cosOfLat * cosOfLat * cosOfLat * cosOfLat * cosOfLat / 720));
+            Sf2 = k0 * (F + anu * System.Math.Tan(LatInRadians) * (A * A / 2 +
+                      (5 - Tan2oflat + 9 * eta2 + 4 * eta2 * eta2) * A * A * A * A / 24 +
+                      (61 - 58 * Tan2oflat + Tan2oflat * Tan2oflat + 600 * eta2 - 330 * Ko2) * A * A * A * A * A * A / 720));
 
             // The zone is always -1, so neither branch can be true and no false northing is ever
             // added. Southern results therefore come out with negative northings, while UTMtoLL
