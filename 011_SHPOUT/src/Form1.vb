@@ -91,19 +91,19 @@ Public Class Form1
     ''' Writes the attribute schema and each feature as drawing commands.
     ''' </summary>
     Public Sub gravagml(ByVal arq)
-        Dim yy As IFeatureSet = DotSpatial.Data.FeatureSet.Open(arq)
-        Dim xx = yy.DataTable
+        Dim fs As IFeatureSet = DotSpatial.Data.FeatureSet.Open(arq)
+        Dim tabela = fs.DataTable
         Dim contador, j As Integer
         Dim coords As String = ""
         Dim tipo As String = ""
         Dim atrib As String = ""
         Dim creditos = ""
-        If yy.Features.Count > 0 Then
-            tipo = yy.Features(0).GeometryType
+        If fs.Features.Count > 0 Then
+            tipo = fs.Features(0).GeometryType
         End If
-        contador = xx.Rows(0).Table.Columns.Count
+        contador = tabela.Rows(0).Table.Columns.Count
         For i = 0 To contador - 1
-            atrib += "(list """ + xx.Rows(0).Table.Columns(i).ColumnName + """ """ + xx.Rows(0).Table.Columns(i).DataType.ToString + """)"
+            atrib += "(list """ + tabela.Rows(0).Table.Columns(i).ColumnName + """ """ + tabela.Rows(0).Table.Columns(i).DataType.ToString + """)"
         Next
         atrib = "(cria_tab_shapefile  ""AGKAPDATA"" ""Dados de Campo"" (list " & atrib & "))"
 
@@ -114,13 +114,13 @@ Public Class Form1
             Sw = My.Computer.FileSystem.OpenTextFileWriter("c:\teltano\jalvavik\dados\trf-data.xyz", True)
             Sw.WriteLine(atrib)
             j = 0
-            For Each feat As IFeature In yy.Features
+            For Each feat As IFeature In fs.Features
                 tipo = feat.GeometryType
                 coords = ""
                 For i = 0 To contador - 1
                     ' Row j must describe the feature being written, so rows and features have to
                     ' share the same order.
-                    coords += "(list """ + xx.Rows(j).Table.Columns(i).ColumnName + """ """ + xx.Rows(j)(i).ToString + """)"
+                    coords += "(list """ + tabela.Rows(j).Table.Columns(i).ColumnName + """ """ + tabela.Rows(j)(i).ToString + """)"
                 Next
                 coords = "(list " & coords & ")"
                 j = j + 1
