@@ -180,7 +180,6 @@ Public Class Form1
                 Passo = (Val_Max / Refina)  'Refinamento
                 For i = 0 To Refina 'Refinamento
                     Arr_Filtro.Add(Val_Min_Pl + (Passo * (i + 1)))
-                    Dim teste = Val_Min_Pl + (Passo * (i + 1))
                 Next
 
 
