@@ -16,13 +16,13 @@ namespace Display_Format_Converter {
             // GetCommandLineArgs puts the executable path at index 0, so this means exactly one
             // switch was passed.
             if (o.Length == 2) {
-                string kn;
+                string arg;
                 // The switch is matched case-insensitively; a missing or unknown switch opens
                 // SOBRE instead of the converter.
-                if ((kn = o[1].ToUpperInvariant()) == "/AGK") {
+                if ((arg = o[1].ToUpperInvariant()) == "/AGK") {
                     APPNAME = "JalvaVik\x00ae";
                     Application.Run(new MainScreen());
-                } else if (kn == "/4AG") {
+                } else if (arg == "/4AG") {
                     APPNAME = "brariTor\x00ae";
                     Application.Run(new MainScreen());
                 } else {
