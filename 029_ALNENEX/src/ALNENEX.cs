@@ -209,8 +209,7 @@ namespace ALNENEX
             if (string.IsNullOrEmpty(texto)) { return ""; }
             // Bytes in the ANSI code page that do not form valid UTF-8 become U+FFFD in the
             // result.
-            var uu = Encoding.UTF8.GetString(Encoding.Default.GetBytes(texto));
-            return uu;
+            return Encoding.UTF8.GetString(Encoding.Default.GetBytes(texto));
         }
 
         internal static Encoding DetectEncoding(string file)
@@ -302,7 +301,7 @@ namespace ALNENEX
                 //linha em branco - pular
                 if (String.IsNullOrEmpty(line.Trim())) { continue; }
                 var l = line;
-                string[] teste;
+                string[] celulas;
                 LTiposTemp.Clear();
                 // Drops one trailing delimiter so that "a;b;" splits into two cells rather than a
                 // third, empty one.
@@ -312,47 +311,47 @@ namespace ALNENEX
                 }
                 if (rbDelimitado.Checked)
                 {
-                    teste = l.Split(new string[] { delimitador }, StringSplitOptions.None);
+                    celulas = l.Split(new string[] { delimitador }, StringSplitOptions.None);
                     // The first non-blank line is always taken as the header. It sets qtAtts, the
                     // column names and the choices in the three column lists, and data rows start
                     // at i = 1.
                     if (i == 0)
                     {
-                        qtAtts = teste.Count();
-                        colunas = teste;
+                        qtAtts = celulas.Count();
+                        colunas = celulas;
                         for (int j = 0; j < qtAtts; j++)
                         {
                             LTipos.Add(true);
-                            listDados.Invoke(new Action(() => { listDados.Columns.Add(teste[j], 75); }));
-                            listLat.Invoke(new Action(() => { listLat.Items.Add(teste[j]); }));
-                            listLong.Invoke(new Action(() => { listLong.Items.Add(teste[j]); }));
-                            listElev.Invoke(new Action(() => { listElev.Items.Add(teste[j]); }));
+                            listDados.Invoke(new Action(() => { listDados.Columns.Add(celulas[j], 75); }));
+                            listLat.Invoke(new Action(() => { listLat.Items.Add(celulas[j]); }));
+                            listLong.Invoke(new Action(() => { listLong.Items.Add(celulas[j]); }));
+                            listElev.Invoke(new Action(() => { listElev.Items.Add(celulas[j]); }));
                         }
                     }
                     else
                     {
                         // Short rows are padded with "" up to the header width, so a row of header
                         // width or less adds exactly qtAtts cells to atributosTXT.
-                        if (teste.Length < colunas.Length)
+                        if (celulas.Length < colunas.Length)
                         {
-                            int ini = teste.Length;
-                            Array.Resize(ref teste, colunas.Length);
-                            for (int k = ini; k < teste.Length; k++) { teste[k] = ""; }
+                            int ini = celulas.Length;
+                            Array.Resize(ref celulas, colunas.Length);
+                            for (int k = ini; k < celulas.Length; k++) { celulas[k] = ""; }
                         }
                         int qt = 0;
                         for (int j = 0; j < qtAtts; j++)
                         {
                             int valor;//verifica se coluna é integer
-                            if (!Int32.TryParse(teste[j], out valor))
+                            if (!Int32.TryParse(celulas[j], out valor))
                             {
                                 double valorD;//verifica se coluna é para float
-                                if (!double.TryParse(teste[j], out valorD))
+                                if (!double.TryParse(celulas[j], out valorD))
                                 {
                                     // Every non-numeric cell is recorded, DMS text included, so a
                                     // DMS column ends up typed as text. Only cells that are
                                     // neither numeric nor DMS count toward rejecting the row.
                                     LTiposTemp.Add(j);
-                                    if (!((teste[j].Contains("d") | teste[j].Contains("°")) && teste[j].Contains("'") && teste[j].Contains("\"")))
+                                    if (!((celulas[j].Contains("d") | celulas[j].Contains("°")) && celulas[j].Contains("'") && celulas[j].Contains("\"")))
                                     {
                                         qt++;
                                     }
@@ -376,14 +375,14 @@ namespace ALNENEX
                                     {
                                         LTipos[pos] = false;
                                     }
-                                    foreach (string atributo in teste.Take(qtAtts))
+                                    foreach (string atributo in celulas.Take(qtAtts))
                                     {
                                         atributosTXT.Add(atributo);
                                     }
                                 }
                             }
                         }
-                        ListViewItem lista = new ListViewItem(teste);
+                        ListViewItem lista = new ListViewItem(celulas);
                         // Data row i goes to preview position i - 1, one below its count, because
                         // the header took i = 0.
                         listDados.Invoke(new Action(() => { listDados.Items.Insert(i - 1, lista); }));
@@ -393,7 +392,7 @@ namespace ALNENEX
                 {
                     String[] width = txtLargura.Text.Split(new string[] { "," }, StringSplitOptions.None); ;
                     qtAtts = width.Count();
-                    teste = new string[qtAtts];
+                    celulas = new string[qtAtts];
                     int ini = 0;
                     int qt = 0;
                     for (int j = 0; j < qtAtts; j++)
@@ -410,12 +409,12 @@ namespace ALNENEX
                             sTemp = l.Substring(ini, tam);
                         }
                         else { sTemp = ini < l.Length ? l.Substring(ini) : ""; }
-                        teste[j] = sTemp;
+                        celulas[j] = sTemp;
                         ini = ini + tam;
                         if (i == 0)
                         {
                             LTipos.Add(true);
-                            if (j == qtAtts - 1) { colunas = teste; }
+                            if (j == qtAtts - 1) { colunas = celulas; }
                             listDados.Invoke(new Action(() => { listDados.Columns.Add(sTemp, 75); }));
                             listLat.Invoke(new Action(() => { listLat.Items.Add(sTemp); }));
                             listLong.Invoke(new Action(() => { listLong.Items.Add(sTemp); }));
@@ -426,10 +425,10 @@ namespace ALNENEX
                             // Fixed-width rows do not check for DMS, so a DMS cell counts toward
                             // rejecting the row here.
                             int valor;//verifica se coluna é integer
-                            if (!Int32.TryParse(teste[j], out valor))
+                            if (!Int32.TryParse(celulas[j], out valor))
                             {
                                 double valorD;//verifica se coluna é para float
-                                if (!double.TryParse(teste[j], out valorD))
+                                if (!double.TryParse(celulas[j], out valorD))
                                 {
                                     LTiposTemp.Add(j);
                                     qt++;
@@ -448,7 +447,7 @@ namespace ALNENEX
                                     {
                                         LTipos[pos] = false;
                                     }
-                                    foreach (string atributo in teste)
+                                    foreach (string atributo in celulas)
                                     {
                                         atributosTXT.Add(atributo);
                                     }
@@ -456,7 +455,7 @@ namespace ALNENEX
                             }
                             if (j == qtAtts - 1)
                             {
-                                ListViewItem lista = new ListViewItem(teste);
+                                ListViewItem lista = new ListViewItem(celulas);
                                 listDados.Invoke(new Action(() => { listDados.Items.Insert(i - 1, lista); }));
                             }
                         }
