@@ -119,20 +119,20 @@ namespace AGE {
                 string items = (AGENGINE.FAIXAS_TEMATICAS.THEMEDATA[i].Items).ToString("0");
                 string vertices = (AGENGINE.FAIXAS_TEMATICAS.THEMEDATA[i].Vertices).ToString("0");
                 double size = 0;
-                int insum1 = Convert.ToInt32(items);
-                int insum2 = Convert.ToInt32(vertices);
+                int numItems = Convert.ToInt32(items);
+                int numVertices = Convert.ToInt32(vertices);
                 // The option decides which argument pair of ShapefileSize receives the counts.
                 // Option 0 passes only the item count.
                 switch (OpcaoTamanho)
                 {
                     case 0:
-                        size = Utils.ShapefileSize(0, 0, 0, 0, insum1);
+                        size = Utils.ShapefileSize(0, 0, 0, 0, numItems);
                         break;
                     case 1:
-                        size = Utils.ShapefileSize(0, 0, insum1, insum2, 0);
+                        size = Utils.ShapefileSize(0, 0, numItems, numVertices, 0);
                         break;
                     case 2:
-                        size = Utils.ShapefileSize(insum1, insum2, 0, 0, 0);
+                        size = Utils.ShapefileSize(numItems, numVertices, 0, 0, 0);
                         break;
                 }
                 string ssize = size.ToString("0.0000");
@@ -234,18 +234,18 @@ namespace AGE {
                     string items = (AGENGINE.FAIXAS_TEMATICAS.THEMEDATA[i].Items).ToString("0");
                     string vertices = (AGENGINE.FAIXAS_TEMATICAS.THEMEDATA[i].Vertices).ToString("0");
                     double size = 0;
-                    int insum1 = Convert.ToInt32(items);
-                    int insum2 = Convert.ToInt32(vertices);
+                    int numItems = Convert.ToInt32(items);
+                    int numVertices = Convert.ToInt32(vertices);
                     switch (OpcaoTamanho)
                     {
                         case 0:
-                            size = Utils.ShapefileSize(0, 0, 0, 0, insum1);
+                            size = Utils.ShapefileSize(0, 0, 0, 0, numItems);
                             break;
                         case 1:
-                            size = Utils.ShapefileSize(0, 0, insum1, insum2, 0);
+                            size = Utils.ShapefileSize(0, 0, numItems, numVertices, 0);
                             break;
                         case 2:
-                            size = Utils.ShapefileSize(insum1, insum2, 0, 0, 0);
+                            size = Utils.ShapefileSize(numItems, numVertices, 0, 0, 0);
                             break;
                     }
                     string ssize = size.ToString("0.0000");
