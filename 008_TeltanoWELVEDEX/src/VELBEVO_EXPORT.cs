@@ -166,11 +166,11 @@ namespace Teltano.WELVEDEX
                         // zip with the field uuid and designator.
                         DeleteNotNeededFiles(_tempPath);
 
-                        var zipIte = Path.Combine(_outputPath, shpFileName + ".zip");
+                        var zipFile = Path.Combine(_outputPath, shpFileName + ".zip");
 
                         // The temporary folder is deleted only when the zip file exists
                         // afterwards.
-                        if (ZipFieldFiles(_tempPath, zipIte))
+                        if (ZipFieldFiles(_tempPath, zipFile))
                         {
                             Directory.Delete(_tempPath, true);
                         }
@@ -614,29 +614,29 @@ namespace Teltano.WELVEDEX
             if (fldSize > fNSize) fldSize = fNSize; // this field name max size is 32 (chars)
             var maxDefSize = (fNSize - 2 - fldSize) / 2; // space available between separators
 
-            int actSize = 0;
+            int clientSize = 0;
             if (maxDefSize > 0)
             {
                 if (CLIENT.Length <= maxDefSize)
-                    actSize = CLIENT.Length; // space to use
+                    clientSize = CLIENT.Length; // space to use
                 else
-                    actSize = maxDefSize; // maximum space available
+                    clientSize = maxDefSize; // maximum space available
             }
 
-            int actSiza = 0;
+            int farmSize = 0;
             if (maxDefSize > 0)
             {
                 if (FARM.Length <= maxDefSize)
-                    actSiza = FARM.Length;  // space to use
+                    farmSize = FARM.Length;  // space to use
                 else
-                    actSiza = maxDefSize;  // maximum space available
+                    farmSize = maxDefSize;  // maximum space available
             }
 
             if (maxDefSize > 0)
             {
                 // if CLIENT, FARM or FIELD never use the whole space available, original format maintained 
-                fileName = FIELD.Substring(0, fldSize).ToUpperInvariant() + iniSep + FARM.Substring(0, 1).ToUpperInvariant() + FARM.Substring(1, actSiza - 1).ToLowerInvariant() +
-                 iniSep + CLIENT.Substring(0, 1).ToUpperInvariant() + CLIENT.Substring(1, actSize - 1).ToLowerInvariant();
+                fileName = FIELD.Substring(0, fldSize).ToUpperInvariant() + iniSep + FARM.Substring(0, 1).ToUpperInvariant() + FARM.Substring(1, farmSize - 1).ToLowerInvariant() +
+                 iniSep + CLIENT.Substring(0, 1).ToUpperInvariant() + CLIENT.Substring(1, clientSize - 1).ToLowerInvariant();
             }
             else
             {
