@@ -64,8 +64,6 @@ namespace PP_UI
                 _dataModel = new AgGateway.ADAPT.ApplicationDataModel.ADM.ApplicationDataModel();
                 _catalog = _dataModel.Catalog = new AgGateway.ADAPT.ApplicationDataModel.ADM.Catalog();
             }
-			var cados = _catalog.Description;
-
 			_catalog.Description = "TELTANO";
 
 			string clientName = cField.ClientName;
