@@ -2537,10 +2537,10 @@ namespace AGK_ISOXML
             string NOMECOLUNA = nomeOri;
             // Unknown names come back unchanged. For a name mapped more than once, the first
             // mapping wins.
-            int hg = this._LColunas.FindIndex(x => x.Original == nomeOri);
-            if (hg > -1)
+            int idx = this._LColunas.FindIndex(x => x.Original == nomeOri);
+            if (idx > -1)
             {
-                NOMECOLUNA = _LColunas[hg].Tratada;
+                NOMECOLUNA = _LColunas[idx].Tratada;
             }
             return NOMECOLUNA;
         }
