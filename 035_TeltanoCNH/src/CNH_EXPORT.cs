@@ -966,16 +966,16 @@ public class CNH_EXPORT {
         for (int i = 0; i < existingCard.GrowerCollection.Count; i++)
         {
             ICNHV2Grower sg = existingCard.GrowerCollection.Entry(i);
-            ICNHV2SetupGrower setupweird = null;
+            ICNHV2SetupGrower setupGrower = null;
 
             string growerSuid = sg.SUID;
-            // The lookup sets setupweird only when the SUID is already present, so a null result
+            // The lookup sets setupGrower only when the SUID is already present, so a null result
             // means the grower must be added.
-            setupCard.SetupGrowerCollection.IsGrowerInColl(ref growerSuid, ref setupweird);
+            setupCard.SetupGrowerCollection.IsGrowerInColl(ref growerSuid, ref setupGrower);
 
-            if (setupweird == null) //if not exists
+            if (setupGrower == null) //if not exists
             {
-                setupCard.SetupGrowerCollection.AddGrower(sg, ref setupweird);
+                setupCard.SetupGrowerCollection.AddGrower(sg, ref setupGrower);
             }
         }
 
