@@ -15,7 +15,7 @@ namespace Teltano.Utils
         /// </summary>
         public static bool TreatColumns(string[] columns, out List<string> newColumns)
         {
-            bool flag = false;
+            bool changed = false;
             List<string> list = new List<string>();
             StringComparison comparison = StringComparison.CurrentCultureIgnoreCase;
             for (int i = 0; i < columns.Length; i++)
@@ -25,55 +25,55 @@ namespace Teltano.Utils
                 // and indexes no longer line up.
                 if (str.Replace(" ", "").Length > 0)
                 {
-                    bool flag2 = false;
+                    bool prefixStripped = false;
                     // When a prefix is stripped, matching below also counts other columns carrying
                     // either prefix. For example, "vrYield" and "dtYield" both become "Yield" and
                     // then collide.
                     if (str.Length > 2 && (str.StartsWith("vr", comparison) | str.StartsWith("dt", comparison)))
                     {
                         str = (str.Substring(2));
-                        flag2 = true;
+                        prefixStripped = true;
                     }
                     if ((str.Length > 11))
                         str = str.Substring(0, 11);
-                    string[] strArray;
-                    if (!flag2)
+                    string[] matches;
+                    if (!prefixStripped)
                     {
                         // A one-letter name is matched exactly rather than as a prefix. Otherwise
                         // it would match every column that starts with that letter.
                         if (str.Length == 1)
-                            strArray = Array.FindAll(columns, x => x.Equals(str, comparison));
+                            matches = Array.FindAll(columns, x => x.Equals(str, comparison));
                         else
-                            strArray = Array.FindAll(columns, x => x.StartsWith(str, comparison));
+                            matches = Array.FindAll(columns, x => x.StartsWith(str, comparison));
                     }
                     else
-                        strArray = Array.FindAll(columns, x => (x.Equals(str, comparison) | x.StartsWith("vr" + str, comparison) | x.StartsWith("dt" + str, comparison)));
+                        matches = Array.FindAll(columns, x => (x.Equals(str, comparison) | x.StartsWith("vr" + str, comparison) | x.StartsWith("dt" + str, comparison)));
                     // With 2 to 9 matches the last character becomes a running number, for example
                     // "Yield" then "Yiel1", "Yiel2". With 10 or more matches the last two
                     // characters become "01", "02" and so on. This assumes str has at least 2
                     // characters, otherwise Substring throws.
-                    if (strArray.Length > 1)
+                    if (matches.Length > 1)
                     {
-                        if (strArray.Length < 10)
+                        if (matches.Length < 10)
                         {
                             // The number counts names already emitted that share the shortened
                             // stem, so it depends on column order.
-                            string[] strArray2 = Array.FindAll(list.ToArray(), x => x.StartsWith(str.Substring(0, str.Length - 1), comparison));
-                            str = str.Substring(0, (str.Length - 1)) + (strArray2.Length + 1);
+                            string[] sameStem = Array.FindAll(list.ToArray(), x => x.StartsWith(str.Substring(0, str.Length - 1), comparison));
+                            str = str.Substring(0, (str.Length - 1)) + (sameStem.Length + 1);
                         }
                         else
                         {
-                            string[] strArray3 = Array.FindAll(list.ToArray(), x => x.StartsWith(str.Substring(0, str.Length - 2), comparison));
-                            str = str.Substring(0, str.Length - 2) + (strArray3.Length + 1).ToString("00");
+                            string[] sameStem = Array.FindAll(list.ToArray(), x => x.StartsWith(str.Substring(0, str.Length - 2), comparison));
+                            str = str.Substring(0, str.Length - 2) + (sameStem.Length + 1).ToString("00");
                         }
                     }
                     list.Add(str);
                     if (!(str == columns[i]))
-                        flag = true;
+                        changed = true;
                 }
             }
             newColumns = list;
-            return flag;
+            return changed;
         }
 
         /// <summary>
@@ -82,7 +82,7 @@ namespace Teltano.Utils
         /// </summary>
         public static bool TreatColumnsNoCharLimit(string[] columns, out List<string> newColumns)
         {
-            bool flag = false;
+            bool changed = false;
             List<string> list = new List<string>();
             StringComparison comparison = StringComparison.CurrentCultureIgnoreCase;
             for (int i = 0; i < columns.Length; i++)
@@ -90,42 +90,42 @@ namespace Teltano.Utils
                 string str = Regex.Replace(columns[i], @"[^A-Za-z0-9_-]", "");
                 if (str.Replace(" ", "").Length > 0)
                 {
-                    bool flag2 = false;
+                    bool prefixStripped = false;
                     if (str.Length > 2 && (str.StartsWith("vr", comparison) | str.StartsWith("dt", comparison)))
                     {
                         str = (str.Substring(2));
-                        flag2 = true;
+                        prefixStripped = true;
                     }
-                    string[] strArray;
-                    if (!flag2)
+                    string[] matches;
+                    if (!prefixStripped)
                     {
                         if (str.Length == 1)
-                            strArray = Array.FindAll(columns, x => x.Equals(str, comparison));
+                            matches = Array.FindAll(columns, x => x.Equals(str, comparison));
                         else
-                            strArray = Array.FindAll(columns, x => x.StartsWith(str, comparison));
+                            matches = Array.FindAll(columns, x => x.StartsWith(str, comparison));
                     }
                     else
-                        strArray = Array.FindAll(columns, x => (x.Equals(str, comparison) | x.StartsWith("vr" + str, comparison) | x.StartsWith("dt" + str, comparison)));
-                    if (strArray.Length > 1)
+                        matches = Array.FindAll(columns, x => (x.Equals(str, comparison) | x.StartsWith("vr" + str, comparison) | x.StartsWith("dt" + str, comparison)));
+                    if (matches.Length > 1)
                     {
-                        if (strArray.Length < 10)
+                        if (matches.Length < 10)
                         {
-                            string[] strArray2 = Array.FindAll(list.ToArray(), x => x.StartsWith(str.Substring(0, str.Length - 1), comparison));
-                            str = str.Substring(0, (str.Length - 1)) + (strArray2.Length + 1);
+                            string[] sameStem = Array.FindAll(list.ToArray(), x => x.StartsWith(str.Substring(0, str.Length - 1), comparison));
+                            str = str.Substring(0, (str.Length - 1)) + (sameStem.Length + 1);
                         }
                         else
                         {
-                            string[] strArray3 = Array.FindAll(list.ToArray(), x => x.StartsWith(str.Substring(0, str.Length - 2), comparison));
-                            str = str.Substring(0, str.Length - 2) + (strArray3.Length + 1).ToString("00");
+                            string[] sameStem = Array.FindAll(list.ToArray(), x => x.StartsWith(str.Substring(0, str.Length - 2), comparison));
+                            str = str.Substring(0, str.Length - 2) + (sameStem.Length + 1).ToString("00");
                         }
                     }
                     list.Add(str);
                     if (!(str == columns[i]))
-                        flag = true;
+                        changed = true;
                 }
             }
             newColumns = list;
-            return flag;
+            return changed;
         }
 
 
