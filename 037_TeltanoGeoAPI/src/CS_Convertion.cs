@@ -436,11 +436,11 @@ namespace Teltano.GeoAPI
           feature.point = Reproject ( feature.point , CSIn, CSOut, Proj4Str );
         }
 
-        Point feature2 = FS.Features[0];
+        Point firstPoint = FS.Features[0];
 
         // If the first point is unchanged the reprojection is taken to have not happened, so EPSG
         // stays CSIn; any difference marks the set as CSOut.
-        if ( pntCheck.X == feature2.point.X && pntCheck.Y == feature2.point.Y )
+        if ( pntCheck.X == firstPoint.point.X && pntCheck.Y == firstPoint.point.Y )
         {
           fsRes.EPSG = CSIn;
         }
@@ -462,9 +462,9 @@ namespace Teltano.GeoAPI
           feature.Points = Reproject ( feature.Points, CSIn, CSOut, Proj4Str );
         }
 
-        Line feature3 = FS.Features[0];
+        Line firstLine = FS.Features[0];
 
-        if ( pntCheck.X == feature3.Points[0].X && pntCheck.Y == feature3.Points[0].Y )
+        if ( pntCheck.X == firstLine.Points[0].X && pntCheck.Y == firstLine.Points[0].Y )
         {
           fsRes.EPSG = CSIn;
         }
@@ -484,15 +484,15 @@ namespace Teltano.GeoAPI
             pntCheck = new FieldData.Point ( feature.OuterRing[0].X, feature.OuterRing[0].Y );
           }
           feature.OuterRing = Reproject ( feature.OuterRing, CSIn, CSOut, Proj4Str );
-          foreach ( Ring item2 in feature.InnerRings )
+          foreach ( Ring innerRing in feature.InnerRings )
           {
-            item2.Points = Reproject ( item2.Points, CSIn, CSOut, Proj4Str );
+            innerRing.Points = Reproject ( innerRing.Points, CSIn, CSOut, Proj4Str );
           }
         }
 
-        Polygon feature4 = FS.Features[0];
+        Polygon firstPolygon = FS.Features[0];
 
-        if ( pntCheck.X == feature4.OuterRing[0].X && pntCheck.Y == feature4.OuterRing[0].Y )
+        if ( pntCheck.X == firstPolygon.OuterRing[0].X && pntCheck.Y == firstPolygon.OuterRing[0].Y )
         {
           fsRes.EPSG = CSIn;
         }
@@ -507,22 +507,22 @@ namespace Teltano.GeoAPI
 
         foreach ( MultiPolygon feature in FS.Features )
         {
-          foreach ( Polygon item2 in feature.Polygons )
+          foreach ( Polygon polygon in feature.Polygons )
           {
             if ( pntCheck == null )
             {
-              pntCheck = new FieldData.Point ( item2.OuterRing[0].X, item2.OuterRing[0].Y );
+              pntCheck = new FieldData.Point ( polygon.OuterRing[0].X, polygon.OuterRing[0].Y );
             }
-            item2.OuterRing = Reproject ( item2.OuterRing, CSIn, CSOut, Proj4Str );
-            foreach ( Ring item3 in item2.InnerRings )
+            polygon.OuterRing = Reproject ( polygon.OuterRing, CSIn, CSOut, Proj4Str );
+            foreach ( Ring innerRing in polygon.InnerRings )
             {
-              item3.Points = Reproject ( item3.Points, CSIn, CSOut, Proj4Str );
+              innerRing.Points = Reproject ( innerRing.Points, CSIn, CSOut, Proj4Str );
             }
           }
         }
 
-        MultiPolygon feature5 = FS.Features[0];
-        Polygon poly = feature5.Polygons[0];
+        MultiPolygon firstMultiPolygon = FS.Features[0];
+        Polygon poly = firstMultiPolygon.Polygons[0];
 
         if ( pntCheck.X == poly.OuterRing[0].X && pntCheck.Y == poly.OuterRing[0].Y )
         {
