@@ -8,7 +8,7 @@ using Xunit;
 
 namespace GarraTix.Tests
 {
-    /// <summary>J002.22–J002.42: each export target of the EXPORT dialog on fields the test builds, files read back.</summary>
+    /// <summary>Each export target of the EXPORT dialog on fields the test builds, files read back.</summary>
     [Collection("dialog")]
     public class ExportTests : ExportHarness
     {

@@ -12,7 +12,7 @@ using FPoint = Teltano.FieldData.Point;
 
 namespace PrecisionPlantingTests
 {
-    /// <summary>J007: ExportPP writes SendTo2020/&lt;client&gt;_&lt;farm&gt;_&lt;field&gt;.shp + .mcd; cfgFile writes the SeedSense cfg.</summary>
+    /// <summary>ExportPP writes SendTo2020/&lt;client&gt;_&lt;farm&gt;_&lt;field&gt;.shp + .mcd; cfgFile writes the SeedSense cfg.</summary>
     public class PPExportTests : IDisposable
     {
         readonly string dir = Path.Combine(Path.GetTempPath(), "pp_" + Path.GetRandomFileName());

@@ -13,7 +13,7 @@ using FPoint = Teltano.FieldData.Point;
 
 namespace WelvedexTests
 {
-    /// <summary>J008: ExportVELBEVO zips FIXED_WAYLINES, BOUNDARY, BOUNDARY_HOLES, AREA_OBSTACLES, FIELD.dbf and the .ini.</summary>
+    /// <summary>ExportVELBEVO zips FIXED_WAYLINES, BOUNDARY, BOUNDARY_HOLES, AREA_OBSTACLES, FIELD.dbf and the .ini.</summary>
     public class VelbevoExportTests : IDisposable
     {
         readonly string dir = Path.Combine(Path.GetTempPath(), "velbevo_" + Path.GetRandomFileName());

@@ -3,7 +3,7 @@ Imports DotSpatial.Data
 Imports DotSpatial.Topology
 Imports Xunit
 
-' J010: a CSV of points (columns named in impar.txt) becomes the point shapefile transferpts.shp, each
+' A CSV of points (columns named in impar.txt) becomes the point shapefile transferpts.shp, each
 ' CSV column a text field. The program parses numbers in the user's comma-decimal culture (pt-BR).
 Public Class CsvTests
 

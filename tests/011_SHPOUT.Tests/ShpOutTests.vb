@@ -4,8 +4,8 @@ Imports DotSpatial.Data
 Imports DotSpatial.Topology
 Imports Xunit
 
-' J011.1 without an argument: trf-data.xml becomes agkpts/agklns/agkpls.shp.
-' J011.2 with a shapefile argument: its schema and features are appended to trf-data.xyz as CAD commands.
+' Without an argument: trf-data.xml becomes agkpts/agklns/agkpls.shp.
+' With a shapefile argument: its schema and features are appended to trf-data.xyz as CAD commands.
 Public Class ShpOutTests
 
     Private Shared Function Dados(work As String) As String

@@ -5,10 +5,10 @@ Imports DotSpatial.Data
 Imports DotSpatial.Topology
 Imports Xunit
 
-' J015.1 "Analisar": the planned and executed polygon shapefiles named in transf-shp.txt are drawn in grey
+' "Analisar": the planned and executed polygon shapefiles named in transf-shp.txt are drawn in grey
 ' bands of the chosen fields (PLANEJADO.PNG, EXECUTADO.PNG), put side by side (JUNTAS.PNG) and compared
 ' pixel by pixel (COMPARACAO.PNG: green where equal, blue where more was applied than planned...).
-' J015.2 the hidden test buttons on their fixed files: centroids with a value as Z (Button1), union
+' The hidden test buttons on their fixed files: centroids with a value as Z (Button1), union
 ' (Button2), intersection of two layers (Button3).
 Public Class ComparaSupTests
     Implements IDisposable

@@ -10,8 +10,8 @@ using Xunit;
 
 namespace ShapeCleaner.Tests
 {
-    // J020.1 choose a shapefile (fields listed, 2D offered for Z data); J020.2 read the range of a numeric
-    // field; J020.3 process: duplicates (same first vertex, nothing of one outside the other) are removed,
+    // Choose a shapefile (fields listed, 2D offered for Z data); read the range of a numeric
+    // field; process: duplicates (same first vertex, nothing of one outside the other) are removed,
     // keeping the highest value in range, values out of range go to a file of their own, the projection is
     // kept (WGS 84 when the input has none), and "2D" drops the heights.
     public class ShapeCleanerTests : IDisposable

@@ -9,7 +9,7 @@ using Xunit;
 namespace LanteLin.Tests
 {
     /// <summary>
-    /// J027.2 ApiClient's calls against the stand-in service (base URL set on the internal Program as the
+    /// ApiClient's calls against the stand-in service (base URL set on the internal Program as the
     /// LanteLinApi setting does): token exchange and refresh, companies, the import and its error reasons.
     /// </summary>
     public class ApiClientTests : IDisposable

@@ -9,8 +9,8 @@ using Xunit;
 
 namespace ALNENEX.Tests
 {
-    // J029.1 read a delimited text file: preview, columns typed, LAT/LONG/ELEV picked by their headers;
-    // J029.2 import: earlier CSV.* removed, a PointZ shapefile CSV.shp (long → X, lat → Y, elevation → Z,
+    // Read a delimited text file: preview, columns typed, LAT/LONG/ELEV picked by their headers;
+    // Import: earlier CSV.* removed, a PointZ shapefile CSV.shp (long → X, lat → Y, elevation → Z,
     // DMS converted) with the columns as attributes, and the note CSV.txt (coordinate-system code, 1/0 for
     // attributes); WGS 84 is written as the projection only when no coordinate system is selected.
     public class AlnenexTests : IDisposable

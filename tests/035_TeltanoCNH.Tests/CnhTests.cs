@@ -12,7 +12,7 @@ using FPoint = Teltano.FieldData.Point;
 namespace CnhTests
 {
     /// <summary>
-    /// J035: ExportCN1 checks CNH-EXP inside each call, with no cached result a test could set, so its card
+    /// ExportCN1 checks CNH-EXP inside each call, with no cached result a test could set, so its card
     /// building can't be reached here without a licence: the test shows each overload refusing.
     /// </summary>
     public class CnhTests : IDisposable

@@ -13,7 +13,7 @@ using FPoint = Teltano.FieldData.Point;
 
 namespace WelbebexTests
 {
-    /// <summary>J039: WelbebexFix copies a display's shapefile to the destination under a free name; WELBEBEX_EXPORT writes a field.</summary>
+    /// <summary>WelbebexFix copies a display's shapefile to the destination under a free name; WELBEBEX_EXPORT writes a field.</summary>
     public class WelbebexTests : IDisposable
     {
         readonly string dir = Path.Combine(Path.GetTempPath(), "welbebex_" + Path.GetRandomFileName());

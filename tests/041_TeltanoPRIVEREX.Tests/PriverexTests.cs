@@ -14,7 +14,7 @@ using FPoint = Teltano.FieldData.Point;
 
 namespace PriverexTests
 {
-    /// <summary>J041: ExportPRIVEREX writes one shapefile per line, adaptive set and boundary name; PriverexFix copies a polygon shapefile.</summary>
+    /// <summary>ExportPRIVEREX writes one shapefile per line, adaptive set and boundary name; PriverexFix copies a polygon shapefile.</summary>
     public class PriverexTests : IDisposable
     {
         readonly string dir = Path.Combine(Path.GetTempPath(), "priverex_" + Path.GetRandomFileName());
