@@ -373,14 +373,7 @@ namespace GarraTix
                                         }
                                         catch (Exception e)
                                         {
-                                            this.tree.Invoke((Action)delegate
-                                            {
-                                                nodeItem.ForeColor = Color.Red;
-                                                tree.Update();
-                                            });
-                                            this.lbStatus.Text = e.Message;
-                                            statusStrip.Update();
-                                            MessageBox.Show(e.Message);
+                                            ShowWriteError(nodeItem, e);
                                         }
                                     }
                                 }
@@ -403,6 +396,18 @@ namespace GarraTix
                 }
             }
 
+        }
+
+        /// <summary>
+        /// A shapefile that could not be written: its item turns red and the error is shown in the
+        /// status line and a message box.
+        /// </summary>
+        private void ShowWriteError(TreeNode nodeItem, Exception e)
+        {
+            tree.Invoke((Action)(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
+            lbStatus.Text = e.Message;
+            statusStrip.Update();
+            MessageBox.Show(e.Message);
         }
 
         #region Windows Form Designer generated code

@@ -313,13 +313,7 @@ namespace GarraTix {
                                             Writer.SaveAsSHP(result, _outName, 4326);
                                             if (!_convertSucess) { _convertSucess = true; }
                                         } catch (Exception e) {
-                                            tree.Invoke(new Action(() => {
-                                                nodeItem.ForeColor = System.Drawing.Color.Red;
-                                                tree.Update();
-                                            }));
-                                            lbStatus.Text = e.Message;
-                                            statusStrip.Update();
-                                            System.Windows.Forms.MessageBox.Show(e.Message);
+                                            ShowWriteError(nodeItem, e);
                                         }
                                     }
                                 } else {

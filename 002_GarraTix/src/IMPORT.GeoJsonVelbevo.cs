@@ -185,10 +185,7 @@ namespace GarraTix
                                             }
                                             catch (Exception e)
                                             {
-                                                tree.Invoke((Action)(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
-                                                lbStatus.Text = e.Message;
-                                                statusStrip.Update();
-                                                MessageBox.Show(e.Message);
+                                                ShowWriteError(nodeItem, e);
                                             }
                                         }
                                     }

@@ -129,10 +129,7 @@ namespace GarraTix
                                     }
                                     catch (Exception ex)
                                     {
-                                        tree.Invoke(new Action(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
-                                        lbStatus.Text = ex.Message;
-                                        statusStrip.Update();
-                                        MessageBox.Show(ex.Message);
+                                        ShowWriteError(nodeItem, ex);
                                     }
                                 }
                             }
@@ -249,10 +246,7 @@ namespace GarraTix
                                     }
                                     catch (Exception ex)
                                     {
-                                        tree.Invoke(new Action(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
-                                        lbStatus.Text = ex.Message;
-                                        statusStrip.Update();
-                                        MessageBox.Show(ex.Message);
+                                        ShowWriteError(nodeItem, ex);
                                     }
                                 }
                             }
@@ -431,10 +425,7 @@ namespace GarraTix
                                     }
                                     catch (Exception ex)
                                     {
-                                        tree.Invoke(new Action(() => { nodeItem.ForeColor = Color.Red; tree.Update(); }));
-                                        lbStatus.Text = ex.Message;
-                                        statusStrip.Update();
-                                        MessageBox.Show(ex.Message);
+                                        ShowWriteError(nodeItem, ex);
                                     }
                                 }
                             }
