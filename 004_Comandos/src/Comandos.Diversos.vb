@@ -77,7 +77,7 @@ Partial Public Class Comandos
 
 
                 tr.Commit()
-            Catch ex As Autodesk.AutoCAD.Runtime.Exception
+            Catch ex As System.Exception
                 acCurEd.WriteMessage("Failed to create volume surface: {0}", _
                                         ex.Message)
                 tr.Abort()
@@ -106,13 +106,14 @@ Partial Public Class Comandos
     End Function
 
     ''' <summary>
-    ''' This returns the elevation when the point lies on the surface. FindElevationAtXY throws
+    ''' This returns True when the point lies on the surface. FindElevationAtXY throws
     ''' outside the surface, and that case returns False. Callers test the result as a Boolean, so
-    ''' any non-zero elevation counts as inside.
+    ''' any point on the surface counts as inside, whatever its elevation.
     ''' </summary>
     Public Function taDentro(ByVal oSurface As TinSurface, ByVal ponto As Point2d)
         Try
-            taDentro = oSurface.FindElevationAtXY(ponto.X, ponto.Y)
+            oSurface.FindElevationAtXY(ponto.X, ponto.Y)
+            taDentro = True
         Catch
             taDentro = False
         End Try
@@ -130,7 +131,7 @@ Partial Public Class Comandos
         Dim ed As Document = acAp.DocumentManager.MdiActiveDocument
 
         ' 2. Start a transaction
-        Dim tr As Transaction = _
+        Using tr As Transaction = _
         acAp.DocumentManager.MdiActiveDocument.Database.
         TransactionManager.StartTransaction()
 
@@ -155,11 +156,11 @@ Partial Public Class Comandos
                 ' Obtain the surface properties.
                 Dim sProps As TinSurfaceGeneral = surface.GetGeneralProperties()
 
-                Dim reader = System.IO.File.OpenText("f:\fall line\\fall.txt")
+                Using reader = System.IO.File.OpenText("f:\fall line\\fall.txt")
 
                 ' True opens raise.txt for appending, so each run adds lines after earlier
                 ' results. Each line is x;y;z;grid, for example 100;200;50.5;49.8.
-                Dim writer As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter("f:\fall line\\raise.txt", True)
+                Using writer As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter("f:\fall line\\raise.txt", True)
                 While reader.Peek <> -1
                     ' Each input line must be "x;y;z". A line with fewer than three fields throws,
                     ' which the outer Catch reports.
@@ -183,6 +184,8 @@ Partial Public Class Comandos
                 End While
                 reader.Close()
                 writer.Close()
+                End Using
+                End Using
 
             Else
                 ed1.WriteMessage(I18n.TXT("@cmd_string64"))
@@ -194,6 +197,7 @@ Partial Public Class Comandos
             ed1.WriteMessage(ex.Message)
             tr.Abort()
         End Try
+        End Using
 
     End Sub
 
@@ -326,8 +330,8 @@ Partial Public Class Comandos
 
                             End If
 
-                            acTrans.Commit()
                             receiveSurface.Rebuild()
+                            acTrans.Commit()
                         Else
                             MsgBox("São permitidas no máximo 50 faixas de elevação.")
                         End If
@@ -505,7 +509,11 @@ Partial Public Class Comandos
                     opdLargura.AllowZero = False
                     opdLargura.AllowNegative = False
                     ' 10. Obtain the maximum triangle length from the user command-line input
-                    Dim larguraResultado_ As Double = acCurEd.GetDouble(opdLargura).Value.ToString
+                    Dim larguraRes As PromptDoubleResult = acCurEd.GetDouble(opdLargura)
+                    If larguraRes.Status <> PromptStatus.OK AndAlso larguraRes.Status <> PromptStatus.None Then
+                        Return
+                    End If
+                    Dim larguraResultado_ As Double = larguraRes.Value.ToString
 
                     If (larguraResultado_ = 0) Then
                         larguraResultado_ = 15
@@ -531,7 +539,7 @@ Partial Public Class Comandos
                     StyleTin.GetDisplayStylePlan(SurfaceDisplayStyleType.MajorContour).Layer = "0"
 
                     StyleTin.GetDisplayStylePlan(SurfaceDisplayStyleType.MinorContour).Color = Color.FromRgb(0, 255, 0)
-                    StyleTin.GetDisplayStylePlan(SurfaceDisplayStyleType.MajorContour).Layer = "0"
+                    StyleTin.GetDisplayStylePlan(SurfaceDisplayStyleType.MinorContour).Layer = "0"
 
                     StyleTin.GetDisplayStylePlan(SurfaceDisplayStyleType.MajorContour).Visible = True
                     StyleTin.GetDisplayStylePlan(SurfaceDisplayStyleType.MinorContour).Visible = True
@@ -545,7 +553,6 @@ Partial Public Class Comandos
 
                     outSurface.StyleId = sStyleId
 
-                    tr.Commit()
                     ' The rebuild runs after the contours and build options are set, and before
                     ' the border is extracted from the resulting triangles.
                     outSurface.Rebuild()
@@ -554,6 +561,7 @@ Partial Public Class Comandos
 
                     ' Extract the outer boundary.
                     outSurface.ExtractBorder(Civil.SurfaceExtractionSettingsType.Plan)
+                    tr.Commit()
 
                 End If
 
