@@ -171,8 +171,8 @@ Partial Public Class Comandos
         ACADDocument.Database.Pdsize = 10.0
         For Each point As Point3d In sinks
             Dim pointSink As New DBPoint(point)
-            pointSink.Color = Autodesk.AutoCAD.Colors.Color.FromRgb(0, 255, 255)
             pointSink.SetDatabaseDefaults()
+            pointSink.Color = Autodesk.AutoCAD.Colors.Color.FromRgb(0, 255, 255)
             ms.AppendEntity(pointSink)
             ts.AddNewlyCreatedDBObject(pointSink, True)
         Next
@@ -224,7 +224,12 @@ Partial Public Class Comandos
             gridSpaceOpts.AllowNegative = False
 
 
-            Dim gridSpace As Double = CDbl(curEd.GetDistance(gridSpaceOpts).Value.ToString)
+            Dim gridSpaceRes As PromptDoubleResult = curEd.GetDistance(gridSpaceOpts)
+            If gridSpaceRes.Status <> PromptStatus.OK Then
+                tm.Abort()
+                Exit Sub
+            End If
+            Dim gridSpace As Double = CDbl(gridSpaceRes.Value.ToString)
 
             ' Nodes run from the minimum corner in steps of gridSpace until they pass the maximum.
             ' An X range of 0..25 with spacing 10 gives columns at 0, 10 and 20, so coverage can
@@ -322,7 +327,12 @@ Partial Public Class Comandos
             gridSpaceOpts.AllowNegative = False
 
 
-            Dim gridSpace As Double = CDbl(curEd.GetDistance(gridSpaceOpts).Value.ToString)
+            Dim gridSpaceRes As PromptDoubleResult = curEd.GetDistance(gridSpaceOpts)
+            If gridSpaceRes.Status <> PromptStatus.OK Then
+                tm.Abort()
+                Exit Sub
+            End If
+            Dim gridSpace As Double = CDbl(gridSpaceRes.Value.ToString)
 
             Do While ymin <= oSurfaceProperties.MaximumCoordinateY
 
