@@ -283,6 +283,7 @@ Partial Public Class Comandos
                         MsgBox(ex.ToString)
 
                         tr.Abort()
+                        Return vl
 
                     Finally
                         records.Dispose()
@@ -381,7 +382,8 @@ Partial Public Class Comandos
                                     ' The extra 0.1 lets the end point be included when the summed
                                     ' steps come out slightly past the length through rounding.
                                     While pos <= poly.Length + 0.1
-                                        lispoint.Add(poly.GetPointAtDist(pos))
+                                        lispoint.Add(poly.GetPointAtDist(Math.Min(pos, poly.Length)))
+                                        If pos >= poly.Length Then Exit While
                                         pos += pdis
                                     End While
                                     Dim pto As New Point3d
@@ -536,6 +538,7 @@ Partial Public Class Comandos
                     Catch ex As Autodesk.AutoCAD.Runtime.Exception
                         MsgBox(ex.ToString)
                         tr.Abort()
+                        Return
 
                     Finally
                         ' The records collection is disposed whether or not the copy succeeded.
