@@ -91,7 +91,12 @@ Partial Public Class Comandos
                 ' random points.
                 ptosROpts.AllowNone = False : ptosROpts.AllowZero = False : ptosROpts.AllowNegative = False
 
-                Dim ptoSR As Integer = ed.GetInteger(ptosROpts).Value.ToString()
+                Dim ptoRes As PromptIntegerResult = ed.GetInteger(ptosROpts)
+                If ptoRes.Status <> PromptStatus.OK Then
+                    tran.Abort()
+                    Return
+                End If
+                Dim ptoSR As Integer = ptoRes.Value.ToString()
                 ' The surface is opened for write because smoothing adds points to it. It stays
                 ' valid only while the transaction is open.
                 Dim surf As TinSurface = surfId.GetObject(OpenMode.ForWrite)
@@ -182,16 +187,22 @@ Partial Public Class Comandos
             ' positive length.
             longSR.AllowNone = False : longSR.AllowZero = False : longSR.AllowNegative = False
 
-            Dim longS As Double = ed.GetDouble(longSR).Value
+            Dim longRes As PromptDoubleResult = ed.GetDouble(longSR)
+            If longRes.Status <> PromptStatus.OK Then
+                tran.Abort()
+                Return
+            End If
+            Dim longS As Double = longRes.Value
             Dim longST As Double = longS.ToString
             Dim aos As ObjectIdCollection = civilDoc.GetSurfaceIds
 
-            ' Unlike the other commands, this one applies the limit to every surface in the
+            ' Unlike the other commands, this one applies the limit to every TIN surface in the
             ' drawing. When there are none, the loop does nothing and the commit is empty.
             For Each surfId As ObjectId In aos
                 ' A failure on any surface aborts the shared transaction, which undoes the limits
                 ' already applied to earlier surfaces.
-                Dim surf As TinSurface = surfId.GetObject(OpenMode.ForWrite)
+                Dim surf As TinSurface = TryCast(surfId.GetObject(OpenMode.ForWrite), TinSurface)
+                If surf Is Nothing Then Continue For
                 Dim sgp As GeneralSurfaceProperties = surf.GetGeneralProperties
 
                 ' The limit is switched on together with the length. Rebuild then retriangulates
@@ -222,7 +233,13 @@ Partial Public Class Comandos
             If aos.Count > 0 Then
                 ' GetDistance lets the user either type a value or pick two points.
                 Dim gridSR As PromptDistanceOptions = New PromptDistanceOptions(vbLf & I18n.TXT("@cmd_string28"))
-                Dim gridS As Double = ed.GetDistance(gridSR).Value.ToString()
+                gridSR.AllowZero = False : gridSR.AllowNegative = False
+                Dim gridRes As PromptDoubleResult = ed.GetDistance(gridSR)
+                If gridRes.Status <> PromptStatus.OK Then
+                    tran.Abort()
+                    Return
+                End If
+                Dim gridS As Double = gridRes.Value.ToString()
                 Dim surfId As ObjectId = aos(0)
                 Dim surf As TinSurface = surfId.GetObject(OpenMode.ForWrite)
                 Dim sgp As GeneralSurfaceProperties = surf.GetGeneralProperties
