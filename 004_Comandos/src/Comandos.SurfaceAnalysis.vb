@@ -1,6 +1,7 @@
 Imports System
 Imports System.Linq
 Imports System.IO
+Imports System.Globalization
 
 
 Imports Autodesk.AutoCAD.ApplicationServices
@@ -79,9 +80,9 @@ Partial Public Class Comandos
                             terrainStyle.GetDisplayStylePlan(SurfaceDisplayStyleType.Watersheds).Visible = False
                         End If
 
-                        Tx.Commit()
-
                         surf.Rebuild()
+
+                        Tx.Commit()
                     Else
                         MsgBox(I18n.TXT("@cmd_string18"))
                     End If
@@ -117,6 +118,9 @@ Partial Public Class Comandos
                 pKeyOpt.AllowZero = False
                 pKeyOpt.AllowNegative = False
                 Dim pKeyRes As PromptIntegerResult = Ed.GetInteger(pKeyOpt)
+                If pKeyRes.Status <> PromptStatus.OK AndAlso pKeyRes.Status <> PromptStatus.None Then
+                    Return
+                End If
 
                 Dim maxSlope As Integer = pKeyRes.Value.ToString
                 ' AllowZero is False, so zero cannot be typed. It only appears on an empty
@@ -192,7 +196,7 @@ Partial Public Class Comandos
         While idx < steps
             ' Indexes run 100, 102, 104 and so on. With the callers' limit of 50 steps the
             ' highest is 198, inside the ACI range.
-            Dim regionColor = Color.FromColorIndex(ColorMethod.ByLayer, CShort(100 + idx * 2))
+            Dim regionColor = Color.FromColorIndex(ColorMethod.ByAci, CShort(100 + idx * 2))
 
             regions(idx) = New SurfaceAnalysisSlopeData(minSlope + slopeStep * idx, minSlope + slopeStep * (idx + 1), regionColor)
             idx += 1
@@ -213,13 +217,13 @@ Partial Public Class Comandos
     Private Function CustomSlopes(surface As TinSurface) As SurfaceAnalysisSlopeData()
 
         Try
-            Dim headerStream As StreamReader = My.Computer.FileSystem.OpenTextFileReader("C:\\teltano\\agrocad\\config\\DEFAULT_SLOPES.TXT")
+            Using headerStream As StreamReader = My.Computer.FileSystem.OpenTextFileReader("C:\\teltano\\agrocad\\config\\DEFAULT_SLOPES.TXT")
             Dim minloaded As Double = surface.GetTerrainProperties().MinimumGradeOrSlope
             Dim maxloaded As Double = surface.GetTerrainProperties().MaximumGradeOrSlope
 
             ' The file holds two comma-separated lines: slope breakpoints in percent in
             ' ascending order, then ACI colour indexes, one per band. Numbers are read with
-            ' the current culture.
+            ' the invariant culture.
             Dim elevationsLine As String = headerStream.ReadLine()
             Dim colorsLine As String = headerStream.ReadLine()
             Dim elevations As String() = elevationsLine.Split(New Char() {","c})
@@ -228,14 +232,14 @@ Partial Public Class Comandos
             ' Slopes are ratios on the surface but percent in the file, hence the factor 100.
             ' A surface minimum below the first breakpoint is put in front, so the lowest
             ' slopes still get a band. For example, a minimum of 0.02 becomes a leading "2".
-            If minloaded * 100 < Convert.ToDouble(elevations(0)) Then
-                elevationsLine = (minloaded * 100).ToString + "," + elevationsLine
+            If minloaded * 100 < Convert.ToDouble(elevations(0), CultureInfo.InvariantCulture) Then
+                elevationsLine = (minloaded * 100).ToString(CultureInfo.InvariantCulture) + "," + elevationsLine
             End If
 
             ' The surface maximum is appended in the same way when it exceeds the last
             ' breakpoint, so the steepest triangles are covered too.
-            If maxloaded * 100 > Convert.ToDouble(elevations.Last) Then
-                elevationsLine = elevationsLine + "," + (maxloaded * 100).ToString
+            If maxloaded * 100 > Convert.ToDouble(elevations.Last, CultureInfo.InvariantCulture) Then
+                elevationsLine = elevationsLine + "," + (maxloaded * 100).ToString(CultureInfo.InvariantCulture)
             End If
 
             elevations = elevationsLine.Split(New Char() {","c})
@@ -250,10 +254,11 @@ Partial Public Class Comandos
 
             For i As Integer = 0 To elevations.Length - 2
                 Dim regionColor = Color.FromColorIndex(ColorMethod.ByAci, Convert.ToInt16(colors(i)))
-                regive(i) = New SurfaceAnalysisSlopeData(Convert.ToDouble(elevations(i)) / 100, Convert.ToDouble(elevations(i + 1)) / 100, regionColor)
+                regive(i) = New SurfaceAnalysisSlopeData(Convert.ToDouble(elevations(i), CultureInfo.InvariantCulture) / 100, Convert.ToDouble(elevations(i + 1), CultureInfo.InvariantCulture) / 100, regionColor)
             Next
 
             Return regive
+            End Using
 
         Catch acex As Autodesk.AutoCAD.Runtime.Exception
             ' An upper bound of -1 makes a zero-length array.
@@ -281,6 +286,9 @@ Partial Public Class Comandos
                     pKeyOpt.AllowZero = False
                     pKeyOpt.AllowNegative = False
                     Dim pKeyRes As PromptIntegerResult = Ed.GetInteger(pKeyOpt)
+                    If pKeyRes.Status <> PromptStatus.OK AndAlso pKeyRes.Status <> PromptStatus.None Then
+                        Return
+                    End If
 
                     Dim slopeIntervals As Integer = pKeyRes.Value
 
