@@ -77,6 +77,10 @@ Partial Public Class DRENAGEM
                 pdr.AllowZero = False
                 pdr.DefaultValue = 2
                 Dim prd As PromptDoubleResult = ed.GetDouble(pdr)
+                If prd.Status <> PromptStatus.OK Then
+                    acTrans.Dispose()
+                    Exit Sub
+                End If
 
                 Dim pdr2 As New PromptDistanceOptions(vbCrLf & I18n.TXT("@cmd_string60"))
                 pdr2.AllowNegative = False
@@ -85,7 +89,12 @@ Partial Public Class DRENAGEM
                 pdr2.AllowArbitraryInput = True
                 ' This value is both the offset on each side of a segment and the width of the red
                 ' marker drawn over it.
-                Dim novoLimSeg As Double = ed.GetDistance(pdr2).Value
+                Dim prd2 As PromptDoubleResult = ed.GetDistance(pdr2)
+                If prd2.Status <> PromptStatus.OK Then
+                    acTrans.Dispose()
+                    Exit Sub
+                End If
+                Dim novoLimSeg As Double = prd2.Value
 
                 ' Always checks against the first surface in the drawing; the user is not asked
                 ' which one.
@@ -97,6 +106,7 @@ Partial Public Class DRENAGEM
                 Dim promptOpt As New PromptSelectionOptions()
                 promptEntity = ed.GetSelection(promptOpt)
                 If promptEntity.Status <> PromptStatus.OK Then
+                    acTrans.Dispose()
                     Exit Sub
                 End If
                 Using acTrans1 As Transaction = db.TransactionManager.StartTransaction
@@ -184,6 +194,7 @@ Partial Public Class DRENAGEM
             Catch ex As System.Exception
                 ed.WriteMessage(ex.Message)
                 acTrans.Abort()
+                Exit Sub
 
             End Try
 
@@ -223,6 +234,7 @@ Partial Public Class DRENAGEM
                 Dim promptOpt As New PromptSelectionOptions()
                 promptEntity = ed.GetSelection(promptOpt)
                 If promptEntity.Status <> PromptStatus.OK Then
+                    acTrans.Dispose()
                     Exit Sub
                 End If
                 ' This is a fixed path. The file is overwritten on every run, and its folder must
@@ -299,6 +311,7 @@ Partial Public Class DRENAGEM
             Catch ex As System.Exception
                 ed.WriteMessage(ex.Message)
                 acTrans.Abort()
+                Exit Sub
 
             End Try
 
@@ -331,6 +344,10 @@ Partial Public Class DRENAGEM
             Dim pso As New PromptStringOptions(vbLf + "Nome da Superfície: ")
             pso.AllowSpaces = True
             Dim pr As PromptResult = civel.Editor.GetString(pso)
+            If pr.Status <> PromptStatus.OK Then
+                acTrans.Dispose()
+                Exit Sub
+            End If
             Dim surfIds As ObjectIdCollection = cDoc.GetSurfaceIds
 
 
@@ -404,6 +421,7 @@ Partial Public Class DRENAGEM
             opEnt.AddAllowedClass(GetType(TinSurface), True)
             Dim resEnt As PromptEntityResult = ed.GetEntity(opEnt)
             If resEnt.Status <> PromptStatus.OK Then
+                acTrans.Dispose()
                 Exit Sub
             End If
 
@@ -412,6 +430,7 @@ Partial Public Class DRENAGEM
             Dim opPt As New PromptPointOptions(vbLf & "Select a Point to Add Spot Elevation Label: ")
             Dim resPt As PromptPointResult = ed.GetPoint(opPt)
             If resPt.Status <> PromptStatus.OK Then
+                acTrans.Dispose()
                 Exit Sub
             End If
 
