@@ -31,7 +31,8 @@ Partial Public Class DRENAGEM
             pdo.DefaultValue = -0.5
             ' The slope is a percentage with sign, on the same scale as Decliv below (rise over
             ' run times 100). Negative means downhill.
-            declividade = com.GetDouble(pdo).Value
+            Dim pdr As PromptDoubleResult = com.GetDouble(pdo)
+            If pdr.Status = PromptStatus.OK Then declividade = pdr.Value
         Catch acadEx As Autodesk.AutoCAD.Runtime.Exception
             com.WriteMessage(acadEx.Message.ToString)
         End Try
@@ -55,7 +56,12 @@ Partial Public Class DRENAGEM
                 Dim ppo As New PromptPointOptions("")
                 ppo.AllowNone = False
                 ppo.Message = vbCrLf & I18n.TXT("@cmd_string53") & " "
-                Dim Pt_Ini As Point3d = com.GetPoint(ppo).Value()
+                Dim ppr As PromptPointResult = com.GetPoint(ppo)
+                If ppr.Status <> PromptStatus.OK Then
+                    T.Abort()
+                    Exit While
+                End If
+                Dim Pt_Ini As Point3d = ppr.Value()
 
                 'CRIA OS PONTOS
                 Dim pt1 As Point2d
@@ -342,7 +348,7 @@ Partial Public Class DRENAGEM
 
             Catch ex As System.Exception
                 ' Any exception, including one from the prompts, aborts the transaction and leaves
-                ' the outer loop. This is the only way out of it, and the paths of this pick are
+                ' the outer loop, as a cancelled point prompt does, and the paths of this pick are
                 ' not drawn.
                 com.WriteMessage(ex.Message)
                 T.Abort()
