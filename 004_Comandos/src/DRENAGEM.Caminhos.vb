@@ -19,8 +19,8 @@ Partial Public Class DRENAGEM
     ''' <summary>
     ''' For each picked point, traces two paths on the first surface in the drawing, one along the
     ''' best-scoring edge direction and one along the runner-up. Each path with more than one vertex
-    ''' is drawn as a 2D polyline. It keeps asking for points until an exception reaches the Catch
-    ''' at the end of the loop body, the only exit from the While True.
+    ''' is drawn as a 2D polyline. It keeps asking for points until the point prompt is cancelled
+    ''' or an exception reaches the Catch at the end of the loop body.
     ''' </summary>
     <CommandMethod("APAG")> _
     Public Sub apag()
@@ -36,7 +36,8 @@ Partial Public Class DRENAGEM
             pposs.AllowNegative = True
             pposs.AllowZero = False
             pposs.DefaultValue = -0.5
-            inSlcorte = edd.GetDouble(pposs).Value
+            Dim slopeRes As PromptDoubleResult = edd.GetDouble(pposs)
+            If slopeRes.Status = PromptStatus.OK Then inSlcorte = slopeRes.Value
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             edd.WriteMessage(ex.Message.ToString())
         End Try
@@ -57,7 +58,9 @@ Partial Public Class DRENAGEM
                 Dim optpc As New PromptPointOptions("")
                 optpc.AllowNone = False
                 optpc.Message = vbCrLf & I18n.TXT("@cmd_string53") & " "
-                Dim pcoleta As Point3d = edd.GetPoint(optpc).Value
+                Dim pres As PromptPointResult = edd.GetPoint(optpc)
+                If pres.Status <> PromptStatus.OK Then Exit While
+                Dim pcoleta As Point3d = pres.Value
                 Dim nv As Double = 0
                 Dim difnv As Double = 0
                 Dim sl As Double = 0
@@ -78,6 +81,7 @@ Partial Public Class DRENAGEM
                 Do
                     ' Every pass restarts from the picked point.
                     pcoleta = lista1.Item(0)
+                    ppcurva = pcoleta
                     Dim ftriang As TinSurfaceTriangle
                     ftriang = civilsurface.FindTriangleAtXY(pcoleta.X, pcoleta.Y)
                     Dim fapt1 As Point3d
@@ -122,13 +126,14 @@ Partial Public Class DRENAGEM
                             ' the plan distance; a drop of 0.02 over 0.4 gives -5.
                             sl = difn / difnv * 100
                             ' Downhill samples score their distance from the target grade: with
-                            ' target -0.5, a grade of -2 scores 1.5. Other samples score near
-                            ' 1000, e.g. a grade of 3 scores 996.5, so a downhill sample nearly
+                            ' target -0.5, a grade of -2 scores 1.5. Other samples score just
+                            ' under 1000, higher for steeper grades, e.g. a grade of 3 scores
+                            ' about 999.78, so a downhill sample nearly
                             ' always wins. A score is kept only if it is below the starting 1000.
                             If sl < 0 Then
                                 difnFa = Math.Abs(sl - inSlcorte)
                             Else
-                                difnFa = (1000 - (sl - inSlcorte))
+                                difnFa = (1000 - 1 / (1 + Math.Abs(sl - inSlcorte)))
                             End If
                             Dim criteriov As Boolean = True
                             ' Samples more than 30 degrees off the direction toward ppcurva are
@@ -164,7 +169,7 @@ Partial Public Class DRENAGEM
                             If sl < 0 Then
                                 difnFa = Math.Abs(sl - inSlcorte)
                             Else
-                                difnFa = (1000 - (sl - inSlcorte))
+                                difnFa = (1000 - 1 / (1 + Math.Abs(sl - inSlcorte)))
                             End If
                             Dim criteriov As Boolean = True
                             If ppcurva <> pcoleta Then
@@ -198,7 +203,7 @@ Partial Public Class DRENAGEM
                             If sl < 0 Then
                                 difnFa = Math.Abs(sl - inSlcorte)
                             Else
-                                difnFa = (1000 - (sl - inSlcorte))
+                                difnFa = (1000 - 1 / (1 + Math.Abs(sl - inSlcorte)))
                             End If
                             Dim criteriov As Boolean = True
                             If ppcurva <> pcoleta Then
@@ -369,6 +374,8 @@ Partial Public Class DRENAGEM
                 tr.Abort()
                 ' Any exception ends the command without drawing this point's paths.
                 Exit While
+            Finally
+                tr.Dispose()
             End Try
 
             ' A polyline needs two vertices, so a pass that added nothing beyond the pick draws
@@ -446,7 +453,9 @@ Partial Public Class DRENAGEM
                 Dim optpc As New PromptPointOptions("")
                 optpc.AllowNone = False
                 optpc.Message = I18n.TXT("@cmd_string53") & " "
-                Dim pcoleta = edd.GetPoint(optpc).Value
+                Dim pres As PromptPointResult = edd.GetPoint(optpc)
+                If pres.Status <> PromptStatus.OK Then Exit Sub
+                Dim pcoleta = pres.Value
                 ' Grades are measured from the surface elevation, not the picked Z.
                 pcoleta = New Point3d(pcoleta.X, pcoleta.Y, civilsurface.FindElevationAtXY(pcoleta.X, pcoleta.Y))
 
@@ -514,6 +523,8 @@ Partial Public Class DRENAGEM
         Catch e As System.Exception
             edd.WriteMessage(e.Message)
             tr.Abort()
+        Finally
+            tr.Dispose()
         End Try
         ' Runs even when the tracing above threw. An empty list makes Item(0) throw, which the
         ' Catch below reports.
