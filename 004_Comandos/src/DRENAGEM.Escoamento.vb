@@ -126,12 +126,13 @@ Partial Public Class DRENAGEM
 
 
     ''' <summary>
-    ''' Returns the elevation when the surface covers the point and False when the lookup throws.
+    ''' Returns True when the surface covers the point and False when the lookup throws.
     ''' Callers read the result as a Boolean.
     ''' </summary>
     Public Function taDentro(oSurface As TinSurface, ponto As Point2d)
         Try
-            taDentro = oSurface.FindElevationAtXY(ponto.X, ponto.Y)
+            oSurface.FindElevationAtXY(ponto.X, ponto.Y)
+            taDentro = True
         Catch
             taDentro = False
         End Try
@@ -153,7 +154,11 @@ Partial Public Class DRENAGEM
         ' 1.
         If m1 * n2 <> m2 * n1 Then
             px = ((C.Y - A.Y) * n1 * n2 + m1 * n2 * A.X - m2 * n1 * C.X) / (m1 * n2 - m2 * n1)
-            py = A.Y + m1 / n1 * (px - A.X)
+            If n1 <> 0 Then
+                py = A.Y + m1 / n1 * (px - A.X)
+            Else
+                py = C.Y + m2 / n2 * (px - C.X)
+            End If
             ptCruza = New Point2d(px, py)
         End If
 
@@ -180,14 +185,17 @@ Partial Public Class DRENAGEM
             Do While sr.Peek <> -1
                 i = sr.ReadLine
 
-                ' Each line must hold at least three "|"-separated fields. Only the first three
+                ' Lines with fewer than three "|"-separated fields are skipped. Only the first three
                 ' are printed, each on its own line.
                 xy = i.Split("|")
-                lin = lin & xy(0) & vbNewLine
-                lin = lin & xy(1) & vbNewLine
-                lin = lin & xy(2) & vbNewLine
+                If xy.Length >= 3 Then
+                    lin = lin & xy(0) & vbNewLine
+                    lin = lin & xy(1) & vbNewLine
+                    lin = lin & xy(2) & vbNewLine
+                End If
 
             Loop
+            sr.Close()
 
             oEd.WriteMessage(lin)
 
@@ -196,6 +204,7 @@ Partial Public Class DRENAGEM
             oEd.WriteMessage(I18n.TXT("@cmd_string54"))
 
         End If
+        oTrans.Dispose()
 
     End Sub
 
@@ -279,6 +288,7 @@ Partial Public Class DRENAGEM
             ' Tracing runs only if RODAR is True after the modal dialog closes. sair_Click clears
             ' it.
             grade.ShowDialog()
+            grade.Dispose()
             '*************************
             If RODAR = True Then
 
