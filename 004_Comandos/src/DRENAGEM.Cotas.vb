@@ -27,7 +27,7 @@ Partial Public Class DRENAGEM
         If selRes.Status <> PromptStatus.OK Then Exit Sub
 
         ' Open the pline to get its vertices
-        Dim tr As Transaction = db.TransactionManager.StartTransaction()
+        Using tr As Transaction = db.TransactionManager.StartTransaction()
 
         Dim obj As DBObject = tr.GetObject(selRes.ObjectId, OpenMode.ForRead)
 
@@ -60,7 +60,7 @@ Partial Public Class DRENAGEM
         End If
         Try
             ' The file is overwritten on each run and written in the system ANSI code page.
-            Dim sWriter As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter("c:\teltano\agrocad\data\tvf.txt", False, System.Text.Encoding.Default)
+            Using sWriter As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter("c:\teltano\agrocad\data\tvf.txt", False, System.Text.Encoding.Default)
             If points_pol.Count > 0 Then
                 Dim ids As ObjectIdCollection = CivilApplication.ActiveDocument.GetSurfaceIds
                 If ids.Count > 0 Then
@@ -101,11 +101,13 @@ Partial Public Class DRENAGEM
                 End If
 
             End If
+            End Using
         Catch ex As System.Exception
             ed.WriteMessage(ex.Message)
         End Try
 
         tr.Commit()
+        End Using
     End Sub
     Private Shared Sub AddDonut(btr As BlockTableRecord, tr As Transaction, center As Point3d, diameter As Double)
         Dim donut As Polyline = New Polyline(2)
@@ -306,7 +308,8 @@ Partial Public Class DRENAGEM
                     Next
                     trans.Commit()
                 Catch ex As System.Exception
-                    ' Any exception discards every marker drawn so far, and no message is shown.
+                    ' Any exception discards every marker drawn so far, and its message is shown.
+                    ed.WriteMessage(ex.Message)
                     trans.Abort()
                 End Try
             Else
