@@ -224,6 +224,8 @@ Partial Public Class DRENAGEM
                                                 tr2.Commit()
                                             End Using
 
+                                            interJanela.Clear()
+                                            distanciaTotal = 0
                                         End If
 
                                     End If
@@ -251,6 +253,7 @@ Partial Public Class DRENAGEM
                     tr.Commit()
 
                 Catch ex As Exception
+                    Ed.WriteMessage(ex.Message)
                     tr.Abort()
                 End Try
 
@@ -286,12 +289,13 @@ Partial Public Class DRENAGEM
                     Dim strarrTxt1 As String() = New String(-1) {}
                     Dim strarrNumber As String() = New String(-1) {}
                     If IO.File.Exists(FileDecliv.Replace("\"c, IO.Path.DirectorySeparatorChar)) Then
-                        Dim objReader As New System.IO.StreamReader(FileDecliv)
+                        Using objReader As New System.IO.StreamReader(FileDecliv)
                         ' The first line holds the lower slope bounds in percent and the second
                         ' the ACI colour per class, both comma separated. A missing line or a
                         ' non-numeric entry throws, ending the command through the Catch below.
                         strarrTxt1 = objReader.ReadLine().Split(","c)
                         strarrNumber = objReader.ReadLine().Split(","c)
+                        End Using
                     Else
                         Ed.WriteMessage(I18n.TXT("@cmd_string54"))
                     End If
