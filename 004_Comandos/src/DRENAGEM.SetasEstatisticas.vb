@@ -54,7 +54,9 @@ Partial Public Class DRENAGEM
                     pDisOptions.AllowNone = False
                     pDisOptions.AllowZero = False
                     pDisOptions.AllowArbitraryInput = True
-                    Dim Dist_Pontos As Double = acEd.GetDistance(pDisOptions).Value
+                    Dim pDisRes As PromptDoubleResult = acEd.GetDistance(pDisOptions)
+                    If pDisRes.Status <> PromptStatus.OK Then Exit Sub
+                    Dim Dist_Pontos As Double = pDisRes.Value
                     ' Arrow blocks scale with the spacing, e.g. a spacing of 10 gives a scale
                     ' factor of 2.
                     Dim escala As Double = Dist_Pontos / 5
@@ -246,7 +248,9 @@ Partial Public Class DRENAGEM
                     pDisOptions.AllowNone = False
                     pDisOptions.AllowZero = False
                     pDisOptions.AllowArbitraryInput = True
-                    Dim Dist_Pontos As Double = acEd.GetDistance(pDisOptions).Value
+                    Dim pDisRes As PromptDoubleResult = acEd.GetDistance(pDisOptions)
+                    If pDisRes.Status <> PromptStatus.OK Then Exit Sub
+                    Dim Dist_Pontos As Double = pDisRes.Value
                     Dim escala As Double = Dist_Pontos / 5
                     Dim objIds As ObjectIdCollection
                     objIds = New ObjectIdCollection(pSelRes.Value.GetObjectIds())
