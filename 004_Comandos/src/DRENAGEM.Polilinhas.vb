@@ -10,6 +10,8 @@ Imports DORLATIA_Translation_Loader
 Partial Public Class DRENAGEM
     Inherits System.Windows.Forms.Form
 
+    Private Shared olwpId As ObjectId = ObjectId.Null
+
     Public Shared Sub Pan(ByVal hanstr As String)
 
         ' The handle string is read as hexadecimal before the Try, so a string that is not hex
@@ -44,13 +46,17 @@ Partial Public Class DRENAGEM
                     End If
                     ' Only one polyline shown by Pan stays highlighted: the previous one is
                     ' unhighlighted before the new one is stored, even when selLinha is off.
-                    If olwp IsNot Nothing Then
-                        olwp.Unhighlight()
+                    If Not olwpId.IsNull AndAlso Not olwpId.IsErased Then
+                        Dim olwpAnt As Entity = TryCast(pol.GetObject(olwpId, OpenMode.ForRead), Entity)
+                        If olwpAnt IsNot Nothing Then
+                            olwpAnt.Unhighlight()
+                        End If
                     End If
                     If STATS.selLinha = True Then
                         olwp1.Highlight()
                     End If
                     olwp = olwp1
+                    olwpId = olwp1.ObjectId
                 End If
                 pol.Commit()
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -119,6 +125,7 @@ Partial Public Class DRENAGEM
                 pDo.AllowZero = False
                 pDo.AllowArbitraryInput = True
                 Dim pR As PromptDoubleResult = ed.GetDistance(pDo)
+                If pR.Status <> PromptStatus.OK Then Exit Sub
 
                 Dim compr As Double = pR.Value
                 Dim limite As Double = pR.Value / 5
