@@ -45,6 +45,7 @@ Partial Public Class DRENAGEM
                         sr = New StreamReader(strfilename)
                         SLRANGES = sr.ReadLine().Split(",")
                         CLRANGES = sr.ReadLine().Split(",")
+                        sr.Close()
                     Else
                         oEd.WriteMessage(I18n.TXT("@cmd_string54"))
                     End If
@@ -401,6 +402,7 @@ Partial Public Class DRENAGEM
                                 Catch es As Autodesk.AutoCAD.Runtime.Exception
                                     oEd.WriteMessage(es.Message)
                                     oTrans.Abort()
+                                    Exit Sub
                                 End Try
                             End If
                         End If
@@ -439,6 +441,9 @@ Partial Public Class DRENAGEM
                 pHandleOptions.AllowSpaces = False
                 Dim pHandleResult As PromptResult
                 pHandleResult = acDoc.Editor.GetString(pHandleOptions)
+                If pHandleResult.Status <> PromptStatus.OK Then
+                    Exit Sub
+                End If
                 ' The handle is read as hexadecimal.
                 Dim objHandle As Int64 = System.Convert.ToInt64((pHandleResult.StringResult), 16)
                 Dim HndlRef As Handle = New Handle(objHandle)
@@ -496,8 +501,8 @@ Partial Public Class DRENAGEM
                     ' is closed.
                     Application.DocumentManager.MdiActiveDocument.SendStringToExecute("(legentema) ", False, True, False)
                 End If
-            Catch ex As Autodesk.AutoCAD.Runtime.Exception
-
+            Catch ex As System.Exception
+                acEd.WriteMessage(ex.Message)
             End Try
         End Using
     End Sub
