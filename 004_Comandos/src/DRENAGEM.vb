@@ -269,7 +269,9 @@ Partial Public Class DRENAGEM
                 Dim pOptions1 As New PromptPointOptions("")
                 pOptions1.AllowNone = False
                 pOptions1.Message = I18n.TXT(("@cmd_string52")) & " "
-                Dim pPoints As Point3d = ed.GetPoint(pOptions1).Value
+                Dim pRes As PromptPointResult = ed.GetPoint(pOptions1)
+                If pRes.Status <> PromptStatus.OK Then Exit Sub
+                Dim pPoints As Point3d = pRes.Value
 
                 Dim p0 As New Point3d(pPoints.X, pPoints.Y, tinSurf.FindElevationAtXY(pPoints.X, pPoints.Y))
                 Dim sinit As New Point3d
@@ -348,6 +350,7 @@ Partial Public Class DRENAGEM
 
                     ' The next step searches around the point just found, measuring slope from its
                     ' elevation.
+                    If sproc.X = 0 And sproc.Y = 0 And sproc.Z = 0 Then Exit For
                     p0 = sproc
                     zinit = p0.Z
 
@@ -367,6 +370,8 @@ Partial Public Class DRENAGEM
         Catch ex As Exception
             ed.WriteMessage(ex.Message)
             tr.Abort()
+        Finally
+            tr.Dispose()
         End Try
 
         If RODAR = True Then
