@@ -38,12 +38,12 @@ Public Class SCHUVA
 
     ''' <summary>
     ''' Escape with no modifier key closes the dialog as Cancel, since ControlBox is off. This path
-    ''' skips the style reset and erasure done by Button2_Click.
+    ''' runs the same style reset and erasure as Button2_Click.
     ''' </summary>
     Protected Overrides Function ProcessDialogKey(keyData As Keys) As Boolean
         If Control.ModifierKeys = Keys.None AndAlso keyData = Keys.Escape Then
             Me.DialogResult = DialogResult.Cancel
-            Me.Close()
+            Button2_Click(btnCancel, EventArgs.Empty)
         End If
         Return MyBase.ProcessDialogKey(keyData)
     End Function
@@ -84,28 +84,28 @@ Public Class SCHUVA
         'Requisitos
         If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Fraca", Nothing) = Nothing Then
 
-            My.Computer.Registry.CurrentUser.CreateSubKey("Teltano\AgroCAD\Fraca")
+            My.Computer.Registry.CurrentUser.CreateSubKey("Teltano\AgroCAD\Fraca").Close()
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Fraca", 15)
             lintensidades.Add(15)
         Else
             lintensidades.Add(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Fraca", Nothing))
         End If
         If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Moderada", Nothing) = Nothing Then
-            My.Computer.Registry.CurrentUser.CreateSubKey("Teltano\AgroCAD\Moderada")
+            My.Computer.Registry.CurrentUser.CreateSubKey("Teltano\AgroCAD\Moderada").Close()
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Moderada", 35)
             lintensidades.Add(35)
         Else
             lintensidades.Add(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Moderada", Nothing))
         End If
         If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Forte", Nothing) = Nothing Then
-            My.Computer.Registry.CurrentUser.CreateSubKey("Teltano\AgroCAD\Forte")
+            My.Computer.Registry.CurrentUser.CreateSubKey("Teltano\AgroCAD\Forte").Close()
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Forte", 65)
             lintensidades.Add(65)
         Else
             lintensidades.Add(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Forte", Nothing))
         End If
         If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Violenta", Nothing) = Nothing Then
-            My.Computer.Registry.CurrentUser.CreateSubKey("Teltano\AgroCAD\Violenta")
+            My.Computer.Registry.CurrentUser.CreateSubKey("Teltano\AgroCAD\Violenta").Close()
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Teltano\AgroCAD", "Violenta", 90)
             lintensidades.Add(90)
         Else
@@ -192,7 +192,7 @@ Public Class SCHUVA
                 ' changes nothing.
                 If nFX <= 50 Then
                     Dim oObjectId As Db.ObjectId
-                    oObjectId = cdoc.GetSurfaceIds.Item(0)
+                    oObjectId = Comandos.oSurface_Shared.ObjectId
                     Dim oSurface As Autodesk.Civil.DatabaseServices.TinSurface =
                         oObjectId.GetObject(Aut.DatabaseServices.OpenMode.ForWrite)
 
@@ -201,8 +201,7 @@ Public Class SCHUVA
 
                     Dim abc As Autodesk.Civil.DatabaseServices.SurfaceAnalysisElevationData()
 
-                    ' The regions are computed from oSurface_Shared but written to the first
-                    ' surface in the drawing. If the two differ, the bands describe a different
+                    ' The regions are computed from oSurface_Shared and written to that same
                     ' surface.
                     abc = Comandos.CalculateElevationRegions(Comandos.oSurface_Shared, nFX, 150)
 
@@ -242,7 +241,7 @@ Public Class SCHUVA
 
 
         'Bloquear o documento
-        doc.LockDocument()
+        Using docLock As Ap.DocumentLock = doc.LockDocument()
         Dim rec As New Comandos()
 
 
@@ -449,6 +448,7 @@ Public Class SCHUVA
         End If
 
         ed.UpdateScreen()
+        End Using
 
     End Sub
 
@@ -546,10 +546,11 @@ Public Class SCHUVA
                 If chkSaida.Checked Then
 
                     Dim DBPnt As New Db.DBPoint(sink)
-                    DBPnt.Color = Aut.Colors.Color.FromRgb(0, 255, 255)
                     DBPnt.SetDatabaseDefaults()
+                    DBPnt.Color = Aut.Colors.Color.FromRgb(0, 255, 255)
                     btr.AppendEntity(DBPnt)
                     ts.AddNewlyCreatedDBObject(DBPnt, True)
+                    If PPOCAS.Count = 0 Then QPOCAS.Clear()
                     PPOCAS.Add(sink)
                     QPOCAS.Add(1)
                     ' EntLast returns the entity added most recently, which is DBPnt only while
