@@ -255,23 +255,32 @@ Public Class STATS
         For i As Integer = 0 To dgStats.Rows.Count - 1
             Resultados = 0
 
-            If chkAmp.Checked = True Then
-                If txtAmp.Text <> "" Then
-                    If Convert.ToDouble(dgStats.Rows.Item(i).Cells.Item(3).Value) > Convert.ToDouble(txtAmp.Text) Then Resultados += 1
+            Try
+                If chkAmp.Checked = True Then
+                    If txtAmp.Text <> "" Then
+                        If Convert.ToDouble(dgStats.Rows.Item(i).Cells.Item(3).Value) > Convert.ToDouble(txtAmp.Text) Then Resultados += 1
+                    End If
                 End If
-            End If
+            Catch ex As Exception
+            End Try
 
-            If chkVar.Checked = True Then
-                If txtVar.Text <> "" Then
-                    If Convert.ToDouble(dgStats.Rows.Item(i).Cells.Item(7).Value) > Convert.ToDouble(txtVar.Text) Then Resultados += 2
+            Try
+                If chkVar.Checked = True Then
+                    If txtVar.Text <> "" Then
+                        If Convert.ToDouble(dgStats.Rows.Item(i).Cells.Item(7).Value) > Convert.ToDouble(txtVar.Text) Then Resultados += 2
+                    End If
                 End If
-            End If
+            Catch ex As Exception
+            End Try
 
-            If chkDes.Checked = True Then
-                If txtDes.Text <> "" Then
-                    If Convert.ToDouble(dgStats.Rows.Item(i).Cells.Item(8).Value) > Convert.ToDouble(txtDes.Text) Then Resultados += 4
+            Try
+                If chkDes.Checked = True Then
+                    If txtDes.Text <> "" Then
+                        If Convert.ToDouble(dgStats.Rows.Item(i).Cells.Item(8).Value) > Convert.ToDouble(txtDes.Text) Then Resultados += 4
+                    End If
                 End If
-            End If
+            Catch ex As Exception
+            End Try
 
             If Resultados > 0 Then
                 ' Column 9 holds the entity handle taken from LELEV. Any row with at least one
