@@ -4,7 +4,7 @@ Imports System.IO
 Public Class TEMATICANA
     Private Sub TEMATICANA_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
-            ' Any failure here is only written to the console, so the form still opens.
+            ' Any failure here is written to the console and shown in a message box; the form still opens.
             Using sr As New StreamReader("f:\EXEMPLO-CYM_160120.CSV")
                 Dim line As String = sr.ReadLine
                 Dim words As String() = line.Split(New Char() {","c})
@@ -16,6 +16,7 @@ Public Class TEMATICANA
         Catch ex As Exception
             Console.WriteLine("Erro de leitura")
             Console.WriteLine(ex.Message)
+            System.Windows.Forms.MessageBox.Show("Erro de leitura" & vbCrLf & ex.Message)
         End Try
     End Sub
 
