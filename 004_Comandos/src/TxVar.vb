@@ -37,12 +37,12 @@ Public Class TxVar
             Dim arquivoTextoTaxas As String = "F:\CIVIL 3D\Aula 001\Pontos GPS II.txt"
             Dim linha As Integer = 0
             If (System.IO.File.Exists(arquivoTextoTaxas.Replace("\"c, IO.Path.DirectorySeparatorChar)) = True) Then
-                Dim objReader As New System.IO.StreamReader(arquivoTextoTaxas)
+                Using objReader As New System.IO.StreamReader(arquivoTextoTaxas)
                 Do While objReader.Peek() <> -1
                     Dim words As String() = objReader.ReadLine().Split(New Char() {","c})
-                    ' The first line fixes the column count; a later line with more fields would
-                    ' index past it.
-                    If linha = 0 Then
+                    ' The first line sets the column count; a later line with more fields
+                    ' widens it.
+                    If linha = 0 OrElse words.Count > Me.Grid.ColumnCount Then
                         Me.Grid.ColumnCount = words.Count
                     End If
                     ' Adding the row first makes index linha valid, since users cannot add rows
@@ -56,6 +56,7 @@ Public Class TxVar
                     Next word
                     linha += 1
                 Loop
+                End Using
             Else
                 MessageBox.Show("Não foi possível ler o arquivo de transferência...")
             End If
@@ -98,7 +99,7 @@ Public Class TxVar
     Public Sub ModeloTXVAR(ByRef points As Point3dCollection)
         Dim cDoc As CivilDocument = CivilApplication.ActiveDocument
         Dim ed = Core.Application.DocumentManager.MdiActiveDocument.Editor
-        Dim tr As Transaction = Core.Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction()
+        Using tr As Transaction = Core.Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction()
 
         Dim doc = Core.Application.DocumentManager.MdiActiveDocument
         Dim db = doc.Database
@@ -123,6 +124,7 @@ Public Class TxVar
             End Try
         End Using
         tr.Commit()
+        End Using
     End Sub
 
     Private Sub Grid_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles Grid.CellContentClick
