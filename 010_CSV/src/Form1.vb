@@ -36,6 +36,7 @@ Public Class Form1
 
             i = 0
             Dim NumAtributos = 0
+            Dim Colunas As New System.Collections.Generic.List(Of Integer)
 
             '' Cria os atributos no feature set
             For Each Atributo In arquivo(0).Split(","c)
@@ -49,6 +50,7 @@ Public Class Form1
 
                     fs.DataTable.Columns.Add(New DataColumn(AtributoEdit & i, GetType(String)))
                     NumAtributos += 1
+                    Colunas.Add(i)
 
                 End If
                 i += 1
@@ -67,7 +69,7 @@ Public Class Form1
                     fs.Features.Add(ci)
 
                     For j = 0 To NumAtributos - 1
-                        fs.Features.Item(i).DataRow.Item(j) = Cabec(j)
+                        If Colunas(j) < Cabec.Length Then fs.Features.Item(i).DataRow.Item(j) = Cabec(Colunas(j))
                     Next
 
                     ' Counts only added features, so Features.Item(i) is the row just added.
