@@ -32,7 +32,7 @@ Module Module1
                     For Colv As Integer = 1 To col_Maxv
                         Dim strValuev As String = mydatav(Rowv, Colv)
                         ' Commas are swapped after quoting, so a cell 3,5 is written as "3.5".
-                        FileWriterv.Write(Replace("""" & strValuev & """", ",", "."), System.Text.Encoding.Default)
+                        FileWriterv.Write(Replace("""" & strValuev & """", ",", "."))
                         FileWriterv.Write(" ", System.Text.Encoding.Default)
                     Next Colv
                     FileWriterv.Write(")", System.Text.Encoding.Default)
