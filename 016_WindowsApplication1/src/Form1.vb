@@ -26,7 +26,9 @@ Public Class Form1
                 ' A failure here is ignored so the launch still goes ahead; SECURELOAD 0 lets
                 ' unsigned add-ons load in this profile.
                 Try
-                    acadVerKey.OpenSubKey(prevPath & "\\Profiles\<<C3D_Metric>>\Variables", True).SetValue("SECURELOAD", "0")
+                    Using profileVarsKey As RegistryKey = acadVerKey.OpenSubKey(prevPath & "\\Profiles\<<C3D_Metric>>\Variables", True)
+                        profileVarsKey.SetValue("SECURELOAD", "0")
+                    End Using
                 Catch e As Exception
                     e.ToString()
                 End Try
