@@ -103,7 +103,7 @@ Public Class formPrinc
                                 Case 1 To 60
                                     c = Color.Red
 
-                                    amarelo = vermelho + 4
+                                    vermelho = vermelho + 1
                                 Case 61 To 254
                                     c = Color.DarkOrange
                                     amarelo = amarelo + 1
@@ -129,6 +129,7 @@ Public Class formPrinc
             ' The source file stays locked by the open Bitmap, so output goes to a new "-PiS"
             ' name.
             bmp.Save(b & "-PiS.bmp")
+            bmp.Dispose()
 
             Dim atual As DateTime = Now
             Dim ts As TimeSpan = atual - anterior
@@ -139,7 +140,7 @@ Public Class formPrinc
 
             Dim tempMedio As Decimal
             ' With a previous 5, 20 s total and i=2, this gives (5+10)/2 = 7.5 s per image.
-            tempMedio = (tempMedio + totalsegundos / i) / 2
+            If i = 1 Then tempMedio = totalsegundos Else tempMedio = (tempMedio + totalsegundos / i) / 2
 
             Dim totalMinutos As Decimal
             ' This holds seconds; 7.5 with t=10 and i=2 gives 60, shown as 1min 0s.
