@@ -35,8 +35,9 @@ Public Class formPrinc
 
         Dim w = bmp.Width
         Dim h = bmp.Height
+        bmp.Dispose()
 
-        Dim naoVerificado As Integer = w * w
+        Dim naoVerificado As Integer = w * h
 
         Dim passadoAt As Date = Now()
 
@@ -52,6 +53,7 @@ Public Class formPrinc
         writer.Close()
         Dim objW As StreamWriter = New StreamWriter("C:\teltano\agrocad\Dados\relatorio.txt", True)
 
+        Try
         Dim can As Boolean
         can = False
         For Each linha2 As String In myArray
@@ -72,7 +74,7 @@ Public Class formPrinc
 
             Dim red, green, blue As Integer
             Dim corPixel As System.Drawing.Color
-            For x As UInteger = 1 To pixels.Length - 1
+            For x As UInteger = 0 To pixels.Length - 1
                 If (con2 Mod 1000 = 0) Then
                     formPiso.Barra.Value = Math.Min(con2, formPiso.Barra.Maximum)
                     formPiso.Barra.Update()
@@ -106,12 +108,15 @@ Public Class formPrinc
             Runtime.InteropServices.Marshal.Copy(pixels, 0, dat.Scan0, pixels.Length)
             par.UnlockBits(dat)
             par.Save(linha2 + "-ExE.bmp")
+            par.Dispose()
         Next
 
         ' The drawing software reads this line, e.g. "(setq FINAL (list 120 45))".
         objW.WriteLine("(setq FINAL (list " & verdes & " " & vermelho & "))")
 
-        objW.Close()
+        Finally
+            objW.Close()
+        End Try
         End
     End Sub
 

@@ -4,7 +4,7 @@ Imports Xunit
 
 Public Class EfficiencyTests
 
-    ' Pixels left to right: first (skipped by the loop), grey (neutral), green 100 (counted green), green 255 (counted red).
+    ' Pixels left to right: green 100, grey (neutral), green 100 (both counted green), green 255 (counted red).
     <Fact>
     Public Sub CountsGreenAndRedPixelsAndRecolours()
         Dim work As String = NewScratch()
@@ -21,8 +21,9 @@ Public Class EfficiencyTests
 
         Run("WindowsApplication1_032.exe", work)
 
-        Assert.Equal("(setq FINAL (list 1 1))", File.ReadAllText(Path.Combine(data, "relatorio.txt")).Trim())
+        Assert.Equal("(setq FINAL (list 2 1))", File.ReadAllText(Path.Combine(data, "relatorio.txt")).Trim())
         Using result As New Bitmap(Path.Combine(work, "img1-ExE.bmp"))
+            Assert.Equal(Color.LightGreen.ToArgb(), result.GetPixel(0, 0).ToArgb())
             Assert.Equal(Color.White.ToArgb(), result.GetPixel(1, 0).ToArgb())
             Assert.Equal(Color.LightGreen.ToArgb(), result.GetPixel(2, 0).ToArgb())
             Assert.Equal(Color.Red.ToArgb(), result.GetPixel(3, 0).ToArgb())
