@@ -38,11 +38,12 @@ Module Acad
             p.StandardInput.Write(answers.Replace(vbCr, ""))
             p.StandardInput.Close()
             Dim err = p.StandardError.ReadToEndAsync()
-            Dim output = p.StandardOutput.ReadToEnd()
+            Dim read = p.StandardOutput.ReadToEndAsync()
             If Not p.WaitForExit(240000) Then
                 p.Kill()
-                Throw New TimeoutException(output)
+                Throw New TimeoutException(read.Result)
             End If
+            Dim output = read.Result
             Console.WriteLine(output & err.Result)
             Return output & err.Result
         End Using

@@ -32,6 +32,14 @@ Public Class OtherTests
     End Sub
 
     <Fact>
+    Public Sub Canal_SkipsALineOfFewerThanThreeFields()
+        Dim dir = Acad.Dir()
+        File.WriteAllText(Path.Combine(dir, "c:/teltano/agrocad/data/canal.txt"), "1.5|0.8|2" & vbLf & vbLf & "3|4|5" & vbLf)
+        Dim output = Acad.Run(dir, Acad.Save(Acad.NewDrawing(), dir), "CANAL", "")
+        Assert.Contains("1.5" & vbLf & "0.8" & vbLf & "2" & vbLf & "3" & vbLf & "4" & vbLf & "5" & vbLf, output.Replace(vbCr, ""))
+    End Sub
+
+    <Fact>
     Public Sub Volume_AgkVolBag_CutFillBetweenTwoSurveys()
         Dim dir = Acad.Dir()
         Dim db = Acad.NewDrawing()
@@ -75,6 +83,10 @@ Public Class OtherTests
         ' resampled on a 25 m grid: 5 x 5 points
         Dim g = Acad.Surface(back, "@cmd_string49 25.00")
         Assert.Equal(25, g.GetGeneralProperties().NumberOfPoints)
+
+        ' a cancelled grid spacing ends the command and makes no surface
+        Acad.Run(dir, d, "AgkSupG", eg & vbLf)
+        Assert.Equal(3, Acad.All(Of TinSurface)(Acad.Load(dir)).Length)
     End Sub
 
     <Fact>

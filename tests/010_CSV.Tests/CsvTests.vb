@@ -64,4 +64,16 @@ Public Class CsvTests
         Assert.Equal("C", fs.Features(1).DataRow("Nome3"))
         Assert.Equal(-46.7, fs.Features(1).Coordinates(0).X, 9)
     End Sub
+
+    <Fact>
+    Public Sub ValuesStayInTheirColumnsPastASkippedHeaderAndAShortRow()
+        Dim work = Prepare({"Lat,Long,Cota,#,Nome", "-23.25,-46.5,700,x,P1", "-23.35,-46.6,710", "-23.45,-46.7,720,y,P3"})
+
+        Run("CSV.exe", work, PtBr)
+
+        Dim fs = Output(work)
+        Assert.Equal("P1", fs.Features(0).DataRow("Nome4"))
+        Assert.Equal("710", fs.Features(1).DataRow("Cota2"))
+        Assert.Equal("P3", fs.Features(2).DataRow("Nome4"))
+    End Sub
 End Class

@@ -49,6 +49,22 @@ Public Class TxvarTests
     End Sub
 
     <Fact>
+    Public Sub CurlyBracesInACell_AreWrittenAsTyped()
+        Dim dir As String = Scratch()
+        Using package As New ExcelPackage(New FileInfo(InFile(dir, "txvar.xlsx")))
+            Dim sheet = package.Workbook.Worksheets.Add("Taxas")
+            sheet.Cells(1, 1).Value = "{0} {1}"
+            sheet.Cells(1, 2).Value = "Soja"
+            package.Save()
+        End Using
+
+        Assert.Equal(0, Run("WindowsApplication1_014.exe", dir))
+
+        Assert.Equal("(list " & vbLf & "  (list ""{0} {1}"" ""Soja"" )" & vbLf & ")", File.ReadAllText(OutFile(dir, "txvar.txt")).Replace(vbCrLf, vbLf))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
     Public Sub EmptySheet_WritesNothing()
         Dim dir As String = Scratch()
         Using package As New ExcelPackage(New FileInfo(InFile(dir, "txvar.xlsx")))
