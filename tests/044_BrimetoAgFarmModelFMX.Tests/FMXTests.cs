@@ -278,8 +278,10 @@ public class FMXTests : IDisposable
         var field = new Field("c\\f\\North") { Name = "North", Farm = new Farm("c\\f") { Name = "Home", Client = new Client("c") { Name = "Acme" } } };
         var map = new RxMap { Name = "Pass", CropZoneName = "Corn" };
         map.Channels.Add(new RxChannel { Name = "N", Units = Units.gallons_per_acre });
+        map.Channels.Add(new RxChannel { Name = "Lime", Units = Units.tons_per_acre });
         var zone = new RxPolygon { Geometry = new Polygon { Ring(-96, 41, 0.01) } };
         zone.Values.Add(2);
+        zone.Values.Add(3);
         map.Polygons.Add(zone);
         new FMXWriter().WritePrescriptions(new[] { new WorkOrder { Field = field, RxMap = map } }, _dir);
 
@@ -287,7 +289,9 @@ public class FMXTests : IDisposable
         using (var r = new ShapeFileReader(shp))
         {
             Assert.IsType<MultiPolygon>(r.Read());
-            Assert.Equal(2 * 8921.79122, (double)r.GetValues()["N"], 2);
+            var values = r.GetValues();
+            Assert.Equal(2 * 1069.06637, (double)values["N"], 2);
+            Assert.Equal(3 * 8921.79122, (double)values["Lime"], 2);
         }
     }
 }

@@ -59,10 +59,10 @@ namespace Brimeto.Ag.FarmModel.Shared.Prescriptions
             if (useMetric) return 10000.0;
             switch (units)
             {
-                case Units.tons_per_acre: return 1069.06637;
+                case Units.gallons_per_acre: return 1069.06637;
                 case Units.bushels_per_acre:
                 case Units.seeds_per_acre: return 4046.85642;
-                case Units.gallons_per_acre:
+                case Units.tons_per_acre:
                 case Units.ounces_per_acre: return 8921.79122;
                 // Units not listed here are written unchanged.
                 default: return 1;
