@@ -163,8 +163,9 @@ namespace ExportaDados
                         novaGleba = string.Format("{0:00}", int.Parse(novaGleba));
                     }
 
-                    // If only a new curve name is given, the file keeps "00" in the gleba slot.
-                    if (novaCurva.Length > 0 & novaGleba == "")
+                    // If only a new curve name is given on a curve row, the file keeps "00" in the
+                    // gleba slot; a gleba row keeps its gleba.
+                    if (novaCurva.Length > 0 & novaGleba == "" & zonaCurva == "")
                     {
                         novaGleba = "00";
                     }
