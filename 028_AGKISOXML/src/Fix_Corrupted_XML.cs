@@ -105,12 +105,6 @@ internal static class Fix_Corrupted_XML
                 //  write new input stream
                 File.WriteAllLines(inputFile, inputStream, Encoding.Default);
 
-                // existe o backup
-                if (File.Exists(backupFile))
-                {
-                    File.Delete(backupFile);
-                }
-
                 //teve erro pela primeira vez
                 if (errorCounter <= 1)
                 {
