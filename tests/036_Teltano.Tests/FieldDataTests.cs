@@ -76,6 +76,13 @@ namespace Teltano.FieldData.Tests
             // A 0.01° square near -23° is about 1106.8 m x 1024.8 m.
             var sq = new List<Point> { new Point(-45, -23), new Point(-44.99, -23), new Point(-44.99, -23.01), new Point(-45, -23.01) };
             Close(1106.8 * 1024.8, sq.Area(), 1106.8 * 1024.8 * 0.002);
+            // The same across the boundary of UTM zones 22 and 23 (48° W).
+            var west = new Point(-48.005, -23);
+            var east = new Point(-47.995, -23);
+            Close(1024.8, west.Distance(east), 3);
+            Close(1024.8, new List<Point> { west, east }.Length(), 3);
+            var across = new List<Point> { west, east, new Point(-47.995, -23.01), new Point(-48.005, -23.01) };
+            Close(1106.8 * 1024.8, across.Area(), 1106.8 * 1024.8 * 0.004);
 
             Close(0, TeltanoMath.Heading(-45, -23, -45, -22), 1e-9);
             Close(90, TeltanoMath.Heading(-45, 0, -44, 0), 1e-9);

@@ -57,10 +57,12 @@ namespace Teltano.FieldData
             if ((P1.X > 180 || P1.X < -180) && (P1.Y > 90 || P1.Y < -90))
                 return Dist;
 
-            // Each point is converted on its own, with no shared zone. Points on different sides
-            // of a zone boundary may therefore get eastings from different zones.
-            Point cUTM1 = P1.ToUtm();
-            Point cUTM2 = P2.ToUtm();
+            // Both points are converted on the zone of P1, so points on different sides of a zone
+            // boundary get eastings from the same zone.
+            CoordinateSystemConversion.oldOrigin = null;
+            Point cUTM1 = P1.ToUtm(true);
+            Point cUTM2 = P2.ToUtm(true);
+            CoordinateSystemConversion.oldOrigin = null;
 
             dconvx = cUTM1.X;
             dconvy = cUTM1.Y;
@@ -89,10 +91,12 @@ namespace Teltano.FieldData
 
             Point P1 = new Point(), P2 = new Point();
 
+            // Every point is converted on the zone of the first, as Distance does.
+            CoordinateSystemConversion.oldOrigin = null;
             if (!bLL)
                 P1 = LPoints[0];
             else
-                P1 = LPoints[0].ToUtm();
+                P1 = LPoints[0].ToUtm(true);
 
             // The points are already in UTM here, so Distance sees values outside the lat/long
             // range and measures them on the plane without converting again.
@@ -101,12 +105,13 @@ namespace Teltano.FieldData
                 if (!bLL)
                     P2 = LPoints[t];
                 else
-                    P2 = LPoints[t].ToUtm();
+                    P2 = LPoints[t].ToUtm(true);
 
                 Dist = P1.Distance(P2);
                 Cmp += Dist;
                 P1 = P2;
             }
+            CoordinateSystemConversion.oldOrigin = null;
 
             return Cmp;
         }
@@ -133,10 +138,12 @@ namespace Teltano.FieldData
 
             Point P1 = new Point();
 
+            // Every point is converted on the zone of the first, as Distance does.
+            CoordinateSystemConversion.oldOrigin = null;
             if (!bLL)
                 P1 = LPoints[0];
             else
-                P1 = LPoints[0].ToUtm();
+                P1 = LPoints[0].ToUtm(true);
 
             Point P2 = new Point();
 
@@ -145,7 +152,7 @@ namespace Teltano.FieldData
                 if (!bLL)
                     P2 = LPoints[t];
                 else
-                    P2 = LPoints[t].ToUtm();
+                    P2 = LPoints[t].ToUtm(true);
                 B = (P2.Y + P1.Y) / 2;
                 a = P2.X - P1.X;
                 b = B * a;
@@ -156,7 +163,8 @@ namespace Teltano.FieldData
             if (!bLL)
                 P2 = LPoints[0];
             else
-                P2 = LPoints[0].ToUtm();
+                P2 = LPoints[0].ToUtm(true);
+            CoordinateSystemConversion.oldOrigin = null;
 
             // This is the closing edge from the last point back to the first. Without it, any open
             // ring would give the wrong area.
