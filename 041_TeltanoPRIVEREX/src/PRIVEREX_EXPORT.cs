@@ -163,9 +163,8 @@ namespace Teltano.PRIVEREX
             {
                 try
                 {
-                    // Names only have to be unique among AB lines; the list is reset before the
-                    // curves, so a line and a curve with the same name write the same file and the
-                    // later one overwrites it.
+                    // The curves below keep these names, so a curve named like a line gets a
+                    // suffix and does not overwrite the line's file.
                     LCurvesNames = new List<string>();
 
                     for (int i = 0, count = LABLines.Count; i < count; i++)
@@ -225,7 +224,8 @@ namespace Teltano.PRIVEREX
             {
                 try
                 {
-                    LCurvesNames = new List<string>();
+                    if (!(LABLines?.Count > 0))
+                        LCurvesNames = new List<string>();
 
                     for (int i = 0, count = LABCurves.Count; i < count; i++)
                     {

@@ -98,9 +98,13 @@ namespace PriverexTests
             var bounds = MakeField();
             bounds.FieldName = "Talhao 3";
             bounds.Headlands = null;
+            // An AB curve named like the AB lines gets a file of its own.
+            bounds.ABCurves[0].Name = "AB";
             Assert.True(exp.ExportPRIVEREX(bounds), exp._exception?.ToString());
             Assert.True(File.Exists(Path.Combine(dir, "Dados", "Talhoes", "Fazenda Boa-Talhao 2", "AB.shp")));
             Assert.True(File.Exists(Path.Combine(dir, "Dados", "Talhoes", "Fazenda Boa-Talhao 3", "Borda.shp")));
+            Assert.Equal(2, EsriShapefile.ReadAllFeatures(Path.Combine(dir, "Dados", "Talhoes", "Fazenda Boa-Talhao 3", "AB.shp"))[0].Geometry.NumPoints);
+            Assert.Equal(6, EsriShapefile.ReadAllFeatures(Path.Combine(dir, "Dados", "Talhoes", "Fazenda Boa-Talhao 3", "AB 3.shp"))[0].Geometry.NumPoints);
         }
 
         [Fact]
