@@ -40,6 +40,9 @@ namespace Teltano.Selvatro.TAP
 
           [DllImport("shell32.dll", EntryPoint = "SHGetFileInfo")]
           public static extern IntPtr SHGetFileInfo(string pszPath, uint dwFileAttributes, ref IMPORT_EXPORT.SHFILEINFO psfi, uint cbSizeFileInfo, uint uFlags);
+
+          [DllImport("user32.dll")]
+          public static extern bool DestroyIcon(IntPtr hIcon);
         }
 
         /// <summary>
@@ -656,7 +659,8 @@ namespace Teltano.Selvatro.TAP
         private void listViewRemote_MouseDoubleClick(object sender, MouseEventArgs e)
         {
             ListViewItem item = lViewRemote.HitTest(e.X, e.Y).Item;
-            if (item != null)
+            // The list holds only files, which cannot be listed as folders.
+            if (item != null && ((SftpFile)item.Tag).IsDirectory)
             {
                 SftpFile file = (SftpFile)item.Tag;
                 List<SftpFile> list = SFTP.sftpClient.ListFiles(file.FullName);
@@ -696,6 +700,8 @@ namespace Teltano.Selvatro.TAP
             Win32.SHGetFileInfo(Path, 0, ref shSmall, (uint)Marshal.SizeOf(shSmall), Win32.SHGFI_ICON | Win32.SHGFI_SMALLICON);
             Icon i = Icon.FromHandle(shSmall.hIcon);
             iconsShell.Images.Add(i);
+            // The image list keeps its own copy, so the shell's handle is released here.
+            Win32.DestroyIcon(shSmall.hIcon);
             // Every call appends a new image and returns its index. iconsShell grows by one entry
             // for each node or file shown.
             return iconsShell.Images.Count - 1;

@@ -1,5 +1,6 @@
 /* Stand-in for Windows' shell32.dll SHGetFileInfo (the only call the code makes: 009 IMPORT_EXPORT.cs
- * GetIconOfFile_Folder asks for a small icon handle), for Mono on Linux. Built with gcc by
+ * GetIconOfFile_Folder asks for a small icon handle) and user32.dll's DestroyIcon (which releases it),
+ * for Mono on Linux. Built with gcc by
  * 009_TeltanoSelvatroTAP/src/Teltano.Selvatro.TAP.csproj and mapped in by a <dllmap> in
  * Teltano.Selvatro.TAP.dll.config. It hands back a blank 16x16 icon made with libgdiplus, which
  * Mono's Icon.FromHandle accepts once Windows Forms has started GDI+. */
@@ -26,4 +27,10 @@ uintptr_t SHGetFileInfo(const char *path, uint32_t attributes, SHFILEINFOA *info
     GdipDisposeImage(bitmap);
     info->hIcon = icon;
     return icon != 0;
+}
+
+/* Mono's Icon.FromHandle copies the image, so the icon made above can be freed here. */
+int DestroyIcon(void *icon)
+{
+    return icon && GdipDisposeImage(icon) == 0;
 }

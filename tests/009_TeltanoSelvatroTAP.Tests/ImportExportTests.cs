@@ -157,6 +157,11 @@ namespace Teltano.Selvatro.TAP.Tests
             Assert.Equal(string.Format("{0,0:N0}", 1234), zip.SubItems[1].Text);
             Assert.Equal(7, zip.ImageIndex); // icon_Zip
             Assert.Equal(new[] { "sub" }, home.Nodes.Cast<TreeNode>().Select(n => n.Text));
+
+            // A double-click on a file leaves the list as it is.
+            typeof(IMPORT_EXPORT).GetMethod("listViewRemote_MouseDoubleClick", Any).Invoke(form, new object[]
+                { Get<ListView>("lViewRemote"), new MouseEventArgs(MouseButtons.Left, 2, zip.Bounds.X + 2, zip.Bounds.Y + 2, 0) });
+            Assert.Equal(new[] { "field.zip", "notes.txt" }, RemoteList().OrderBy(n => n, StringComparer.Ordinal));
         }
 
         [Fact]
