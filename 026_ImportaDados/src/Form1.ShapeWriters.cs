@@ -23,8 +23,8 @@ namespace ImportaDados
        /// </summary>
        private void CriaShapeCoverage(int num, List<Coordinate> vertices, List<string> propi, double largImpl, bool completo, BackgroundWorker worker, DoWorkEventArgs e)
         {
-            // Any failure here, including a bad number in `propi`, ends up in the empty catch, so
-            // no file is written and nothing is reported.
+            // Any failure here, including a bad number in `propi`, ends up in the catch, so no
+            // file is written and the error is shown.
             try
             {
                 Feature f = new Feature(new LineString(vertices));
@@ -147,8 +147,9 @@ namespace ImportaDados
                     fs.SaveAs(f1, true);
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                MessageBox.Show(ex.ToString());
             }
         }
 
@@ -395,14 +396,13 @@ namespace ImportaDados
                         f = new Feature(new LineString(Lvertices[i]));
                         fs.Features.Add(f);
 
-                        // Indexing by `i` assumes each earlier Add succeeded, so that feature `i`
-                        // is the line just added.
-                        fs.Features[i].DataRow.BeginEdit();
+                        // The row is the line just added, also when an earlier run failed.
+                        f.DataRow.BeginEdit();
 
-                        fs.Features[i].DataRow[I18n.TXT("@JD_IMP_ATT_CLIENTE")] = c;
-                        fs.Features[i].DataRow[I18n.TXT("@JD_IMP_ATT_FAZENDA")] = fa;
-                        fs.Features[i].DataRow[I18n.TXT("@JD_IMP_ATT_TALHAO")] = t;
-                        fs.Features[i].DataRow.EndEdit();
+                        f.DataRow[I18n.TXT("@JD_IMP_ATT_CLIENTE")] = c;
+                        f.DataRow[I18n.TXT("@JD_IMP_ATT_FAZENDA")] = fa;
+                        f.DataRow[I18n.TXT("@JD_IMP_ATT_TALHAO")] = t;
+                        f.DataRow.EndEdit();
                     }
                     catch (Exception)
                     {
