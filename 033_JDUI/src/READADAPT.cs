@@ -581,12 +581,16 @@ namespace JD_UI
             string stFile = "";
 
             DirectoryInfo info = new DirectoryInfo(selectedFolder);
-            pathAlt = info.Parent.FullName;
-            stFile = info.Name;
+            // The root of a drive has no parent to map and keeps its own path.
+            if (info.Parent != null)
+            {
+                pathAlt = info.Parent.FullName;
+                stFile = info.Name;
 
-            letra2 = Subst.GetAvailable();
-            Subst.MapDrive(letra2, pathAlt);
-            selectedFolder = letra2.ToString() + @":\" + stFile;
+                letra2 = Subst.GetAvailable();
+                Subst.MapDrive(letra2, pathAlt);
+                selectedFolder = letra2.ToString() + @":\" + stFile;
+            }
             // Multi-folder can no longer be switched after a folder is opened; it is enabled again
             // only when the folder is not recognised.
             ckbMultiFolder.Enabled = false;
@@ -654,9 +658,10 @@ namespace JD_UI
                                 CarregaPlugins();
                                 tree.Enabled = true;
 
-                                // Here every type starting with "GS" goes through the profile
-                                // list, a wider test than the single-folder one above.
-                                if (_tipoGS.StartsWith("GS"))
+                                // Here every type starting with "GS" or "Command_Center" goes
+                                // through the profile list, a wider test than the single-folder
+                                // one above.
+                                if (_tipoGS.StartsWith("GS") | _tipoGS.StartsWith("Command_Center"))
                                 {
                                     btnImportStream.Enabled = false;
                                     cbPerfil.Enabled = true;

@@ -10,7 +10,8 @@ namespace JD_UI.Tests
     // folder JD_CARD as a folder pick does (drive letter, type from the folder name, plug-in, profiles), prints the
     // tree, ticks every item and clicks Converter; when the worker is done it prints the tree again
     // (processed items coloured) and closes. Message boxes are printed and answered Yes, but for the
-    // offer to open the output folder.
+    // offer to open the output folder. With JD_PICK set, the folder is picked instead through the folder
+    // button, answered with JD_PICK (multi-folder ticked where JD_MULTI is set); an empty tree ends there.
     static class Driver
     {
         const BindingFlags Any = BindingFlags.Instance | BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic;
@@ -33,6 +34,12 @@ namespace JD_UI.Tests
                         Console.WriteLine("MESSAGE " + f.Text + ": " + text);
                         // "Open the folder?" after converting is declined: there is no file manager here.
                         f.DialogResult = text == "@Adapt_lbStatus_Convertidos" ? DialogResult.No : DialogResult.Yes;
+                        return;
+                    }
+                    if (f.GetType().GetField("owner", Any)?.GetValue(f) is FolderBrowserDialog folder)
+                    {
+                        folder.SelectedPath = Environment.GetEnvironmentVariable("JD_PICK");
+                        f.AcceptButton.PerformClick();
                         return;
                     }
                 }
@@ -63,6 +70,23 @@ namespace JD_UI.Tests
         static void Work(Form main, string card)
         {
             main.GetType().GetProperty("authorized", Any).SetValue(main, true);
+            var tree = Field<TreeView>(main, "tree");
+            if (Environment.GetEnvironmentVariable("JD_PICK") != null)
+            {
+                Field<CheckBox>(main, "ckbMultiFolder").Checked = Environment.GetEnvironmentVariable("JD_MULTI") != null;
+                Call(main, "btnFolder_Click", null, EventArgs.Empty);
+                Console.WriteLine("PICKED " + Field<TextBox>(main, "txtCaminho").Text);
+                if (tree.Nodes.Count == 0) { main.Close(); return; }
+            }
+            else Load(main, card);
+            tree.ExpandAll();
+            Print(tree.Nodes, "");
+            foreach (TreeNode c in tree.Nodes) foreach (TreeNode f in c.Nodes) foreach (TreeNode t in f.Nodes) foreach (TreeNode i in t.Nodes) i.Checked = true;
+            Call(main, "btnConvert_Click", null, EventArgs.Empty);
+        }
+
+        static void Load(Form main, string card)
+        {
             // As the folder pick does: the parent folder gets a drive letter, the card is "<letter>:\<name>".
             var info = new System.IO.DirectoryInfo(card);
             char letter = Teltano.IO.Subst.GetAvailable();
@@ -82,11 +106,6 @@ namespace JD_UI.Tests
                 Call(main, "PreenchePerfil", card);
             }
             Call(main, "ImportStream_Click", null, EventArgs.Empty);
-            var tree = Field<TreeView>(main, "tree");
-            tree.ExpandAll();
-            Print(tree.Nodes, "");
-            foreach (TreeNode c in tree.Nodes) foreach (TreeNode f in c.Nodes) foreach (TreeNode t in f.Nodes) foreach (TreeNode i in t.Nodes) i.Checked = true;
-            Call(main, "btnConvert_Click", null, EventArgs.Empty);
         }
 
         static object Call(object o, string name, params object[] args) => o.GetType().GetMethod(name, Any).Invoke(o, args);
