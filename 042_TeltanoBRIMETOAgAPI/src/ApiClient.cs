@@ -155,7 +155,7 @@ namespace Teltano.BRIMETO.AgAPI
         public async Task<List<Models.Organization>> GetAllOrganizations()
         {
             // Every call checks the token before the request is built.
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             // The value "0" is only a first-page marker. While the bookmark equals it, the request
             // goes out with no bookmark query. Any later value is appended as "?bookmark=<token>".
@@ -223,7 +223,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.Client>> GetAllClients(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "0";
 
@@ -287,7 +287,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.Farm>> GetAllFarms(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "0";
 
@@ -351,7 +351,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.Field>> GetAllFields(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "0";
 
@@ -415,7 +415,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.Boundary>> GetAllBoundaries(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             // This method uses "start" instead of "0" as its first-page marker. The two work the
             // same way because each is compared only against itself. If the server ever returned a
@@ -483,7 +483,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Boundary> GetBoundary(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             // An empty response returns a new, empty Boundary rather than null.
             Models.Boundary ret = new Models.Boundary();
@@ -531,7 +531,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.GuidanceLine>> GetAllGuidanceLines(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "0";
 
@@ -595,7 +595,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.GuidanceLine> GetGuidanceLine(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             // An empty response returns a new, empty GuidanceLine rather than null.
             Models.GuidanceLine ret = new Models.GuidanceLine();
@@ -640,7 +640,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.Landmark>> GetAllLandmarks(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "0";
 
@@ -704,7 +704,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Landmark> GetLandmark(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             // An empty response returns a new, empty Landmark rather than null.
             Models.Landmark ret = new Models.Landmark();
@@ -737,7 +737,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.CropZone>> GetAllCropZones(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "start";
 
@@ -801,7 +801,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.FieldOperation>> GetAllFieldOperations(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "start";
 
@@ -867,7 +867,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.FieldOperation> GetFieldOperation(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.FieldOperation ret = new Models.FieldOperation();
 
@@ -909,7 +909,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.FieldOperation> GetLayer(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.FieldOperation ret = new Models.FieldOperation();
 
@@ -954,7 +954,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.SensorValue>> GetLayerSensors(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             List<Models.SensorValue> ret = new List<Models.SensorValue>();
 
@@ -998,7 +998,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.LayerSample>> GetLayerSamples(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "start";
 
@@ -1074,7 +1074,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.File>> GetAllFiles(string orgId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             var bookmark = "start";
 
@@ -1138,7 +1138,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.File> GetFile(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             // Unlike the single-item getters above, an empty response here returns null.
             Models.File ret = null;
@@ -1183,7 +1183,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.File> CreateFile(string orgId, FileDataType fileType, string filePath)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.File ret = null;
 
@@ -1297,7 +1297,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         private async Task UploadFile(string orgId, Models.File obj, string filePath)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._files;
 
@@ -1351,7 +1351,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Result> CreateClient(string orgId, string clientName)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.Result ret = null;
 
@@ -1395,7 +1395,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Result> CreateFarm(string orgId, string farmName, string clientId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.Result ret = null;
 
@@ -1439,7 +1439,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Result> CreateField(string orgId, string fieldName, string farmId, double fieldArea)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.Result ret = null;
 
@@ -1483,7 +1483,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task UpdateField(string orgId, string fieldId, string fieldName, string farmId, double fieldArea)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._fields;
             RestRequest request = null;
@@ -1493,8 +1493,10 @@ namespace Teltano.BRIMETO.AgAPI
                 request = new RestRequest("/resources/" + orgId + url + "/" + fieldId, Method.Put);
                 request.AddJsonBody(new FieldPost { name = fieldName, farmId = farmId, area = fieldArea });
 
-                // The response is not inspected, so a server-side rejection does not surface here.
                 var response = client.ExecutePutAsync(request).Result;
+
+                if (!response.IsSuccessful)
+                    throw new HttpRequestException("Field update failed with status " + response.StatusCode + ".");
             }
             catch (Exception err)
             {
@@ -1516,7 +1518,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.Result>> CreateFieldBoundaries(string orgId, string fieldId, List<string> names, List<Models.Geometry> boundaries)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             List<Models.Result> ret = new List<Models.Result>();
 
@@ -1576,7 +1578,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<List<Models.Result>> CreateFieldBoundary(string orgId, string fieldId, string name, Models.Geometry geometry)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             List<Models.Result> ret = new List<Models.Result>();
 
@@ -1627,7 +1629,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task UpdateFieldBoundary(string orgId, string objId, string fieldId, string name, Models.Geometry geometry)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._boundaries;
             RestRequest request = null;
@@ -1665,7 +1667,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Result> CreateAB(string orgId, string fieldId, string name, Models.Geometry geometry, int? numberOfSwaths = null)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.Result ret = null;
 
@@ -1742,7 +1744,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task UpdateAB(string orgId, string objId, string fieldId, string name, Models.Geometry geometry)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._guidances;
             RestRequest request = null;
@@ -1795,7 +1797,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Result> CreateAdaptiveCurve(string orgId, string fieldId, string name, Models.LineString geometry)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.Result ret = null;
 
@@ -1847,7 +1849,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Result> CreateObstacle(string orgId, string fieldId, string name, Models.Polygon geometry)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.Result ret = null;
 
@@ -1897,7 +1899,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task<Models.Result> CreateFlag(string orgId, string fieldId, string name, Models.Point geometry)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             Models.Result ret = null;
 
@@ -1947,7 +1949,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task UnretireClient(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._clients;
             RestRequest request = null;
@@ -1979,7 +1981,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task UnretireFarm(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._farms;
             RestRequest request = null;
@@ -2009,7 +2011,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task UnretireField(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._fields;
             RestRequest request = null;
@@ -2039,7 +2041,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task UnretireBoundary(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._boundaries;
             RestRequest request = null;
@@ -2069,7 +2071,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task RetireBoundary(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._boundaries;
             RestRequest request = null;
@@ -2100,7 +2102,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task UnretireAB(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._guidances;
             RestRequest request = null;
@@ -2130,7 +2132,7 @@ namespace Teltano.BRIMETO.AgAPI
         /// </summary>
         public async Task RetireAB(string orgId, string objId)
         {
-            ApiCredentials.CheckToken();
+            await ApiCredentials.CheckToken();
 
             string url = ApiURLs._guidances;
             RestRequest request = null;

@@ -162,10 +162,10 @@ namespace Teltano.BRIMETO.AgAPI
         }
         /// <summary>
         /// Makes sure _apiCredentials holds an unexpired token, then attaches it to apiClient.
-        /// Callers cannot await this method, so the authenticator may be attached only after it
-        /// returns.
+        /// Callers await it, so the authenticator is attached before their request goes out and
+        /// a failed sign-in reaches them.
         /// </summary>
-        public static async void CheckToken()
+        public static async Task CheckToken()
         {
             try
             {
