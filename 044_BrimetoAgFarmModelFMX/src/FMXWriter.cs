@@ -271,7 +271,7 @@ namespace Brimeto.Ag.FarmModel.FMX
 						{ "AppType", (int)appType },
 				};
 
-				AddValueBySensorType(coverageValues, "Height", sample, SensorType.EngineSpeed);
+				AddValueBySensorType(coverageValues, "Height", sample, SensorType.RawSensor);
 				AddValueBySensorType(coverageValues, "NDVI", sample, SensorType.NormalizedDifferenceVegetationIndex);
 				AddValueBySensorType(coverageValues, "XTE", sample, SensorType.CrossTrackError);
 				AddValueBySensorType(coverageValues, "Population", sample, SensorType.Population);

@@ -161,12 +161,17 @@ public class FMXTests : IDisposable
         var data = new DataSet("d1");
         var rate = new SensorUse { Sensor = Sensor.CreateSensor("Rate", SensorType.ApplicationRate, Units.MassFlowRateHectare, null) };
         data.SensorUses.Add(rate);
+        // the height column takes the height sensor, not the engine speed
+        var engine = new SensorUse { Sensor = Sensor.CreateSensor("Engine", SensorType.EngineSpeed, Units.Unknown, null) };
+        var height = new SensorUse { Sensor = Sensor.CreateSensor("Height", SensorType.RawSensor, Units.Unknown, null) };
         using (var b = data.Samples.Open())
         {
             for (int i = 0; i < 4; i++)
             {
                 var sb = new SampleBuilder { CreatedUTC = session.StartUTC.AddMinutes(10 + i), Geometry = new Polygon { Ring(-96.51 + i * 0.001, 41.24, 0.0005) } };
                 sb.SampleValues.Add(new SampleValueBuilder { Product = product, SensorUseValue = new SensorUseValueBuilder { SensorUse = rate, Value = 0.01 * (i + 1) } });
+                sb.SampleValues.Add(new SampleValueBuilder { SensorUseValue = new SensorUseValueBuilder { SensorUse = engine, Value = 2100 } });
+                sb.SampleValues.Add(new SampleValueBuilder { SensorUseValue = new SensorUseValueBuilder { SensorUse = height, Value = 1.5 } });
                 b.Add(sb);
             }
         }
@@ -182,6 +187,11 @@ public class FMXTests : IDisposable
         var fieldDir = Path.Combine(_dir, "AgGPS", "Data", "Acme", "Home", "East");
         Assert.True(File.Exists(Path.Combine(fieldDir, "-96.50000E41.25000N300.pos")));
         Assert.True(File.Exists(Path.Combine(fieldDir, "Spreading", "Coverage.shp")));
+        using (var dbf = new DBaseReader(Path.Combine(fieldDir, "Spreading", "Coverage.dbf")))
+        {
+            Assert.True(dbf.Read());
+            Assert.Equal(1.5, Convert.ToDouble(dbf.GetValues()["Height"]));
+        }
         var dictionary = File.ReadAllLines(Path.Combine(_dir, "AgGPS", "Data Dictionary", "EZOffice_DataDictionary.txt"));
         Assert.Contains("Urea", dictionary);
         Assert.Contains("Spreading", dictionary);
