@@ -1004,13 +1004,13 @@ namespace MELROVAN
                     SelectionFilter filter = new SelectionFilter(new TypedValue[2] { new TypedValue((int)DxfCode.ExtendedDataRegAppName, "AGKEXPORT"),
                                                                                      new TypedValue((int)DxfCode.ExtendedDataRegAppName, "AGKDATA") });
 
-                    // The SelectAll result is only tested for status; the pairs are read from
-                    // acSSet.
-                    if (acEd.SelectAll(filter).Status == PromptStatus.OK)
+                    // The pairs are read from the entities in the drawing that the filter selects.
+                    PromptSelectionResult todos = acEd.SelectAll(filter);
+                    if (todos.Status == PromptStatus.OK)
                     {
-                        for (int i = 0; i < acSSet.Count; i++)
+                        for (int i = 0; i < todos.Value.Count; i++)
                         {
-                            ObjectId acObjId = acSSet[i].ObjectId;
+                            ObjectId acObjId = todos.Value[i].ObjectId;
                             Entity pl = (Entity)tr.GetObject(acObjId, OpenMode.ForRead);
                             string tx1 = "00";
                             ResultBuffer acResBuf1 = pl.GetXDataForApplication("AGKEXPORT");
@@ -2133,7 +2133,8 @@ namespace MELROVAN
             }
             catch
             {
-
+                this.Enabled = true;
+                Cursor.Current = Cursors.Default;
             }
         }
 

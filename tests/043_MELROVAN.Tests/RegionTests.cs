@@ -64,10 +64,12 @@ namespace MELROVAN.Tests
             var dir = Acad.Dir();
             var db = new Database();
             var p = Field(db, null, 7, 0, "C1FAZT1G1");
+            // an outline classified before, outside the selection, holds code 01: the new glebe takes the next one
+            Acad.XData(db, Field(db, "C9#F9#T9#01#BEX", 7, 20), "AGKDATA", "0#S#0#G9");
             var d = Acad.Save(db, dir);
             Acad.Run(dir, d, "k6478741", p.Handle + "\nL|0|0|-1|-1|-1|-1|2|3|2|2|1\n");
-            var back = Acad.All<Polyline>(Acad.Load(dir)).Single();
-            Assert.StartsWith("C1#FAZ#T1#", Acad.XString(back, "AGKEXPORT"));
+            var back = Acad.All<Polyline>(Acad.Load(dir)).Single(x => x.Handle == p.Handle);
+            Assert.Equal("C1#FAZ#T1#02#BEX", Acad.XString(back, "AGKEXPORT"));
             Assert.NotNull(Acad.XString(back, "AGKDATA"));
         }
 
