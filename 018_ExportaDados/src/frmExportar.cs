@@ -647,12 +647,11 @@ namespace ExportaDados
 					// Calcula itemMbr da cerca
 					if (fieldBoundaryOut.Count > 0)
 					{
-						// The boundary MBR is built from the first two points of the first
-						// external boundary.
-						x1 = fieldBoundaryOut[0].Points[0].X;
-						y1 = fieldBoundaryOut[0].Points[0].Y;
-						x2 = fieldBoundaryOut[0].Points[1].X;
-						y2 = fieldBoundaryOut[0].Points[1].Y;
+						// The boundary MBR spans every point of the external boundaries.
+						x1 = fieldBoundaryOut.SelectMany(b => b.Points).Min(q => q.X);
+						y1 = fieldBoundaryOut.SelectMany(b => b.Points).Min(q => q.Y);
+						x2 = fieldBoundaryOut.SelectMany(b => b.Points).Max(q => q.X);
+						y2 = fieldBoundaryOut.SelectMany(b => b.Points).Max(q => q.Y);
 
 						itemMbr = null;
 						itemMbr = exportContainer.CreateMBR(y2, y1, x2, x1);
