@@ -410,8 +410,9 @@ namespace ImportaDados
                 }
                 else
                 {
-                    // Nothing was exported, so the merge below runs over whatever shape files are
-                    // already in _dirDados.
+                    // Nothing was exported. Where logs were found, the run ends here, without the
+                    // merge or the exit, so that they can be imported again from the source
+                    // selected below; without logs, the boundaries and flags are merged below.
                     MessageBox.Show(I18n.TXT("@JD_IMP_Erro_4") + ".");
 
                     if (rdbGS.Checked)
@@ -434,6 +435,13 @@ namespace ImportaDados
                     {
                         pbrImport.Value = 0;
                     }));
+                    if (QTLOG > 0)
+                    {
+                        // The files written so far are cleared, as on start, so that the next
+                        // import does not merge them twice.
+                        LimpaDir("TUDO");
+                        return;
+                    }
                 }
 
 

@@ -12,7 +12,9 @@ namespace ImportaDados.Tests
     //   K_TYPE (Guidance, SWM, CTL, ABLine, ABCurve) is checked; the card folder K_CARD (…\GS3_2630) is typed, or with
     //   K_OPEN=1 chosen through Abrir; the profile ending K_PROFILE is picked from the drop-down; every listed item is
     //   moved over. K_STOP=lists moves the first back and stops; K_STOP=apps clicks Aplicações, prints
-    //   the tree and stops; otherwise K_GEOM (Linha, Ponto) is checked and Importar clicked.
+    //   the tree and stops; otherwise K_GEOM (Linha, Ponto) and the position source K_SOURCE (GS, Trator, Imp), where
+    //   set, are checked and Importar clicked. With K_SOURCE, a run still open afterwards prints the source offered
+    //   for the retry and clicks Importar again.
     static class Driver
     {
         const BindingFlags Any = BindingFlags.Instance | BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic;
@@ -101,8 +103,14 @@ namespace ImportaDados.Tests
                 else
                 {
                     Field<RadioButton>(main, "rdb" + Env("K_GEOM")).Checked = true;
+                    if (Env("K_SOURCE") != "") Field<RadioButton>(main, "rdb" + Env("K_SOURCE")).Checked = true;
                     Click(main, "btnImport");
                 }
+            }
+            else if (step == 3 && Env("K_SOURCE") != "")
+            {
+                Console.WriteLine("RETRY " + string.Join(",", new[] { "rdbGS", "rdbTrator", "rdbImp" }.Where(r => Field<RadioButton>(main, r).Checked)));
+                Click(main, "btnImport");
             }
         }
 
