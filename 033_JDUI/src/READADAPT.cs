@@ -1943,8 +1943,7 @@ namespace JD_UI
             {
                 // Boundary lines carry a name, so ToSHP_Linhas writes client, farm, field and name
                 // columns and leaves the percentage out of the file name.
-                ToSHP_Linhas(_LLinhas, CLIENTE, FAZENDA, TALHAO, null, I18n.TXT("@Adapt_obj_Boundary"), FeatureType.Polygon);
-                result = true;
+                result = ToSHP_Linhas(_LLinhas, CLIENTE, FAZENDA, TALHAO, null, I18n.TXT("@Adapt_obj_Boundary"), FeatureType.Polygon);
             }
             return result;
         }
@@ -2040,13 +2039,11 @@ namespace JD_UI
             // GRAVA NO SHAPE AS LINHAS E, DOS PIVOTES, APENAS O CENTRO
             if (_LLinhas.Count > 0)
             {
-                ToSHP_Linhas(_LLinhas, CLIENTE, FAZENDA, TALHAO, null, guidances.NOME_TELA, FeatureType.Line);
-                result = true;
+                result = ToSHP_Linhas(_LLinhas, CLIENTE, FAZENDA, TALHAO, null, guidances.NOME_TELA, FeatureType.Line);
             }
             if (lPoint.Count > 0)
             {
-                ToSHP_Pontos(lPoint.ToArray(), CLIENTE, FAZENDA, TALHAO, I18n.TXT("@Adapt_obj_Pivot"), null);
-                result = true;
+                result |= ToSHP_Pontos(lPoint.ToArray(), CLIENTE, FAZENDA, TALHAO, I18n.TXT("@Adapt_obj_Pivot"), null);
             }
             return result;
         }
@@ -2116,19 +2113,16 @@ namespace JD_UI
             LFINAL = lPoint.ToArray();
             if (LFINAL.Length > 0)
             {
-                ToSHP_Pontos(LFINAL, CLIENTE, FAZENDA, TALHAO,  I18n.TXT("@Adapt_obj_Flags"), LFINAL[0].timeStamp);
-                result = true;
+                result = ToSHP_Pontos(LFINAL, CLIENTE, FAZENDA, TALHAO,  I18n.TXT("@Adapt_obj_Flags"), LFINAL[0].timeStamp);
             }
 
             if (l1Line.Count > 0)
             {
-                ToSHP_Linhas(l1Line, CLIENTE, FAZENDA, TALHAO,  I18n.TXT("@Adapt_obj_Flags"), I18n.TXT("@FLAGS"), FeatureType.Polygon, dtRPolygons);
-                result = true;
+                result |= ToSHP_Linhas(l1Line, CLIENTE, FAZENDA, TALHAO,  I18n.TXT("@Adapt_obj_Flags"), I18n.TXT("@FLAGS"), FeatureType.Polygon, dtRPolygons);
             }
             if (l2Line.Count > 0)
             {
-                ToSHP_Linhas(l2Line, CLIENTE, FAZENDA, TALHAO,  I18n.TXT("@Adapt_obj_Flags"), I18n.TXT("@FLAGS"), FeatureType.Line, dtRLines);
-                result = true;
+                result |= ToSHP_Linhas(l2Line, CLIENTE, FAZENDA, TALHAO,  I18n.TXT("@Adapt_obj_Flags"), I18n.TXT("@FLAGS"), FeatureType.Line, dtRLines);
             }
             return result;
         }
@@ -2654,7 +2648,7 @@ namespace JD_UI
                     try
                     {
                         // Overwrites an existing file of the same name. A save error leaves the
-                        // file unlisted and is not reported.
+                        // file unlisted, counts no point and returns false.
                         fs.SaveAs(fullPath, true);
                         GravaNomeSHP(filename);
                         if (ckbCoverages.Checked & CoverageEnabled)
@@ -2666,6 +2660,8 @@ namespace JD_UI
                     }
                     catch (Exception)
                     {
+                        _qtPontosImportados = 0;
+                        return false;
                     }
                 }
                 if (_LLinhas.Count > 0)
@@ -2684,7 +2680,7 @@ namespace JD_UI
             }
         }
         // Escreve shp de Linhas
-        private void ToSHP_Linhas(List<LINHAS> linhas, string CLIENTE, string FAZENDA, string TALHAO, string OPERACAO, string sufixo, FeatureType tipo, DateTime? DATA = null)
+        private bool ToSHP_Linhas(List<LINHAS> linhas, string CLIENTE, string FAZENDA, string TALHAO, string OPERACAO, string sufixo, FeatureType tipo, DateTime? DATA = null)
         {
             // The first line decides for the whole set. A name on it adds client, farm, field and
             // name columns and leaves the percentage out of the file name; lines joined from
@@ -2692,7 +2688,7 @@ namespace JD_UI
             if (_worker.CancellationPending)
             {
                 _e.Cancel = true;
-                return;
+                return false;
             }
 
             pbrImport.Invoke((Action)(() => pbrImport.Style = ProgressBarStyle.Blocks));
@@ -2758,7 +2754,7 @@ namespace JD_UI
                 if (_worker.CancellationPending)
                 {
                     _e.Cancel = true;
-                    return;
+                    return false;
                 }
                 CoordinateList LP = new CoordinateList();
                 // Lines with fewer than two points are skipped but still advance the progress bar.
@@ -2769,7 +2765,7 @@ namespace JD_UI
                         if (_worker.CancellationPending)
                         {
                             _e.Cancel = true;
-                            return;
+                            return false;
                         }
                         LP.Add(new Coordinate(pL.X, pL.Y, 0), false);
                     }
@@ -2798,7 +2794,7 @@ namespace JD_UI
 
             try
             {
-                // A failed save is swallowed and the file is not listed.
+                // A failed save returns false and the file is not listed.
                 fsLinha.SaveAs(filename, true);
 
                 GravaNomeSHP(filename);
@@ -2807,7 +2803,9 @@ namespace JD_UI
             catch (Exception e)
             {
                 e.ToString();
+                return false;
             }
+            return true;
         }
 
         /// <summary>
