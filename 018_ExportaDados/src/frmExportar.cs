@@ -648,10 +648,11 @@ namespace ExportaDados
 					if (fieldBoundaryOut.Count > 0)
 					{
 						// The boundary MBR spans every point of the external boundaries.
-						x1 = fieldBoundaryOut.SelectMany(b => b.Points).Min(q => q.X);
-						y1 = fieldBoundaryOut.SelectMany(b => b.Points).Min(q => q.Y);
-						x2 = fieldBoundaryOut.SelectMany(b => b.Points).Max(q => q.X);
-						y2 = fieldBoundaryOut.SelectMany(b => b.Points).Max(q => q.Y);
+						List<Point> pontosCerca = fieldBoundaryOut.SelectMany(b => b.Points).ToList();
+						x1 = pontosCerca.Min(q => q.X);
+						y1 = pontosCerca.Min(q => q.Y);
+						x2 = pontosCerca.Max(q => q.X);
+						y2 = pontosCerca.Max(q => q.Y);
 
 						itemMbr = null;
 						itemMbr = exportContainer.CreateMBR(y2, y1, x2, x1);
